@@ -20,7 +20,7 @@ Partial Public Class CLDVEBOLL
     ''' the transaction has then been rolled back and dbConn closed. Unexpected errors are rethrown
     ''' as NTSException after the same cleanup.
     ''' </summary>
-    Public Overridable Function DeleteDoc(ByVal strState As String, _
+    Public Overridable Overloads Function DeleteDoc(ByVal strState As String, _
                                           ByRef ds As DataSet, _
                                           ByRef dbConn As System.Data.Common.DbConnection, _
                                           ByVal bModPM As Boolean, _

@@ -285,10 +285,11 @@ Partial Public Class CLDVEBOLL
                 End If
 
                 ' This rewrite only works while the query above contains exactly " AND tm_numdoc <
-                ' ". The rerun searches above lNumdoc with the same filters and descending order.
-                ' Example: with numbers 8, 9 and 12 in the series and lNumdoc = 10, the first
-                ' query returns document 9 and the rerun returns 12.
-                strSQL = strSQL.Replace(" AND tm_numdoc < ", " AND tm_numdoc > ")
+                ' " and " ORDER BY tm_numdoc DESC". The rerun searches above lNumdoc with the same
+                ' filters in ascending order, so it finds the next document. Example: with numbers
+                ' 8, 9, 12 and 15 in the series and lNumdoc = 10, the first query returns document 9
+                ' and the rerun returns 12.
+                strSQL = strSQL.Replace(" AND tm_numdoc < ", " AND tm_numdoc > ").Replace(" ORDER BY tm_numdoc DESC", " ORDER BY tm_numdoc")
                 dttTmp = Me.OpenRecordset(strSQL)
                 If dttTmp.Rows.Count > 0 Then
                     strDatdocOut1 = NTSCStr(dttTmp.Rows(0).Item("tm_datdoc"))

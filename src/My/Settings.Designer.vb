@@ -38,6 +38,42 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("System.Data.SqlClient")>  _
+        Public ReadOnly Property DbProviderName() As String
+            Get
+                Return CType(Me("DbProviderName"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Server=localhost;Port=3307;Database=sytavan;User ID=sytavan;Password=sytavan;TreatTinyAsBoolean=false")>  _
+        Public ReadOnly Property DbConnectionString() As String
+            Get
+                Return CType(Me("DbConnectionString"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public ReadOnly Property NDecPrzUn() As Integer
+            Get
+                Return CType(Me("NDecPrzUn"),Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public ReadOnly Property NDecImporti() As Integer
+            Get
+                Return CType(Me("NDecImporti"),Integer)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,0 +1,92 @@
+Imports System.Data.Common
+
+' Services of the base class that the jobs of later issues fill in. Until then each one says which
+' issue brings it.
+Partial Public Class CLDMGDOCU
+
+    Private Shared Function DaFare(ByVal strIssue As String) As Exception
+        Return New NotImplementedException("Brought by issue " & strIssue)
+    End Function
+
+    Public Function LegNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
+                            ByVal bBlocca As Boolean, ByVal dbConn As DbConnection) As Integer
+        Throw DaFare("4")
+    End Function
+
+    Public Function AggNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
+                            ByVal lNumero As Integer, ByVal bControlla As Boolean, ByVal bAggiorna As Boolean, _
+                            ByRef strError As String, ByVal dbConn As DbConnection) As Integer
+        Throw DaFare("4")
+    End Function
+
+    Public Function DelNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
+                            ByVal lNumero As Integer, ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("5")
+    End Function
+
+    Public Function GetQueryInsertField(ByVal dtt As DataTable, ByVal strPrefDb As String, Optional ByVal strEscludi As String = "", _
+                                        Optional ByVal strPrefDt As String = "", Optional ByVal dttAlias As DataTable = Nothing) As String
+        Throw DaFare("4")
+    End Function
+
+    Public Function GetQueryInsertValue(ByVal dtt As DataTable, ByVal dtr As DataRow, ByVal strPrefDb As String, _
+                                        Optional ByVal strEscludi As String = "", Optional ByVal strPrefDt As String = "") As String
+        Throw DaFare("4")
+    End Function
+
+    Public Sub ScriviActLog(ByVal strDitta As String, ByVal strProgramma As String, ByVal strNomeTabella As String, ByVal strNomeFile As String, _
+                            ByVal strChiave As String, ByVal strOperazione As String, ByVal strTipo As String, ByVal strDescr As String, _
+                            ByVal bMostra As Boolean)
+        Throw DaFare("4")
+    End Sub
+
+    Public Function AggArtproTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("6")
+    End Function
+
+    Public Function AggMovOrdTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("6")
+    End Function
+
+    Public Function AggProesebDaMovmagDao(ByVal strDitta As String, ByVal nStorna As Integer, ByVal strOrigine As String, ByVal nPar1 As Integer, _
+                                          ByVal strDestinazione As String, ByVal nPar2 As Integer, ByVal strTipork As String, ByVal nAnno As Integer, _
+                                          ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByVal strData As String, _
+                                          ByVal dbConn As DbConnection, ByVal dttCorpo As DataTable) As Boolean
+        Throw DaFare("6")
+    End Function
+
+    Public Function CercaContrda(ByVal strDitta As String, ByVal strProgramma As String, ByVal strTipork As String, ByVal nMagaz As Integer, _
+                                 ByVal lConto As Integer, ByVal nPar As Integer, ByVal strCodart As String, ByVal nCausale As Integer, _
+                                 ByVal nFase As Integer, ByVal strData As String, ByVal bPar As Boolean, ByRef nTipoCollaudo As Integer, _
+                                 ByRef nCodPiano As Integer, ByRef nCodLivello As Integer, ByRef nFinoAQta As Integer, _
+                                 ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("7")
+    End Function
+
+    Public Function DeleteDocAllole(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                    ByVal lNumdoc As Integer, ByVal bPar As Boolean, ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("5")
+    End Function
+
+    Public Function SalvaOrdineAggNetPro(ByVal ds As DataSet, ByVal strState As String, ByVal strNetProDB As String, _
+                                         ByRef strError As String, ByVal dbConn As DbConnection) As Boolean
+        Throw DaFare("11")
+    End Function
+
+    Public Function ScriviPriana2DaTestmag(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                           ByVal lNumdoc As Integer, ByVal strDatdoc As String, ByVal dbConn As DbConnection, _
+                                           ByVal nTTKey As Integer, ByVal bPar As Boolean) As Boolean
+        Throw DaFare("11")
+    End Function
+
+    Public Function GetTblInstId(ByVal strNome As String, ByVal bPar As Boolean) As Integer
+        Throw DaFare("11")
+    End Function
+
+    Public Sub ResetTblInstId(ByVal strNome As String, ByVal bPar As Boolean, ByVal nId As Integer)
+        Throw DaFare("11")
+    End Sub
+
+End Class
