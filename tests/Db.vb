@@ -13,6 +13,9 @@ Public Module Db
     Public Function NuovaClasse() As CLDVEBOLL
         Dim oCl As New CLDVEBOLL
         DbProviderFactories.RegisterFactory(oCl.oApp.ProviderName, SqlServerStandIn.StandInFactory.Instance)
+        ' A stand-in started on another port (SYTAVAN_DB_PORT, as stubs/start-db.sh takes it).
+        Dim strPorta As String = Environment.GetEnvironmentVariable("SYTAVAN_DB_PORT")
+        If strPorta <> "" Then oCl.oApp.ConnectionString = oCl.oApp.ConnectionString.Replace("Port=3307", "Port=" & strPorta)
         Return oCl
     End Function
 
