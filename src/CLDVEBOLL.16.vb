@@ -117,15 +117,15 @@ Inherits CLDMGDOCU
 
             ' movprb is matched to its order row in movmag, and that row to the movmag row it came
             ' from; the row filter is on that source row's number, not on the movprb row.
-            strSQL = "SELECT TOP 1 mm_anno, mm_serie, mm_numdoc " & _
+            strSQL = "SELECT TOP 1 movprb.mm_anno, movprb.mm_serie, movprb.mm_numdoc " & _
                     "FROM (movprb INNER JOIN movmag ON movprb.codditt = movmag.codditt AND movprb.mm_ortipo = movmag.mm_tipork AND movprb.mm_oranno = movmag.mm_anno AND movprb.mm_orserie = movmag.mm_serie AND movprb.mm_ornum = movmag.mm_numdoc AND movprb.mm_orriga = movmag.mm_riga) INNER JOIN movmag As movmag_1 ON movmag.codditt = movmag_1.codditt AND movmag.mm_tiporkor = movmag_1.mm_tipork AND movmag.mm_annoor = movmag_1.mm_anno AND movmag.mm_serieor = movmag_1.mm_serie AND movmag.mm_numdocor = movmag_1.mm_numdoc AND movmag.mm_rigaor = movmag_1.mm_riga" & _
                     " WHERE movprb.codditt = " & CStrSQL(strDitta) & _
                     " AND movmag.mm_rigaor = " & CStr(lOrriga) & _
-                    " AND mm_ortipo = 'Y'" & _
-                    " AND mm_oranno = " & CStr(nOranno) & _
-                    " AND mm_orserie = " & CStrSQL(strOrserie) & _
-                    " AND mm_ornum = " & CStr(lOrnum) & _
-                    " AND mm_nprflevas = 'C'"
+                    " AND movprb.mm_ortipo = 'Y'" & _
+                    " AND movprb.mm_oranno = " & CStr(nOranno) & _
+                    " AND movprb.mm_orserie = " & CStrSQL(strOrserie) & _
+                    " AND movprb.mm_ornum = " & CStr(lOrnum) & _
+                    " AND movprb.mm_nprflevas = 'C'"
             dttOut = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
 
             Return True
