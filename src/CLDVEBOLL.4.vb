@@ -305,7 +305,7 @@ Partial Public Class CLDVEBOLL
                         ' rounded, then the two header discounts and the payment discount, rounded
                         ' again. Example: price 122, qty 10, unit 1, scont1 10, tm_scont1 5, rest
                         ' 0: 1220 to 1098, then 1043.10. mm_perqta must not be zero.
-                        rwRiga("xxo_valrigaic") = CLN__STD.ArrDbl(CLN__STD.ArrDbl(CLN__STD.NTSCDec(rwRiga("mm_preziva")) * CLN__STD.NTSCDec(rwRiga("mm_quant")) / CLN__STD.NTSCDec(rwRiga("mm_perqta")) _
+                        rwRiga("xxo_valoreiva") = CLN__STD.ArrDbl(CLN__STD.ArrDbl(CLN__STD.NTSCDec(rwRiga("mm_preziva")) * CLN__STD.NTSCDec(rwRiga("mm_quant")) / CLN__STD.NTSCDec(rwRiga("mm_perqta")) _
                                                     * (100 - CLN__STD.NTSCDec(rwRiga("mm_scont1"))) / 100 _
                                                     * (100 - CLN__STD.NTSCDec(rwRiga("mm_scont2"))) / 100 _
                                                     * (100 - CLN__STD.NTSCDec(rwRiga("mm_scont3"))) / 100 _

@@ -79,6 +79,7 @@ Partial Public Class CLDVEBOLL
                     Dim indT As Integer = 0
                     For Each dtRow As DataRow In ds.Tables("MOVMAGIMPTC").Rows
                         nRigo = NTSCInt(dtRow("mm_riga"))
+                        indT = 0
 
                         ' The index is the position of the first non-zero quantity from 01 to 24.
                         ' For example, quant01 = 0, quant02 = 0 and quant03 = 5 give indT = 3.
