@@ -274,6 +274,21 @@ Public Class LookupTests
     End Sub
 
     <Fact>
+    Public Sub RegistriIvaAllaRegistrazioneODopo()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("moviva", "codditt", strDitta, "mi_tregiva", "V", "mi_nregiva", 1, "mi_datreg", New Date(2026, 3, 10), "mi_numreg", 50)
+        ' Registers joined on tb_unureg: 1 (later date, kept), 2 (another register) and 1 again (earlier date, dropped).
+        For Each n As Integer() In {New Integer() {0, 1, 11}, New Integer() {1, 2, 12}, New Integer() {2, 1, 9}}
+            Inserisci("tabduri", "codditt", strDitta, "tb_anno", 2026, "tb_utipreg", "V", "tb_unumreg", n(0), "tb_unureg", n(1), _
+                      "tb_udatreg", New Date(2026, 3, n(2)))
+        Next
+        Dim dtt As DataTable = Nothing
+
+        Assert.True(NuovaClasse().GetTabduri(strDitta, strData, 50, dtt))
+        Assert.Equal(New Date(2026, 3, 11), CDate(dtt.Rows.Cast(Of DataRow).Single!tb_udatreg))
+    End Sub
+
+    <Fact>
     Public Sub ClientePrivatoEAzienda()
         Dim strDitta As String = NuovaDitta()
         Inserisci("repers", "codditt", strDitta, "re_tipo", "RetailClieGenerico", "re_valnum", 100)

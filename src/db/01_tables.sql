@@ -1709,7 +1709,7 @@ CREATE TABLE tabpaga (
   PRIMARY KEY (tb_codpaga)
 );
 
--- tabduri: tb_unureg kept only because the code selects it - likely a typo of tb_unumreg
+-- tabduri: GetTabduri joins, selects and filters the register as tb_unureg; IsFatturaFigurativa joins tabnuma.tb_numval to tb_unumreg
 CREATE TABLE tabduri (
   codditt varchar(12) NOT NULL DEFAULT '',
   tb_anno smallint NOT NULL DEFAULT 0,
