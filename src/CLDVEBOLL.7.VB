@@ -77,7 +77,10 @@ Partial Public Class CLDVEBOLL
                                                    bCa2, _
                                                    bModSQ, _
                                                    bTerzista, _
-                                                   strNetProDB})
+                                                   strNetProDB, _
+                                                   bFlagRielabFattDiffSuVariazioneDDT, _
+                                                   bModDII, _
+                                                   bCollegaMG_DI})
 
             If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodInfo.GetCurrentMethod(), InfoCustomClass, retObj) = True Then
                 ds = CType(InfoCustomClass(0), DataSet)

@@ -8,38 +8,6 @@ Partial Public Class CLDMGDOCU
         Return New NotImplementedException("Brought by issue " & strIssue)
     End Function
 
-    Public Function LegNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
-                            ByVal bBlocca As Boolean, ByVal dbConn As DbConnection) As Integer
-        Throw DaFare("4")
-    End Function
-
-    Public Function AggNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
-                            ByVal lNumero As Integer, ByVal bControlla As Boolean, ByVal bAggiorna As Boolean, _
-                            ByRef strError As String, ByVal dbConn As DbConnection) As Integer
-        Throw DaFare("4")
-    End Function
-
-    Public Function DelNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
-                            ByVal lNumero As Integer, ByVal dbConn As DbConnection) As Boolean
-        Throw DaFare("5")
-    End Function
-
-    Public Function GetQueryInsertField(ByVal dtt As DataTable, ByVal strPrefDb As String, Optional ByVal strEscludi As String = "", _
-                                        Optional ByVal strPrefDt As String = "", Optional ByVal dttAlias As DataTable = Nothing) As String
-        Throw DaFare("4")
-    End Function
-
-    Public Function GetQueryInsertValue(ByVal dtt As DataTable, ByVal dtr As DataRow, ByVal strPrefDb As String, _
-                                        Optional ByVal strEscludi As String = "", Optional ByVal strPrefDt As String = "") As String
-        Throw DaFare("4")
-    End Function
-
-    Public Sub ScriviActLog(ByVal strDitta As String, ByVal strProgramma As String, ByVal strNomeTabella As String, ByVal strNomeFile As String, _
-                            ByVal strChiave As String, ByVal strOperazione As String, ByVal strTipo As String, ByVal strDescr As String, _
-                            ByVal bMostra As Boolean)
-        Throw DaFare("4")
-    End Sub
-
     Public Function AggArtproTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                                 ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
         Throw DaFare("6")

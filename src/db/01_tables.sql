@@ -1524,6 +1524,22 @@ CREATE TABLE tabnuma (
   PRIMARY KEY (codditt, tb_numtipo, tb_numserie, tb_numcodl)
 );
 
+-- actlog: the activity log (ScriviActLog): who changed or deleted which document, and when
+CREATE TABLE actlog (
+  al_id int NOT NULL AUTO_INCREMENT,
+  codditt varchar(12) DEFAULT '',
+  al_data datetime DEFAULT NULL,
+  al_opnome varchar(50) DEFAULT '',
+  al_programma varchar(50) DEFAULT '',
+  al_tabella varchar(50) DEFAULT '',
+  al_nomefile varchar(50) DEFAULT '',
+  al_chiave varchar(255) DEFAULT '',
+  al_operaz varchar(1) DEFAULT ' ',
+  al_tipo varchar(1) DEFAULT ' ',
+  al_descr varchar(255) DEFAULT '',
+  PRIMARY KEY (al_id)
+);
+
 CREATE TABLE tabmaga (
   codditt varchar(12) NOT NULL DEFAULT '',
   tb_codmaga int NOT NULL DEFAULT 0,
