@@ -1,0 +1,309 @@
+Imports System.Globalization
+Imports System.Threading
+
+''' <summary>Issue 4: saving a new document (SalvaDocumento "N") and its numberings.</summary>
+Public Class SalvaDocumentoTests
+
+    Private Shared nCodice As Integer = (Environment.ProcessId Mod 20000) * 100
+    Private Shared ReadOnly dtData As New Date(2026, 3, 10)
+
+    ''' <summary>A causale with a code no other test or run uses: several joins on tabcaum leave codditt out.</summary>
+    Private Shared Function Causale(ByVal strDitta As String, ByVal nEsist As Integer, Optional ByVal strTipcaum As String = " ", _
+                                    Optional ByVal nScacli As Integer = 0) As Integer
+        Dim nCod As Integer = Interlocked.Increment(nCodice)
+        Inserisci("tabcaum", "codditt", strDitta, "tb_codcaum", nCod, "tb_tipcaum", strTipcaum, "tb_esist", nEsist, "tb_scacli", nScacli)
+        Return nCod
+    End Function
+
+    ''' <summary>Adds a row to a table of ds (columns given in pairs, created with the type of their value).</summary>
+    Private Shared Function Riga(ByVal ds As DataSet, ByVal strTab As String, ByVal ParamArray oCampi() As Object) As DataRow
+        Dim dtt As DataTable = If(ds.Tables(strTab), ds.Tables.Add(strTab))
+        Dim dtr As DataRow = dtt.NewRow
+        For i As Integer = 0 To oCampi.Length - 1 Step 2
+            If Not dtt.Columns.Contains(CStr(oCampi(i))) Then dtt.Columns.Add(CStr(oCampi(i)), oCampi(i + 1).GetType)
+            dtr(CStr(oCampi(i))) = oCampi(i + 1)
+        Next
+        dtt.Rows.Add(dtr)
+        Return dtr
+    End Function
+
+    ''' <summary>The DataSet a document screen passes for a new document: TESTA, TESTAC, and the tables of lines, empty.</summary>
+    Private Shared Function Documento(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer) As DataSet
+        Dim ds As New DataSet
+        Riga(ds, "TESTA", "codditt", strDitta, "et_tipork", strTipo, "et_anno", 2026, "et_serie", " ", "et_numdoc", lNumdoc, _
+             "et_datdoc", dtData, "et_conto", 1001, "et_coddest", 2, "et_alfpro", " ", "et_nregiva", 0, "et_numprot", 0, _
+             "et_proforma", "N", "et_flfatt", "N", "et_flboll", "S", "et_vistato", " ", "et_idpick", 0, "xx_tipo", strTipo)
+        Riga(ds, "TESTAC", "codditt", strDitta, "tm_tipork", strTipo, "tm_anno", 2026, "tm_serie", " ", "tm_numdoc", lNumdoc, _
+             "tm_dianno", 0, "tm_dinumero", 0, "xx_codtes", "")
+        For Each strTab As String In {"CORPO", "MOVMATR", "MOVCLA", "MOVCONA", "SCHETRASP"}
+            ds.Tables.Add(strTab)
+        Next
+        Return ds
+    End Function
+
+    ''' <summary>A line of the document (CORPO), with more fields in pairs.</summary>
+    Private Shared Sub Linea(ByVal ds As DataSet, ByVal nRiga As Integer, ByVal nMagaz As Integer, ByVal nCausale As Integer, _
+                             ByVal dQuant As Decimal, ByVal ParamArray oAltri() As Object)
+        Dim dtrT As DataRow = ds.Tables("TESTA").Rows(0)
+        Riga(ds, "CORPO", New Object() {"codditt", dtrT!codditt, "ec_tipork", dtrT!et_tipork, "ec_anno", 2026, "ec_serie", " ", _
+             "ec_numdoc", dtrT!et_numdoc, "ec_riga", nRiga, "ec_codart", "ART", "ec_magaz", nMagaz, "ec_causale", nCausale, _
+             "ec_fase", 0, "ec_quant", dQuant, "ec_ricimp", "S", "xx_rifcorr", ""}.Concat(oAltri).ToArray)
+    End Sub
+
+    Private Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
+                                  Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
+        Return If(oCl, NuovaClasse()).SalvaDocumento(ds, "N", False, False, False, False, New Date(2026, 1, 1), False, bAggnumprot, strError)
+    End Function
+
+    Private Shared Function Valore(ByVal strSQL As String) As Object
+        Dim dtt As DataTable = Leggi(strSQL)
+        Return If(dtt.Rows.Count = 0, Nothing, dtt.Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub SalvaUnDocumentoNuovoInUnaTransazione()
+        Dim strDitta As String = NuovaDitta()
+        Dim nCau As Integer = Causale(strDitta, -1)
+        Dim ds As DataSet = Documento(strDitta, "B", 1)
+        Linea(ds, 1, 1, nCau, 4D)
+        Linea(ds, 2, 1, nCau, 1D)
+        Riga(ds, "MOVCLA", "codditt", strDitta, "mc_outipo", "B", "mc_ouanno", 2026, "mc_ouserie", " ", "mc_ounum", 1, "mc_ouriga", 1)
+        Riga(ds, "MOVCONA", "codditt", strDitta, "mma_tipork", "B", "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 1, _
+             "mma_riga", 1, "mma_rigaa", 1, "mma_codart", "CONAI", "xx_codart", "descrizione")
+        Riga(ds, "SCHETRASP", "codditt", strDitta, "sct_tipork", "B", "sct_anno", 2026, "sct_serie", " ", "sct_numdoc", 1, "xx_vettcod", "")
+        Dim strError As String = ""
+
+        Assert.True(Salva(ds, strError), strError)
+        Assert.Equal("", strError)
+        Dim dtt As DataTable = Leggi("SELECT tm_conto, tm_flbolli, tm_datdoc, tm_ultagg FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'B' AND tm_numdoc = 1")
+        Assert.Equal(1001, CInt(dtt.Rows(0)!tm_conto))
+        Assert.Equal("S", CStr(dtt.Rows(0)!tm_flbolli))
+        Assert.Equal(dtData, CDate(dtt.Rows(0)!tm_datdoc))
+        Assert.False(IsDBNull(dtt.Rows(0)!tm_ultagg))
+        Assert.Equal(2L, CLng(Valore("SELECT COUNT(*) FROM movmag WHERE codditt = '" & strDitta & "' AND mm_numdoc = 1 AND mm_flstat = 'S'")))
+        Assert.Equal(2L, CLng(Valore("SELECT COUNT(*) FROM keymag WHERE codditt = '" & strDitta & "' AND km_carscar = -1 AND km_conto = 1001")))
+        For Each strTab As String In {"testmagc WHERE tm_numdoc", "movcla WHERE mc_ounum", "movcona WHERE mma_numdoc", "schetrasp WHERE sct_numdoc"}
+            Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM " & strTab & " = 1 AND codditt = '" & strDitta & "'")))
+        Next
+        Assert.Equal(2, NuovaClasse().LegNuma(strDitta, "B", " ", 2026, False, Nothing))
+        Assert.True(NuovaClasse().EsisteDoc(strDitta, "B", 2026, " ", 1))
+        Assert.Equal(DataRowState.Unchanged, ds.Tables("TESTA").Rows(0).RowState)
+    End Sub
+
+    <Fact>
+    Public Sub NumerazioneLeggePrendeERestituisce()
+        Dim strDitta As String = NuovaDitta()
+        Dim oCl As CLDVEBOLL = NuovaClasse()
+        Dim strError As String = ""
+
+        Assert.Equal(1, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(1, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, True, strError, Nothing))
+        Assert.Equal(2, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        ' Taken: bSegnala gives the free one back and says so, taking nothing; without it the free one is taken.
+        Assert.Equal(2, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, True, strError, Nothing))
+        Assert.Contains("2", strError)
+        Assert.Equal(2, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        strError = ""
+        Assert.Equal(2, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, False, strError, Nothing))
+        Assert.Equal("", strError)
+        ' Unchecked: recorded as given, but the numbering never goes back.
+        Assert.Equal(7, oCl.AggNuma(strDitta, "A", " ", 2026, 7, False, False, strError, Nothing))
+        Assert.Equal(5, oCl.AggNuma(strDitta, "A", " ", 2026, 5, False, False, strError, Nothing))
+        Assert.Equal(8, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(1, oCl.LegNuma(strDitta, "A", " ", 2025, False, Nothing))
+        ' Only the last number taken is given back.
+        Assert.True(oCl.DelNuma(strDitta, "A", " ", 2026, 5, Nothing))
+        Assert.Equal(8, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.True(oCl.DelNuma(strDitta, "A", " ", 2026, 7, Nothing))
+        Assert.Equal(7, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+
+        Assert.Equal(0, oCl.AggNuma(strDitta, "A", " ", 2026, 0, True, True, strError, Nothing))
+        Assert.Contains("non valido", strError)
+    End Sub
+
+    <Fact>
+    Public Sub NotaDiPrelievoVaInTestprbEPrelevaDallOrdine()
+        Dim strDitta As String = NuovaDitta()
+        Dim nCau As Integer = Causale(strDitta, -1)
+        Inserisci("movord", "codditt", strDitta, "mo_tipork", "R", "mo_anno", 2026, "mo_serie", " ", "mo_numord", 9, "mo_riga", 1, _
+                  "mo_quant", 5, "mo_quaeva", 2, "mo_flevapre", "C")
+        Dim ds As DataSet = Documento(strDitta, "W", 4)
+        Linea(ds, 1, 1, nCau, 3D, "ec_ortipo", "R", "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 9, "ec_orriga", 1)
+        Dim strError As String = ""
+
+        Assert.True(Salva(ds, strError), strError)
+        For Each strTab As String In {"testprb WHERE tm_numdoc", "testprbc WHERE tm_numdoc", "movprb WHERE mm_numdoc", "keyprb WHERE km_numdoc"}
+            Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM " & strTab & " = 4 AND codditt = '" & strDitta & "'")))
+        Next
+        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM testmag WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal(5, NuovaClasse().LegNuma(strDitta, "W", " ", 2026, False, Nothing))
+        Dim dtt As DataTable = Leggi("SELECT mo_quapre, mo_quaeva, mo_flevapre FROM movord WHERE codditt = '" & strDitta & "'")
+        Assert.Equal(3D, CDec(dtt.Rows(0)!mo_quapre))
+        Assert.Equal(2D, CDec(dtt.Rows(0)!mo_quaeva))
+        Assert.Equal("S", CStr(dtt.Rows(0)!mo_flevapre))
+        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM artpro WHERE codditt = '" & strDitta & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub NumeroGiaPresoAnnullaEDaIlPrimoLibero()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("tabnuma", "codditt", strDitta, "tb_numtipo", "A", "tb_numserie", " ", "tb_numcodl", 2026, "tb_numval", 5)
+        Dim ds As DataSet = Documento(strDitta, "N", 3)
+        Linea(ds, 1, 1, Causale(strDitta, 1), 2D)
+        Dim strError As String = ""
+
+        Assert.False(Salva(ds, strError))
+        Assert.StartsWith("*N*", strError)
+        Assert.Equal(6, CInt(ds.Tables("TESTA").Rows(0)!et_numdoc))
+        Assert.Equal(5, CInt(Valore("SELECT tb_numval FROM tabnuma WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM testmag WHERE codditt = '" & strDitta & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub ProtocolloPrendeIlPrimoLiberoDellaSuaNumerazione()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("tabnuma", "codditt", strDitta, "tb_numtipo", "P", "tb_numserie", "AX002", "tb_numcodl", 2026, "tb_numval", 4)
+        Dim ds As DataSet = Documento(strDitta, "K", 1)
+        ds.Tables("TESTA").Rows(0)!et_alfpro = "X"
+        ds.Tables("TESTA").Rows(0)!et_nregiva = 2
+        ds.Tables("TESTA").Rows(0)!et_numprot = 3
+        Dim strError As String = ""
+
+        Assert.True(Salva(ds, strError, True), strError)
+        Assert.Equal(5, CInt(Valore("SELECT tm_numprot FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'K'")))
+        Assert.Equal(5, CInt(ds.Tables("TESTA").Rows(0)!et_numprot))
+        Assert.Equal(6, NuovaClasse().LegNuma(strDitta, "P", "AX002", 2026, False, Nothing))
+        Assert.Equal(2, NuovaClasse().LegNuma(strDitta, "L", " ", 2026, False, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub RigheSuMagazzinoDiContoLavoroSiCollegano()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("tabmaga", "codditt", strDitta, "tb_codmaga", 1, "tb_flclavo", " ")
+        Inserisci("tabmaga", "codditt", strDitta, "tb_codmaga", 2, "tb_flclavo", "S")
+        Dim ds As DataSet = Documento(strDitta, "B", 8)
+        Linea(ds, 1, 2, Causale(strDitta, -1, "C"), 1D)
+        Linea(ds, 2, 2, Causale(strDitta, -1, "V"), 1D)
+        Linea(ds, 3, 1, Causale(strDitta, -1, "C"), 1D)
+        Dim strError As String = ""
+
+        Assert.True(Salva(ds, strError), strError)
+        Dim dtt As DataTable = Leggi("SELECT mm_cltipo, mm_clanno, mm_clnum, mm_clriga, mm_cvtipo, mm_cvriga FROM movmag" & _
+                                     " WHERE codditt = '" & strDitta & "' ORDER BY mm_riga")
+        Assert.Equal({"B", "2026", "8", "1", " ", "0"}, dtt.Rows(0).ItemArray.Select(Function(o) o.ToString))
+        Assert.Equal({" ", "0", "0", "0", "B", "2"}, dtt.Rows(1).ItemArray.Select(Function(o) o.ToString))
+        Assert.Equal({" ", "0", "0", "0", " ", "0"}, dtt.Rows(2).ItemArray.Select(Function(o) o.ToString))
+    End Sub
+
+    <Fact>
+    Public Sub GiacenzeEOrdiniDopoIlSalvataggioESuoStorno()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("artpro", "codditt", strDitta, "ap_codart", "ART", "ap_magaz", 1, "ap_fase", 0, "ap_esist", 10)
+        For Each n As Integer In {1, 2}
+            Inserisci("movord", "codditt", strDitta, "mo_tipork", "O", "mo_anno", 2026, "mo_serie", " ", "mo_numord", 3, "mo_riga", n, _
+                      "mo_quant", 10, "mo_quaeva", 3, "mo_flevas", "C")
+        Next
+        Dim ds As DataSet = Documento(strDitta, "B", 2)
+        Dim oOrd() As Object = {"ec_ortipo", "O", "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 3, "ec_orriga", 1, "ec_magaz2", 0, "ec_causale2", 0}
+        Linea(ds, 1, 1, Causale(strDitta, -1), 4D, oOrd)
+        Linea(ds, 2, 1, Causale(strDitta, -1), 3D, oOrd)
+        oOrd(9) = 2 : oOrd(11) = 5 : oOrd(13) = Causale(strDitta, 1)
+        Linea(ds, 3, 1, Causale(strDitta, -1), 2D, oOrd)
+        Dim strError As String = ""
+        Const strArtpro As String = "SELECT ap_magaz, ap_esist FROM artpro WHERE codditt = '{0}' ORDER BY ap_magaz"
+        Const strMovord As String = "SELECT mo_riga, mo_quaeva, mo_flevas FROM movord WHERE codditt = '{0}' ORDER BY mo_riga"
+
+        Assert.True(Salva(ds, strError), strError)
+        ' Warehouse 1 loses 4 + 3 + 2; the transfer's second causale loads 2 on warehouse 5.
+        Assert.Equal({"1|1.000000", "5|2.000000"}, Righe(String.Format(strArtpro, strDitta)))
+        Assert.Equal({"1|10.000000|S", "2|5.000000|C"}, Righe(String.Format(strMovord, strDitta)))
+
+        ' Storno 1 takes back exactly what storno 0 applied.
+        NuovaClasse().Execute("bussp_bsveboll9_faggiorn2 'B', 2026, ' ', 2, 1, '20260101', 2, '" & strDitta & "'")
+        Assert.Equal({"1|10.000000", "5|0.000000"}, Righe(String.Format(strArtpro, strDitta)))
+        Assert.Equal({"1|3.000000|C", "2|3.000000|C"}, Righe(String.Format(strMovord, strDitta)))
+        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM keymag WHERE codditt = '" & strDitta & "'")))
+    End Sub
+
+    Private Shared Function Righe(ByVal strSQL As String) As String()
+        Return Leggi(strSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
+    End Function
+
+    <Fact>
+    Public Sub MatricolaSuCausaleDiSpedizioneAlClienteVaInAnagrafica()
+        Dim strDitta As String = NuovaDitta()
+        Inserisci("tabpecs", "codditt", strDitta, "tb_codpecs", 1, "tb_agganmatr", "S", "tb_agganmatrtpbf", "")
+        Dim ds As DataSet = Documento(strDitta, "B", 5)
+        Linea(ds, 1, 1, Causale(strDitta, -1, " ", 1), 1D)
+        For Each strTipo As String In {"B", "M"}
+            Riga(ds, "MOVMATR", "codditt", strDitta, "mma_tipork", strTipo, "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 5, _
+                 "mma_riga", 1, "mma_rigaa", 1, "mma_matric", "SN-" & strTipo, "mma_quant", 1D)
+        Next
+        Dim strError As String = ""
+
+        Assert.True(Salva(ds, strError), strError)
+        Assert.Equal({"SN-B"}, Righe("SELECT mma_matric FROM movmatr WHERE codditt = '" & strDitta & "'"))
+        Assert.Equal({"SN-B|1001|2|" & dtData.ToString(CultureInfo.InvariantCulture)}, Righe("SELECT rl_matric, rl_conto, rl_coddest, rl_dtrilascio FROM nnmatrics WHERE codditt = '" & strDitta & "'"))
+        Assert.Equal({"ART|SN-B"}, Righe("SELECT ax_codart, ax_matric FROM anaext WHERE codditt = '" & strDitta & "' AND ax_tipork = 'M'"))
+        Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM tabaext WHERE codditt = '" & strDitta & "' AND tb_tipork = 'M'")))
+    End Sub
+
+    Private Class Rifiuta
+        Inherits CLDVEBOLL
+        Public Overrides Function SalvaDocumentoBeforeChiudiTrans(ByRef ds As DataSet, ByVal strState As String, ByRef strError As String, _
+                                                                  ByRef dbConn As System.Data.Common.DbConnection) As Boolean
+            strError = "rifiutato"
+            Return False
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub UnPassoCheFallisceNonLasciaNulla()
+        Dim strDitta As String = NuovaDitta()
+        Dim ds As DataSet = Documento(strDitta, "B", 1)
+        Linea(ds, 1, 1, Causale(strDitta, -1), 4D)
+        For i As Integer = 1 To 2
+            Riga(ds, "MOVCONA", "codditt", strDitta, "mma_tipork", "B", "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 1, "mma_riga", 1, "mma_rigaa", 1)
+        Next
+        Dim strError As String = ""
+        Dim strNulla As String = "SELECT (SELECT COUNT(*) FROM testmag WHERE codditt = '{0}') + (SELECT COUNT(*) FROM movmag WHERE codditt = '{0}')" & _
+                                 " + (SELECT COUNT(*) FROM artpro WHERE codditt = '{0}') + (SELECT COUNT(*) FROM tabnuma WHERE codditt = '{0}')"
+
+        ' The second CONAI row repeats the key of the first: its INSERT fails after the lines and the stock were written.
+        Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, strError))
+        Assert.Equal(0L, CLng(Valore(String.Format(strNulla, strDitta))))
+
+        ds.Tables("MOVCONA").Rows(1).Delete()
+        Dim oCl As New Rifiuta With {.oApp = NuovaClasse().oApp}
+        Assert.False(Salva(ds, strError, False, oCl))
+        Assert.Equal("rifiutato", strError)
+        Assert.Equal(0L, CLng(Valore(String.Format(strNulla, strDitta))))
+    End Sub
+
+    Public Class Personalizzata
+        Public Argomenti() As Object
+        Public Function SalvaDocumento(ByRef ds As DataSet, ByVal strState As String, ByVal bModPM As Boolean, ByVal bModTCO As Boolean, _
+                                       ByVal bProgrCambiato As Boolean, ByVal bNuovoDaImportExport As Boolean, ByVal dtInizEser As Date, _
+                                       ByVal bCarichiProdDaAvmg As Boolean, ByVal bAggnumprot As Boolean, ByRef strError As String, _
+                                       ByVal bCa2 As Boolean, ByVal bModSQ As Boolean, ByVal bTerzista As Boolean, ByVal strNetProDB As String, _
+                                       ByVal bFlagRielab As Boolean, ByVal bModDII As Boolean, ByVal bCollegaMG_DI As Boolean) As Boolean
+            Argomenti = {bFlagRielab, bModDII, bCollegaMG_DI}
+            strError = "personalizzato"
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub LaClassePersonalizzataRiceveTuttiGliArgomenti()
+        Dim oCl As CLDVEBOLL = NuovaClasse()
+        Dim oCustom As New Personalizzata
+        oCl.CustomClass = oCustom
+        Dim ds As DataSet = Documento(NuovaDitta(), "B", 1)
+        Dim strError As String = ""
+
+        Assert.True(oCl.SalvaDocumento(ds, "N", False, False, False, False, Date.Today, False, False, strError, False, False, False, "", False, True, True))
+        Assert.Equal("personalizzato", strError)
+        Assert.Equal(New Object() {False, True, True}, oCustom.Argomenti)
+    End Sub
+
+End Class
