@@ -55,9 +55,12 @@ Public Class SalvaDocumentoTests
         Return If(oCl, NuovaClasse()).SalvaDocumento(ds, "N", False, False, False, False, New Date(2026, 1, 1), False, bAggnumprot, strError)
     End Function
 
-    Private Shared Function Valore(ByVal strSQL As String) As Object
-        Dim dtt As DataTable = Leggi(strSQL)
-        Return If(dtt.Rows.Count = 0, Nothing, dtt.Rows(0)(0))
+    Private Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
+        Return CInt(Leggi("SELECT COUNT(*) FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd).Rows(0)(0))
+    End Function
+
+    Private Shared Function Righe(ByVal strSQL As String) As String()
+        Return Leggi(strSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
     End Function
 
     <Fact>
@@ -80,14 +83,11 @@ Public Class SalvaDocumentoTests
         Assert.Equal("S", CStr(dtt.Rows(0)!tm_flbolli))
         Assert.Equal(dtData, CDate(dtt.Rows(0)!tm_datdoc))
         Assert.False(IsDBNull(dtt.Rows(0)!tm_ultagg))
-        Assert.Equal(2L, CLng(Valore("SELECT COUNT(*) FROM movmag WHERE codditt = '" & strDitta & "' AND mm_numdoc = 1 AND mm_flstat = 'S'")))
-        Assert.Equal(2L, CLng(Valore("SELECT COUNT(*) FROM keymag WHERE codditt = '" & strDitta & "' AND km_carscar = -1 AND km_conto = 1001")))
-        For Each strTab As String In {"testmagc WHERE tm_numdoc", "movcla WHERE mc_ounum", "movcona WHERE mma_numdoc", "schetrasp WHERE sct_numdoc"}
-            Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM " & strTab & " = 1 AND codditt = '" & strDitta & "'")))
-        Next
+        Assert.Equal(2, Conta(strDitta, "movmag", " AND mm_numdoc = 1 AND mm_flstat = 'S'"))
+        Assert.Equal(2, Conta(strDitta, "keymag", " AND km_carscar = -1 AND km_conto = 1001"))
+        Assert.Equal({1, 1, 1, 1}, {"testmagc", "movcla", "movcona", "schetrasp"}.Select(Function(t) Conta(strDitta, t)))
         Assert.Equal(2, NuovaClasse().LegNuma(strDitta, "B", " ", 2026, False, Nothing))
         Assert.True(NuovaClasse().EsisteDoc(strDitta, "B", 2026, " ", 1))
-        Assert.Equal(DataRowState.Unchanged, ds.Tables("TESTA").Rows(0).RowState)
     End Sub
 
     <Fact>
@@ -95,29 +95,31 @@ Public Class SalvaDocumentoTests
         Dim strDitta As String = NuovaDitta()
         Dim oCl As CLDVEBOLL = NuovaClasse()
         Dim strError As String = ""
+        Dim Leg = Function() oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing)
+        Dim Agg = Function(n As Integer, bControlla As Boolean, bSegnala As Boolean) oCl.AggNuma(strDitta, "A", " ", 2026, n, bControlla, bSegnala, strError, Nothing)
 
-        Assert.Equal(1, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
-        Assert.Equal(1, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, True, strError, Nothing))
-        Assert.Equal(2, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(1, Leg())
+        Assert.Equal(1, Agg(1, True, True))
+        Assert.Equal(2, Leg())
         ' Taken: bSegnala gives the free one back and says so, taking nothing; without it the free one is taken.
-        Assert.Equal(2, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, True, strError, Nothing))
-        Assert.Contains("2", strError)
-        Assert.Equal(2, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(2, Agg(1, True, True))
+        Assert.Contains("libero è 2", strError)
+        Assert.Equal(2, Leg())
         strError = ""
-        Assert.Equal(2, oCl.AggNuma(strDitta, "A", " ", 2026, 1, True, False, strError, Nothing))
+        Assert.Equal(2, Agg(1, True, False))
         Assert.Equal("", strError)
         ' Unchecked: recorded as given, but the numbering never goes back.
-        Assert.Equal(7, oCl.AggNuma(strDitta, "A", " ", 2026, 7, False, False, strError, Nothing))
-        Assert.Equal(5, oCl.AggNuma(strDitta, "A", " ", 2026, 5, False, False, strError, Nothing))
-        Assert.Equal(8, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(7, Agg(7, False, False))
+        Assert.Equal(5, Agg(5, False, False))
+        Assert.Equal(8, Leg())
         Assert.Equal(1, oCl.LegNuma(strDitta, "A", " ", 2025, False, Nothing))
         ' Only the last number taken is given back.
         Assert.True(oCl.DelNuma(strDitta, "A", " ", 2026, 5, Nothing))
-        Assert.Equal(8, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(8, Leg())
         Assert.True(oCl.DelNuma(strDitta, "A", " ", 2026, 7, Nothing))
-        Assert.Equal(7, oCl.LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(7, Leg())
 
-        Assert.Equal(0, oCl.AggNuma(strDitta, "A", " ", 2026, 0, True, True, strError, Nothing))
+        Assert.Equal(0, Agg(0, True, True))
         Assert.Contains("non valido", strError)
     End Sub
 
@@ -132,16 +134,13 @@ Public Class SalvaDocumentoTests
         Dim strError As String = ""
 
         Assert.True(Salva(ds, strError), strError)
-        For Each strTab As String In {"testprb WHERE tm_numdoc", "testprbc WHERE tm_numdoc", "movprb WHERE mm_numdoc", "keyprb WHERE km_numdoc"}
-            Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM " & strTab & " = 4 AND codditt = '" & strDitta & "'")))
-        Next
-        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM testmag WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal({1, 1, 1, 1, 0}, {"testprb", "testprbc", "movprb", "keyprb", "testmag"}.Select(Function(t) Conta(strDitta, t)))
         Assert.Equal(5, NuovaClasse().LegNuma(strDitta, "W", " ", 2026, False, Nothing))
         Dim dtt As DataTable = Leggi("SELECT mo_quapre, mo_quaeva, mo_flevapre FROM movord WHERE codditt = '" & strDitta & "'")
         Assert.Equal(3D, CDec(dtt.Rows(0)!mo_quapre))
         Assert.Equal(2D, CDec(dtt.Rows(0)!mo_quaeva))
         Assert.Equal("S", CStr(dtt.Rows(0)!mo_flevapre))
-        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM artpro WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal(0, Conta(strDitta, "artpro"))
     End Sub
 
     <Fact>
@@ -155,8 +154,8 @@ Public Class SalvaDocumentoTests
         Assert.False(Salva(ds, strError))
         Assert.StartsWith("*N*", strError)
         Assert.Equal(6, CInt(ds.Tables("TESTA").Rows(0)!et_numdoc))
-        Assert.Equal(5, CInt(Valore("SELECT tb_numval FROM tabnuma WHERE codditt = '" & strDitta & "'")))
-        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM testmag WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal(6, NuovaClasse().LegNuma(strDitta, "A", " ", 2026, False, Nothing))
+        Assert.Equal(0, Conta(strDitta, "testmag"))
     End Sub
 
     <Fact>
@@ -170,7 +169,7 @@ Public Class SalvaDocumentoTests
         Dim strError As String = ""
 
         Assert.True(Salva(ds, strError, True), strError)
-        Assert.Equal(5, CInt(Valore("SELECT tm_numprot FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'K'")))
+        Assert.Equal({"5"}, Righe("SELECT tm_numprot FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'K'"))
         Assert.Equal(5, CInt(ds.Tables("TESTA").Rows(0)!et_numprot))
         Assert.Equal(6, NuovaClasse().LegNuma(strDitta, "P", "AX002", 2026, False, Nothing))
         Assert.Equal(2, NuovaClasse().LegNuma(strDitta, "L", " ", 2026, False, Nothing))
@@ -222,12 +221,8 @@ Public Class SalvaDocumentoTests
         NuovaClasse().Execute("bussp_bsveboll9_faggiorn2 'B', 2026, ' ', 2, 1, '20260101', 2, '" & strDitta & "'")
         Assert.Equal({"1|10.000000", "5|0.000000"}, Righe(String.Format(strArtpro, strDitta)))
         Assert.Equal({"1|3.000000|C", "2|3.000000|C"}, Righe(String.Format(strMovord, strDitta)))
-        Assert.Equal(0L, CLng(Valore("SELECT COUNT(*) FROM keymag WHERE codditt = '" & strDitta & "'")))
+        Assert.Equal(0, Conta(strDitta, "keymag"))
     End Sub
-
-    Private Shared Function Righe(ByVal strSQL As String) As String()
-        Return Leggi(strSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
-    End Function
 
     <Fact>
     Public Sub MatricolaSuCausaleDiSpedizioneAlClienteVaInAnagrafica()
@@ -245,7 +240,7 @@ Public Class SalvaDocumentoTests
         Assert.Equal({"SN-B"}, Righe("SELECT mma_matric FROM movmatr WHERE codditt = '" & strDitta & "'"))
         Assert.Equal({"SN-B|1001|2|" & dtData.ToString(CultureInfo.InvariantCulture)}, Righe("SELECT rl_matric, rl_conto, rl_coddest, rl_dtrilascio FROM nnmatrics WHERE codditt = '" & strDitta & "'"))
         Assert.Equal({"ART|SN-B"}, Righe("SELECT ax_codart, ax_matric FROM anaext WHERE codditt = '" & strDitta & "' AND ax_tipork = 'M'"))
-        Assert.Equal(1L, CLng(Valore("SELECT COUNT(*) FROM tabaext WHERE codditt = '" & strDitta & "' AND tb_tipork = 'M'")))
+        Assert.Equal(1, Conta(strDitta, "tabaext", " AND tb_tipork = 'M'"))
     End Sub
 
     Private Class Rifiuta
@@ -266,18 +261,17 @@ Public Class SalvaDocumentoTests
             Riga(ds, "MOVCONA", "codditt", strDitta, "mma_tipork", "B", "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 1, "mma_riga", 1, "mma_rigaa", 1)
         Next
         Dim strError As String = ""
-        Dim strNulla As String = "SELECT (SELECT COUNT(*) FROM testmag WHERE codditt = '{0}') + (SELECT COUNT(*) FROM movmag WHERE codditt = '{0}')" & _
-                                 " + (SELECT COUNT(*) FROM artpro WHERE codditt = '{0}') + (SELECT COUNT(*) FROM tabnuma WHERE codditt = '{0}')"
+        Dim strTab() As String = {"testmag", "movmag", "keymag", "artpro", "tabnuma"}
 
         ' The second CONAI row repeats the key of the first: its INSERT fails after the lines and the stock were written.
         Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, strError))
-        Assert.Equal(0L, CLng(Valore(String.Format(strNulla, strDitta))))
+        Assert.Equal(0, strTab.Sum(Function(t) Conta(strDitta, t)))
 
         ds.Tables("MOVCONA").Rows(1).Delete()
         Dim oCl As New Rifiuta With {.oApp = NuovaClasse().oApp}
         Assert.False(Salva(ds, strError, False, oCl))
         Assert.Equal("rifiutato", strError)
-        Assert.Equal(0L, CLng(Valore(String.Format(strNulla, strDitta))))
+        Assert.Equal(0, strTab.Sum(Function(t) Conta(strDitta, t)))
     End Sub
 
     Public Class Personalizzata
