@@ -38,23 +38,4 @@ Partial Public Class CLDMGDOCU
         Throw DaFare("5")
     End Function
 
-    Public Function SalvaOrdineAggNetPro(ByVal ds As DataSet, ByVal strState As String, ByVal strNetProDB As String, _
-                                         ByRef strError As String, ByVal dbConn As DbConnection) As Boolean
-        Throw DaFare("11")
-    End Function
-
-    Public Function ScriviPriana2DaTestmag(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
-                                           ByVal lNumdoc As Integer, ByVal strDatdoc As String, ByVal dbConn As DbConnection, _
-                                           ByVal nTTKey As Integer, ByVal bPar As Boolean) As Boolean
-        Throw DaFare("11")
-    End Function
-
-    Public Function GetTblInstId(ByVal strNome As String, ByVal bPar As Boolean) As Integer
-        Throw DaFare("11")
-    End Function
-
-    Public Sub ResetTblInstId(ByVal strNome As String, ByVal bPar As Boolean, ByVal nId As Integer)
-        Throw DaFare("11")
-    End Sub
-
 End Class

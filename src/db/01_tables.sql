@@ -1470,12 +1470,25 @@ CREATE TABLE priana2 (
   pa2_mmanno smallint DEFAULT 0,
   pa2_mmserie varchar(3) DEFAULT ' ',
   pa2_mmnumdoc int DEFAULT 0,
+  pa2_mmriga int DEFAULT 0,
+  pa2_datreg datetime DEFAULT NULL,
+  pa2_conto int DEFAULT 0,
+  pa2_commeca int DEFAULT 0,
+  pa2_importo decimal(18,6) DEFAULT 0,
+  pa2_ttkey int DEFAULT 0,
   PRIMARY KEY (codditt, pa2_progr)
 );
 
 CREATE TABLE pria2comp (
   codditt varchar(12) DEFAULT '',
   pac_progr int DEFAULT 0
+);
+
+-- tblinstid: the last instance id taken of each work table or key set (GetTblInstId/ResetTblInstId)
+CREATE TABLE tblinstid (
+  ti_nome varchar(30) NOT NULL DEFAULT '',
+  ti_instid int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ti_nome)
 );
 
 CREATE TABLE nncontras (
