@@ -233,9 +233,8 @@ Inherits CLDMGDOCU
                                                       bModTco})
 
             If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), myArgs, myRetValue) Then
-                ' When a custom function handles the call, only dttOut is read back from the
-                ' argument list; dttOutTc keeps what the caller passed in.
                 dttOut = CType(myArgs.Item(7), DataTable)
+                dttOutTc = CType(myArgs.Item(8), DataTable)
                 Return CBool(myRetValue)
             Else
 

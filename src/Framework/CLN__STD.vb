@@ -124,7 +124,8 @@ Namespace CLN__STD
             Next
             If miFound Is Nothing Then Return False
             Dim oArgs() As Object = oParams.ToArray
-            oOut = miFound.Invoke(oCustomClass, oArgs)
+            ' Unwrapped, an exception of the custom method reaches the caller as it was thrown.
+            oOut = miFound.Invoke(oCustomClass, BindingFlags.DoNotWrapExceptions, Nothing, oArgs, Nothing)
             For i As Integer = 0 To oArgs.Length - 1
                 oParams(i) = oArgs(i)
             Next
