@@ -16,7 +16,7 @@ Public Class SalvaDocumentoTests
     End Function
 
     ''' <summary>Adds a row to a table of ds (columns given in pairs, created with the type of their value).</summary>
-    Private Shared Function Riga(ByVal ds As DataSet, ByVal strTab As String, ByVal ParamArray oCampi() As Object) As DataRow
+    Friend Shared Function Riga(ByVal ds As DataSet, ByVal strTab As String, ByVal ParamArray oCampi() As Object) As DataRow
         Dim dtt As DataTable = If(ds.Tables(strTab), ds.Tables.Add(strTab))
         Dim dtr As DataRow = dtt.NewRow
         For i As Integer = 0 To oCampi.Length - 1 Step 2
@@ -50,17 +50,21 @@ Public Class SalvaDocumentoTests
              "ec_fase", 0, "ec_quant", dQuant, "ec_ricimp", "S", "xx_rifcorr", ""}.Concat(oAltri).ToArray)
     End Sub
 
-    Private Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
+    Friend Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
                                   Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
         Return If(oCl, NuovaClasse()).SalvaDocumento(ds, "N", False, False, False, False, New Date(2026, 1, 1), False, bAggnumprot, strError)
     End Function
 
-    Private Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
+    Friend Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
         Return CInt(Leggi("SELECT COUNT(*) FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd).Rows(0)(0))
     End Function
 
     Friend Shared Function Righe(ByVal strSQL As String) As String()
-        Return Leggi(strSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
+        Return Testo(Leggi(strSQL))
+    End Function
+
+    Friend Shared Function Testo(ByVal dtt As DataTable) As String()
+        Return dtt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
     End Function
 
     <Fact>
