@@ -51,7 +51,8 @@ Partial Public Class CLDVEBOLL
             Dim objReturn As Object = Nothing
             Dim aPar As New ArrayList(New Object() {strState, ds, dbConn, bModPM, bModTCO, dtInizEser, _
                                                     bCarichiProdDaAvmg, bNuovoDaImportExport, _
-                                                    bCa2, bModSQ, bTerzista, strNetProDB})
+                                                    bCa2, bModSQ, bTerzista, strNetProDB, _
+                                                    bFlagRielabFattDiffSuVariazioneDDT, bModDII, bCollegaMG_DI})
             ' When a custom implementation handles the call, its result is returned and none of
             ' the steps below run.
             If CheckInvokeCustomFunction(CustomClass, Me, System.Reflection.MethodBase.GetCurrentMethod(), aPar, objReturn) = True Then

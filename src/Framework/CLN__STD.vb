@@ -58,9 +58,12 @@ Namespace CLN__STD
             Return NTSCDec(oValue).ToString(CultureInfo.InvariantCulture)
         End Function
 
-        ' yyyyMMdd is read the same way by SQL Server whatever its language, and by the stand-in.
+        ' yyyyMMdd is read the same way by SQL Server whatever its language, and by the stand-in. An
+        ' empty or unreadable date is NULL (no date): SQL Server's datetime has no year 1.
         Public Function CDataSQL(ByVal oValue As Object) As String
-            Return "'" & NTSCDate(oValue).ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
+            Dim dtValue As Date = NTSCDate(oValue)
+            If dtValue = Date.MinValue Then Return "NULL"
+            Return "'" & dtValue.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
         End Function
 
         Public Function CDataOraSQL(ByVal oValue As Object) As String

@@ -798,6 +798,20 @@ CREATE TABLE movcona (
   PRIMARY KEY (codditt, mma_tipork, mma_anno, mma_serie, mma_numdoc, mma_riga, mma_rigaa)
 );
 
+-- allole: links from a document to the documents its allocations and reversals generated (DeleteDocAllole)
+CREATE TABLE allole (
+  codditt varchar(12) NOT NULL DEFAULT '',
+  ale_tipork varchar(1) NOT NULL DEFAULT ' ',
+  ale_anno smallint NOT NULL DEFAULT 0,
+  ale_serie varchar(3) NOT NULL DEFAULT ' ',
+  ale_numdoc int NOT NULL DEFAULT 0,
+  ale_tiporkl varchar(1) NOT NULL DEFAULT ' ',
+  ale_annol smallint NOT NULL DEFAULT 0,
+  ale_seriel varchar(3) NOT NULL DEFAULT ' ',
+  ale_numdocl int NOT NULL DEFAULT 0,
+  PRIMARY KEY (codditt, ale_tipork, ale_anno, ale_serie, ale_numdoc, ale_tiporkl, ale_annol, ale_seriel, ale_numdocl)
+);
+
 -- lavcent: work-centre lines of type T/G documents; LAVCENT inserted here
 CREATE TABLE lavcent (
   codditt varchar(12) NOT NULL DEFAULT '',
