@@ -8,7 +8,7 @@ Public Class SalvaDocumentoTests
     Private Shared ReadOnly dtData As New Date(2026, 3, 10)
 
     ''' <summary>A causale with a code no other test or run uses: several joins on tabcaum leave codditt out.</summary>
-    Private Shared Function Causale(ByVal strDitta As String, ByVal nEsist As Integer, Optional ByVal strTipcaum As String = " ", _
+    Friend Shared Function Causale(ByVal strDitta As String, ByVal nEsist As Integer, Optional ByVal strTipcaum As String = " ", _
                                     Optional ByVal nScacli As Integer = 0) As Integer
         Dim nCod As Integer = Interlocked.Increment(nCodice)
         Inserisci("tabcaum", "codditt", strDitta, "tb_codcaum", nCod, "tb_tipcaum", strTipcaum, "tb_esist", nEsist, "tb_scacli", nScacli)
@@ -16,7 +16,7 @@ Public Class SalvaDocumentoTests
     End Function
 
     ''' <summary>Adds a row to a table of ds (columns given in pairs, created with the type of their value).</summary>
-    Private Shared Function Riga(ByVal ds As DataSet, ByVal strTab As String, ByVal ParamArray oCampi() As Object) As DataRow
+    Friend Shared Function Riga(ByVal ds As DataSet, ByVal strTab As String, ByVal ParamArray oCampi() As Object) As DataRow
         Dim dtt As DataTable = If(ds.Tables(strTab), ds.Tables.Add(strTab))
         Dim dtr As DataRow = dtt.NewRow
         For i As Integer = 0 To oCampi.Length - 1 Step 2
@@ -28,11 +28,12 @@ Public Class SalvaDocumentoTests
     End Function
 
     ''' <summary>The DataSet a document screen passes for a new document: TESTA, TESTAC, and the tables of lines, empty.</summary>
-    Private Shared Function Documento(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer) As DataSet
+    Friend Shared Function Documento(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer) As DataSet
         Dim ds As New DataSet
         Riga(ds, "TESTA", "codditt", strDitta, "et_tipork", strTipo, "et_anno", 2026, "et_serie", " ", "et_numdoc", lNumdoc, _
              "et_datdoc", dtData, "et_conto", 1001, "et_coddest", 2, "et_alfpro", " ", "et_nregiva", 0, "et_numprot", 0, _
-             "et_proforma", "N", "et_flfatt", "N", "et_flboll", "S", "et_vistato", " ", "et_idpick", 0, "xx_tipo", strTipo)
+             "et_proforma", "N", "et_flfatt", "N", "et_flboll", "S", "et_vistato", " ", "et_idpick", 0, "xx_tipo", strTipo, _
+             "et_flcont", "N", "et_numcontr", 0, "et_rinnid", 0, "et_codchia", 0, "et_numfat", 0)
         Riga(ds, "TESTAC", "codditt", strDitta, "tm_tipork", strTipo, "tm_anno", 2026, "tm_serie", " ", "tm_numdoc", lNumdoc, _
              "tm_dianno", 0, "tm_dinumero", 0, "xx_codtes", "")
         For Each strTab As String In {"CORPO", "MOVMATR", "MOVCLA", "MOVCONA", "SCHETRASP"}
@@ -42,7 +43,7 @@ Public Class SalvaDocumentoTests
     End Function
 
     ''' <summary>A line of the document (CORPO), with more fields in pairs.</summary>
-    Private Shared Sub Linea(ByVal ds As DataSet, ByVal nRiga As Integer, ByVal nMagaz As Integer, ByVal nCausale As Integer, _
+    Friend Shared Sub Linea(ByVal ds As DataSet, ByVal nRiga As Integer, ByVal nMagaz As Integer, ByVal nCausale As Integer, _
                              ByVal dQuant As Decimal, ByVal ParamArray oAltri() As Object)
         Dim dtrT As DataRow = ds.Tables("TESTA").Rows(0)
         Riga(ds, "CORPO", New Object() {"codditt", dtrT!codditt, "ec_tipork", dtrT!et_tipork, "ec_anno", 2026, "ec_serie", " ", _
@@ -50,16 +51,16 @@ Public Class SalvaDocumentoTests
              "ec_fase", 0, "ec_quant", dQuant, "ec_ricimp", "S", "xx_rifcorr", ""}.Concat(oAltri).ToArray)
     End Sub
 
-    Private Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
+    Friend Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
                                   Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
         Return If(oCl, NuovaClasse()).SalvaDocumento(ds, "N", False, False, False, False, New Date(2026, 1, 1), False, bAggnumprot, strError)
     End Function
 
-    Private Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
+    Friend Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
         Return CInt(Leggi("SELECT COUNT(*) FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd).Rows(0)(0))
     End Function
 
-    Private Shared Function Righe(ByVal strSQL As String) As String()
+    Friend Shared Function Righe(ByVal strSQL As String) As String()
         Return Leggi(strSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
     End Function
 
