@@ -45,7 +45,8 @@ Module Program
         Dim ds As New DataSet
         Riga(ds, "TESTA", "codditt", strDitta, "et_tipork", "B", "et_anno", 2026, "et_serie", " ", "et_numdoc", lNumdoc, _
              "et_datdoc", New Date(2026, 1, 25), "et_conto", 1001, "et_alfpro", " ", "et_nregiva", 0, "et_numprot", 0, _
-             "et_proforma", "N", "et_flfatt", "N", "et_vistato", " ", "et_idpick", 0, "xx_tipo", "B")
+             "et_proforma", "N", "et_flfatt", "N", "et_vistato", " ", "et_idpick", 0, "xx_tipo", "B", _
+             "et_flcont", "N", "et_numcontr", 0, "et_rinnid", 0, "et_codchia", 0, "et_numfat", 0)
         Riga(ds, "TESTAC", "codditt", strDitta, "tm_tipork", "B", "tm_anno", 2026, "tm_serie", " ", "tm_numdoc", lNumdoc, _
              "tm_dianno", 0, "tm_dinumero", 0)
         For Each strTab As String In {"MOVMATR", "MOVCLA", "MOVCONA", "SCHETRASP"}
@@ -75,6 +76,26 @@ Module Program
         Catch ex As Exception
             Console.WriteLine("ApriDocumento: " & ex.Message)
         End Try
+
+        CambiaECancella(oCl, strDitta, ds, lNumdoc)
+    End Sub
+
+    ' Changes the saved delivery note (line 2 down to 5, a third line of 1), then deletes it.
+    Private Sub CambiaECancella(ByVal oCl As CLDVEBOLL, ByVal strDitta As String, ByVal ds As DataSet, ByVal lNumdoc As Integer)
+        Dim Giacenza = Function() oCl.OpenRecordset("SELECT ap_esist FROM artpro WHERE codditt = 'ESEMPIO'").Rows(0)!ap_esist.ToString
+        Dim strError As String = ""
+        ds.Tables("CORPO").Rows(1)!ec_quant = 5D
+        Riga(ds, "CORPO", "codditt", strDitta, "ec_tipork", "B", "ec_anno", 2026, "ec_serie", " ", "ec_numdoc", lNumdoc, _
+             "ec_riga", 3, "ec_codart", "VITE", "ec_magaz", 1, "ec_causale", 901, "ec_quant", 1D)
+        Console.WriteLine("SalvaDocumento U (changed): " & _
+                          oCl.SalvaDocumento(ds, "U", False, False, False, False, New Date(2026, 1, 1), False, False, strError) & " " & strError)
+        Console.WriteLine("  lines now: " & oCl.OpenRecordset("SELECT COUNT(*) FROM movmag WHERE codditt = 'ESEMPIO'").Rows(0)(0).ToString & _
+                          ", stock of VITE: " & Giacenza())
+
+        Console.WriteLine("SalvaDocumento D (deleted): " & _
+                          oCl.SalvaDocumento(ds, "D", False, False, False, False, New Date(2026, 1, 1), False, False, strError) & " " & strError)
+        Console.WriteLine("  EsisteDoc B 2026/" & lNumdoc & ": " & oCl.EsisteDoc(strDitta, "B", 2026, " ", lNumdoc) & _
+                          ", stock of VITE: " & Giacenza() & ", next number: " & oCl.LegNuma(strDitta, "B", " ", 2026, False, Nothing))
     End Sub
 
     ' Adds a row to a table of ds: columns and values in pairs, a missing column made with the value's type.
