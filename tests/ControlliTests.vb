@@ -284,7 +284,7 @@ Public Class ControlliTests
         Assert.Equal({0, 0, 0}, {dtt, dttMm, dttT}.Select(Function(t) t.Rows.Count))
     End Sub
 
-    <Fact(Skip:="needs issue 5")>
+    <Fact>
     Public Sub FatturaFigurativaSalvataEvadeICorrispettiviECancellataLiSgancia()
         Dim strDitta As String = NuovaDitta()
         ' Type D numbers on A's numbering, so its tabnuma row only ties the series to its register.

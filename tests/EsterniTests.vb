@@ -111,7 +111,7 @@ Public Class EsterniTests
         Assert.Equal({"O|1|10.000000|0.000000|C"}, StatoOrdini(strAltra))
     End Sub
 
-    <Fact(Skip:="needs issue 5")>
+    <Fact>
     Public Sub CancellazioneRiportaLoStatoDegliOrdiniNelDatabaseOrdini()
         Dim strDitta As String = NuovaDitta()
         Dim ds As DataSet = BollaSuOrdine(strDitta)

@@ -169,7 +169,7 @@ Public Class EvasioneTests
         Assert.Equal(3.33D, NuovaClasse().GetPrezzoNetto(strDitta, "W", 2026, " ", 1, 1))
     End Sub
 
-    <Fact(Skip:="needs issue 4's GetQueryInsert*")>
+    <Fact>
     Public Sub ScriviMotransPerCreaNotaScriveLeRigheConLIstanza()
         Dim strDitta As String = NuovaDitta()
         Dim dttEc As New DataTable

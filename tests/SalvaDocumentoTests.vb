@@ -32,7 +32,8 @@ Public Class SalvaDocumentoTests
         Dim ds As New DataSet
         Riga(ds, "TESTA", "codditt", strDitta, "et_tipork", strTipo, "et_anno", 2026, "et_serie", " ", "et_numdoc", lNumdoc, _
              "et_datdoc", dtData, "et_conto", 1001, "et_coddest", 2, "et_alfpro", " ", "et_nregiva", 0, "et_numprot", 0, _
-             "et_proforma", "N", "et_flfatt", "N", "et_flboll", "S", "et_vistato", " ", "et_idpick", 0, "xx_tipo", strTipo)
+             "et_proforma", "N", "et_flfatt", "N", "et_flboll", "S", "et_vistato", " ", "et_idpick", 0, "xx_tipo", strTipo, _
+             "et_flcont", "N", "et_numcontr", 0, "et_rinnid", 0, "et_codchia", 0, "et_numfat", 0)
         Riga(ds, "TESTAC", "codditt", strDitta, "tm_tipork", strTipo, "tm_anno", 2026, "tm_serie", " ", "tm_numdoc", lNumdoc, _
              "tm_dianno", 0, "tm_dinumero", 0, "xx_codtes", "")
         For Each strTab As String In {"CORPO", "MOVMATR", "MOVCLA", "MOVCONA", "SCHETRASP"}
