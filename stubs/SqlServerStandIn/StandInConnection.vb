@@ -74,7 +74,9 @@ Public NotInheritable Class StandInConnection
         Inner.ChangeDatabase(databaseName)
     End Sub
 
+    ' Unspecified is SQL Server's default, READ COMMITTED (MySqlConnector would take REPEATABLE READ).
     Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
+        If isolationLevel = IsolationLevel.Unspecified Then isolationLevel = IsolationLevel.ReadCommitted
         Return New StandInTransaction(Me, Inner.BeginTransaction(isolationLevel))
     End Function
 
