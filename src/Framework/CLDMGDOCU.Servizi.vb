@@ -25,14 +25,6 @@ Partial Public Class CLDMGDOCU
         Throw DaFare("6")
     End Function
 
-    Public Function CercaContrda(ByVal strDitta As String, ByVal strProgramma As String, ByVal strTipork As String, ByVal nMagaz As Integer, _
-                                 ByVal lConto As Integer, ByVal nPar As Integer, ByVal strCodart As String, ByVal nCausale As Integer, _
-                                 ByVal nFase As Integer, ByVal strData As String, ByVal bPar As Boolean, ByRef nTipoCollaudo As Integer, _
-                                 ByRef nCodPiano As Integer, ByRef nCodLivello As Integer, ByRef nFinoAQta As Integer, _
-                                 ByVal dbConn As DbConnection) As Boolean
-        Throw DaFare("7")
-    End Function
-
     ''' <summary>
     ''' Removes the documents that a document's allocations and reversals generated (allole links them to
     ''' it, e.g. the reversal of an advance-payment invoice): each one's effects are taken back and its

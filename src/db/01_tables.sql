@@ -1476,6 +1476,24 @@ CREATE TABLE comtcon (
   PRIMARY KEY (codditt, vt_codtcon, vt_ncampo, vt_item)
 );
 
+-- contrda: quality agreements (CercaContrda): how an article's goods are inspected (type of inspection,
+-- sampling plan, quality class and level) for a supplier, causale and phase (0 = any), from cd_dtinival
+-- to cd_dtfinval (NULL = open)
+CREATE TABLE contrda (
+  codditt varchar(12) NOT NULL DEFAULT '',
+  cd_codart varchar(50) NOT NULL DEFAULT '',
+  cd_conto int NOT NULL DEFAULT 0,
+  cd_causale int NOT NULL DEFAULT 0,
+  cd_fase int NOT NULL DEFAULT 0,
+  cd_dtinival datetime NOT NULL DEFAULT '1900-01-01',
+  cd_dtfinval datetime DEFAULT NULL,
+  cd_codtcon int DEFAULT 0,
+  cd_codpcam int DEFAULT 0,
+  cd_codclaq int DEFAULT 0,
+  cd_codlivq int DEFAULT 0,
+  PRIMARY KEY (codditt, cd_codart, cd_conto, cd_causale, cd_fase, cd_dtinival)
+);
+
 CREATE TABLE priana2 (
   codditt varchar(12) NOT NULL DEFAULT '',
   pa2_progr int NOT NULL DEFAULT 0,
