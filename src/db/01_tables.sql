@@ -900,6 +900,26 @@ CREATE TABLE proesec (
   pes_commeca int DEFAULT 0
 );
 
+-- proeseb: project progress, one row per document line booked on a task (mm_pmtaskid), with the line's
+-- job, date and the seven project fields AggProesebMovmag compares (AggProesebDaMovmagDao)
+CREATE TABLE proeseb (
+  codditt varchar(12) NOT NULL DEFAULT '',
+  peb_tipork varchar(1) NOT NULL DEFAULT ' ',
+  peb_anno smallint NOT NULL DEFAULT 0,
+  peb_serie varchar(3) NOT NULL DEFAULT ' ',
+  peb_numdoc int NOT NULL DEFAULT 0,
+  peb_riga int NOT NULL DEFAULT 0,
+  peb_taskid int DEFAULT 0,
+  peb_commeca int DEFAULT 0,
+  peb_data datetime DEFAULT NULL,
+  peb_quant decimal(18,6) DEFAULT 0,
+  peb_valore decimal(18,6) DEFAULT 0,
+  peb_qtadis decimal(18,6) DEFAULT 0,
+  peb_valdis decimal(18,6) DEFAULT 0,
+  peb_salcon varchar(1) DEFAULT ' ',
+  PRIMARY KEY (codditt, peb_tipork, peb_anno, peb_serie, peb_numdoc, peb_riga)
+);
+
 CREATE TABLE artico (
   codditt varchar(12) NOT NULL DEFAULT '',
   ar_codart varchar(50) NOT NULL DEFAULT '',
@@ -964,15 +984,15 @@ CREATE TABLE lotcpro (
   lp_esist decimal(18,6) DEFAULT 0
 );
 
--- lotcprotc: apt_esist (no suffix) is only a SELECT alias
+-- lotcprotc: apt_esist (no suffix) is only a SELECT alias; the size progressives AggArtproTC keeps
 CREATE TABLE lotcprotc (
-  codditt varchar(12) DEFAULT '',
-  apt_codart varchar(50) DEFAULT '',
-  apt_magaz int DEFAULT 0,
-  apt_commeca int DEFAULT 0,
-  apt_lotto int DEFAULT 0,
-  apt_fase int DEFAULT 0,
-  apt_ubicaz varchar(20) DEFAULT '',
+  codditt varchar(12) NOT NULL DEFAULT '',
+  apt_codart varchar(50) NOT NULL DEFAULT '',
+  apt_magaz int NOT NULL DEFAULT 0,
+  apt_commeca int NOT NULL DEFAULT 0,
+  apt_lotto int NOT NULL DEFAULT 0,
+  apt_fase int NOT NULL DEFAULT 0,
+  apt_ubicaz varchar(20) NOT NULL DEFAULT '',
   apt_esist01 decimal(18,6) DEFAULT 0,
   apt_esist02 decimal(18,6) DEFAULT 0,
   apt_esist03 decimal(18,6) DEFAULT 0,
@@ -996,7 +1016,8 @@ CREATE TABLE lotcprotc (
   apt_esist21 decimal(18,6) DEFAULT 0,
   apt_esist22 decimal(18,6) DEFAULT 0,
   apt_esist23 decimal(18,6) DEFAULT 0,
-  apt_esist24 decimal(18,6) DEFAULT 0
+  apt_esist24 decimal(18,6) DEFAULT 0,
+  PRIMARY KEY (codditt, apt_codart, apt_magaz, apt_fase, apt_commeca, apt_lotto, apt_ubicaz)
 );
 
 -- codarfo: several rows per article possible (code takes the first): no PK

@@ -1,0 +1,140 @@
+Imports System.Data.Common
+
+' Services of the base class for sizes and projects: what a document's per-size quantities do to the
+' size progressives (lotcprotc) and to the sizes of the order lines they fulfil (movordtc), and the
+' project progress of its lines (proeseb).
+Partial Public Class CLDMGDOCU
+
+#Region "Sizes"
+    ' The document's lines that have sizes (movmagtc, t.*), with article, warehouses, phase, job, lot, the
+    ' stock sign of each causale (xx_esist, xx_esist2; 0 without) and the order line they fulfil.
+    Private Function RigheTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                             ByVal lNumdoc As Integer, ByVal dbConn As DbConnection) As DataTable
+        Return OpenRecordset("SELECT m.mm_codart, m.mm_magaz, m.mm_magaz2, m.mm_fase, m.mm_commeca, m.mm_lotto, m.mm_ortipo," & _
+            " m.mm_oranno, m.mm_orserie, m.mm_ornum, m.mm_orriga, COALESCE(c1.tb_esist, 0) AS xx_esist," & _
+            " COALESCE(c2.tb_esist, 0) AS xx_esist2, t.*" & _
+            " FROM ((" & IIf(strTipork = "W", "movprb", "movmag").ToString & " m INNER JOIN movmagtc t ON t.codditt = m.codditt" & _
+            " AND t.mm_tipork = m.mm_tipork AND t.mm_anno = m.mm_anno AND t.mm_serie = m.mm_serie" & _
+            " AND t.mm_numdoc = m.mm_numdoc AND t.mm_riga = m.mm_riga)" & _
+            " LEFT JOIN tabcaum c1 ON c1.codditt = m.codditt AND c1.tb_codcaum = m.mm_causale)" & _
+            " LEFT JOIN tabcaum c2 ON c2.codditt = m.codditt AND c2.tb_codcaum = m.mm_causale2 AND m.mm_causale2 <> 0" & _
+            " WHERE m.codditt = " & CStrSQL(strDitta) & " AND m.mm_tipork = " & CStrSQL(strTipork) & _
+            " AND m.mm_anno = " & nAnno & " AND m.mm_serie = " & CStrSQL(strSerie) & " AND m.mm_numdoc = " & lNumdoc, , dbConn)
+    End Function
+
+    ' The 24 size quantities of a line (mm_quant01..24) times dFattore, as SQL literals.
+    Private Shared Function QuantTaglie(ByVal dtr As DataRow, ByVal dFattore As Decimal) As String()
+        Return Enumerable.Range(1, 24).Select(Function(i) CDblSQL(dFattore * NTSCDec(dtr("mm_quant" & i.ToString("00"))))).ToArray
+    End Function
+
+    ' "strCampo01 = strCampo01 + q01, ..." for the 24 sizes.
+    Private Shared Function SommaTaglie(ByVal strCampo As String, ByVal strQuant() As String) As String
+        Return String.Join(", ", strQuant.Select(Function(s, i) strCampo & (i + 1).ToString("00") & " = " & _
+                                                               strCampo & (i + 1).ToString("00") & " + " & s))
+    End Function
+
+    ''' <summary>
+    ''' Applies (nStorna 0) or takes back (1) a document's per-size quantities on the size progressives of
+    ''' article, warehouse, phase, job and lot (lotcprotc, no location), as bussp_bsveboll9_faggiorn2 does for
+    ''' the whole line on artpro: each size moves by its quantity times the stock sign of the line's causale,
+    ''' and of the second causale on the second warehouse; a missing row is created. Picking notes (W) move
+    ''' no stock. Runs on dbConn, in its transaction.
+    ''' </summary>
+    Public Function AggArtproTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
+        Dim strSQL As String = ""
+        If strTipork = "W" Then Return True
+        Try
+            For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Rows
+                For Each oMagaz() As Object In {New Object() {dtr!mm_magaz, dtr!xx_esist}, New Object() {dtr!mm_magaz2, dtr!xx_esist2}}
+                    If NTSCInt(oMagaz(1)) = 0 Then Continue For
+                    Dim strQuant() As String = QuantTaglie(dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
+                    Dim strCampi() As String = {"codditt", "apt_codart", "apt_magaz", "apt_fase", "apt_commeca", "apt_lotto"}
+                    Dim strValori() As String = {CStrSQL(strDitta), CStrSQL(dtr!mm_codart), NTSCInt(oMagaz(0)).ToString, _
+                                                 NTSCInt(dtr!mm_fase).ToString, NTSCInt(dtr!mm_commeca).ToString, NTSCInt(dtr!mm_lotto).ToString}
+                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", strQuant) & " WHERE apt_ubicaz = ''" & _
+                             String.Concat(strCampi.Select(Function(s, i) " AND " & s & " = " & strValori(i)))
+                    If Execute(strSQL, , dbConn) = 0 Then
+                        strSQL = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & ", " & _
+                                 String.Join(", ", Enumerable.Range(1, 24).Select(Function(i) "apt_esist" & i.ToString("00"))) & _
+                                 ") VALUES (" & String.Join(", ", strValori) & ", " & String.Join(", ", strQuant) & ")"
+                        Execute(strSQL, , dbConn)
+                    End If
+                Next
+            Next
+            Return True
+        Catch ex As Exception
+            Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Applies (nStorna 0) or takes back (1) a document's per-size quantities on the sizes of the order lines
+    ''' its lines fulfil (mm_ortipo .. mm_orriga), as bussp_bsveboll9_faggiorn2 does for the whole line: stock
+    ''' documents move the fulfilled sizes (movordtc mo_quaeva01..24), picking notes (W, movprb) the picked
+    ''' ones (mo_quapre01..24). Runs on dbConn, in its transaction.
+    ''' </summary>
+    Public Function AggMovOrdTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
+                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
+        Dim strSQL As String = ""
+        Try
+            For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Select("mm_ornum <> 0")
+                strSQL = "UPDATE movordtc SET " & SommaTaglie(IIf(strTipork = "W", "mo_quapre", "mo_quaeva").ToString, _
+                                                             QuantTaglie(dtr, IIf(nStorna = 0, 1, -1))) & _
+                         " WHERE codditt = " & CStrSQL(strDitta) & " AND mo_tipork = " & CStrSQL(dtr!mm_ortipo) & _
+                         " AND mo_anno = " & NTSCInt(dtr!mm_oranno) & " AND mo_serie = " & CStrSQL(dtr!mm_orserie) & _
+                         " AND mo_numord = " & NTSCInt(dtr!mm_ornum) & " AND mo_riga = " & NTSCInt(dtr!mm_orriga)
+                Execute(strSQL, , dbConn)
+            Next
+            Return True
+        Catch ex As Exception
+            Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+        End Try
+    End Function
+#End Region
+
+#Region "Project progress"
+    ''' <summary>
+    ''' Keeps the project progress of one document line (proeseb, one row per line booked on a task) in
+    ''' step: nStorna 1 removes the line's row, 0 writes it anew from the line as strOrigine has it, "MOVMAG"
+    ''' the saved line, "MMTRANS" the line being saved (ec_ fields of the dttCorpo row with ec_riga lRiga),
+    ''' dated strData; a line without a task writes none. strDestinazione is "PROESEB", the only one; nPar1
+    ''' and nPar2 are taken as callers pass them. Runs on dbConn, in its transaction.
+    ''' </summary>
+    Public Function AggProesebDaMovmagDao(ByVal strDitta As String, ByVal nStorna As Integer, ByVal strOrigine As String, ByVal nPar1 As Integer, _
+                                          ByVal strDestinazione As String, ByVal nPar2 As Integer, ByVal strTipork As String, ByVal nAnno As Integer, _
+                                          ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByVal strData As String, _
+                                          ByVal dbConn As DbConnection, ByVal dttCorpo As DataTable) As Boolean
+        Dim strChiave() As String = {CStrSQL(strDitta), CStrSQL(strTipork), nAnno.ToString, CStrSQL(strSerie), lNumdoc.ToString, lRiga.ToString}
+        Dim strSQL As String = "DELETE FROM proeseb WHERE codditt = " & strChiave(0) & " AND peb_tipork = " & strChiave(1) & _
+                               " AND peb_anno = " & strChiave(2) & " AND peb_serie = " & strChiave(3) & _
+                               " AND peb_numdoc = " & strChiave(4) & " AND peb_riga = " & strChiave(5)
+        Try
+            Execute(strSQL, , dbConn)
+            If nStorna <> 0 Then Return True
+            Dim dtr As DataRow
+            Dim strPref As String = "mm_"
+            If strOrigine = "MMTRANS" Then
+                strPref = "ec_"
+                dtr = dttCorpo.Select("ec_riga = " & lRiga)(0)
+            Else
+                strSQL = "SELECT * FROM movmag WHERE codditt = " & strChiave(0) & " AND mm_tipork = " & strChiave(1) & _
+                         " AND mm_anno = " & strChiave(2) & " AND mm_serie = " & strChiave(3) & _
+                         " AND mm_numdoc = " & strChiave(4) & " AND mm_riga = " & strChiave(5)
+                dtr = OpenRecordset(strSQL, , dbConn).Rows(0)
+            End If
+            If NTSCInt(dtr(strPref & "pmtaskid")) = 0 Then Return True
+            strSQL = "INSERT INTO proeseb (codditt, peb_tipork, peb_anno, peb_serie, peb_numdoc, peb_riga, peb_taskid, peb_commeca," & _
+                     " peb_data, peb_quant, peb_valore, peb_qtadis, peb_valdis, peb_salcon) VALUES (" & String.Join(", ", strChiave) & ", " & _
+                     NTSCInt(dtr(strPref & "pmtaskid")) & ", " & NTSCInt(dtr(strPref & "commeca")) & ", " & CDataSQL(strData) & ", " & _
+                     CDblSQL(dtr(strPref & "quant")) & ", " & CDblSQL(dtr(strPref & "valore")) & ", " & CDblSQL(dtr(strPref & "pmqtadis")) & ", " & _
+                     CDblSQL(dtr(strPref & "pmvaldis")) & ", " & CStrSQL(dtr(strPref & "pmsalcon")) & ")"
+            Execute(strSQL, , dbConn)
+            Return True
+        Catch ex As Exception
+            Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
+        End Try
+    End Function
+#End Region
+
+End Class
