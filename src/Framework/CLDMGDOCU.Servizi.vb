@@ -1,29 +1,7 @@
 Imports System.Data.Common
 
-' Services of the base class that the jobs of later issues fill in. Until then each one says which
-' issue brings it.
+' Services of the base class for deleting a document: the documents its allocations generated.
 Partial Public Class CLDMGDOCU
-
-    Private Shared Function DaFare(ByVal strIssue As String) As Exception
-        Return New NotImplementedException("Brought by issue " & strIssue)
-    End Function
-
-    Public Function AggArtproTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
-                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
-        Throw DaFare("6")
-    End Function
-
-    Public Function AggMovOrdTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
-                                ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
-        Throw DaFare("6")
-    End Function
-
-    Public Function AggProesebDaMovmagDao(ByVal strDitta As String, ByVal nStorna As Integer, ByVal strOrigine As String, ByVal nPar1 As Integer, _
-                                          ByVal strDestinazione As String, ByVal nPar2 As Integer, ByVal strTipork As String, ByVal nAnno As Integer, _
-                                          ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByVal strData As String, _
-                                          ByVal dbConn As DbConnection, ByVal dttCorpo As DataTable) As Boolean
-        Throw DaFare("6")
-    End Function
 
     ''' <summary>
     ''' Removes the documents that a document's allocations and reversals generated (allole links them to
