@@ -74,77 +74,7 @@ CREATE TABLE testmag (
 );
 
 -- testprb: header of type-W documents (notes di prelievo); same layout as testmag
-CREATE TABLE testprb (
-  codditt varchar(12) NOT NULL DEFAULT '',
-  tm_tipork varchar(1) NOT NULL DEFAULT ' ',
-  tm_anno smallint NOT NULL DEFAULT 0,
-  tm_serie varchar(3) NOT NULL DEFAULT ' ',
-  tm_numdoc int NOT NULL DEFAULT 0,
-  tm_datdoc datetime DEFAULT NULL,
-  tm_conto int DEFAULT 0,
-  tm_codcli int DEFAULT 0,
-  tm_contfatt int DEFAULT 0,
-  tm_controp int DEFAULT 0,
-  tm_coddest int DEFAULT 0,
-  tm_coddest2 int DEFAULT 0,
-  tm_coderog int DEFAULT 0,
-  tm_codmodi int DEFAULT 0,
-  tm_tipobf int DEFAULT 0,
-  tm_causale int DEFAULT 0,
-  tm_magimp int DEFAULT 0,
-  tm_commeca int DEFAULT 0,
-  tm_codagen int DEFAULT 0,
-  tm_codagen2 int DEFAULT 0,
-  tm_valuta int DEFAULT 0,
-  tm_scorpo varchar(1) DEFAULT ' ',
-  tm_proforma varchar(1) DEFAULT ' ',
-  tm_scont1 decimal(18,6) DEFAULT 0,
-  tm_scont2 decimal(18,6) DEFAULT 0,
-  tm_scopag decimal(18,6) DEFAULT 0,
-  tm_salacceva varchar(1) DEFAULT ' ',
-  tm_totmerce decimal(18,6) DEFAULT 0,
-  tm_totacceva decimal(18,6) DEFAULT 0,
-  tm_totmercev decimal(18,6) DEFAULT 0,
-  tm_totaccevav decimal(18,6) DEFAULT 0,
-  tm_salriemrf varchar(1) DEFAULT ' ',
-  tm_totdoc decimal(18,6) DEFAULT 0,
-  tm_totomag decimal(18,6) DEFAULT 0,
-  tm_totriemrf decimal(18,6) DEFAULT 0,
-  tm_pagato decimal(18,6) DEFAULT 0,
-  tm_pagato2 decimal(18,6) DEFAULT 0,
-  tm_abbuono decimal(18,6) DEFAULT 0,
-  tm_resto decimal(18,6) DEFAULT 0,
-  tm_imponib_1 decimal(18,6) DEFAULT 0,
-  tm_imponib_2 decimal(18,6) DEFAULT 0,
-  tm_imponib_3 decimal(18,6) DEFAULT 0,
-  tm_imponib_4 decimal(18,6) DEFAULT 0,
-  tm_imponib_5 decimal(18,6) DEFAULT 0,
-  tm_imponib_6 decimal(18,6) DEFAULT 0,
-  tm_imponib_7 decimal(18,6) DEFAULT 0,
-  tm_imponib_8 decimal(18,6) DEFAULT 0,
-  tm_flagiva_1 varchar(1) DEFAULT NULL,
-  tm_flfatt varchar(1) DEFAULT ' ',
-  tm_tiporkfat varchar(1) DEFAULT ' ',
-  tm_annfat smallint DEFAULT 0,
-  tm_alffat varchar(3) DEFAULT ' ',
-  tm_numfat int DEFAULT 0,
-  tm_datfat datetime DEFAULT NULL,
-  tm_flcont varchar(1) DEFAULT ' ',
-  tm_alfpro varchar(3) DEFAULT '',
-  tm_nregiva int DEFAULT 0,
-  tm_numprot int DEFAULT 0,
-  tm_annpar smallint DEFAULT 0,
-  tm_alfpar varchar(3) DEFAULT '',
-  tm_numpar int DEFAULT 0,
-  tm_numcontr int DEFAULT 0,
-  tm_rinnid int DEFAULT 0,
-  tm_codchia int DEFAULT 0,
-  tm_idpick int DEFAULT 0,
-  tm_vistato varchar(1) DEFAULT ' ',
-  tm_flbolli varchar(1) DEFAULT ' ',
-  tm_ultagg datetime DEFAULT NULL,
-  PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
-);
+CREATE TABLE testprb LIKE testmag;
 
 -- testmagc: header complement (carriers, intent declaration, receipt); TESTAC inserted here. Must NOT share tm_dianno/tm_dinumero with testmag
 CREATE TABLE testmagc (
@@ -167,24 +97,7 @@ CREATE TABLE testmagc (
 );
 
 -- testprbc: complement of testprb (strTabpar & "c")
-CREATE TABLE testprbc (
-  codditt varchar(12) NOT NULL DEFAULT '',
-  tm_tipork varchar(1) NOT NULL DEFAULT ' ',
-  tm_anno smallint NOT NULL DEFAULT 0,
-  tm_serie varchar(3) NOT NULL DEFAULT ' ',
-  tm_numdoc int NOT NULL DEFAULT 0,
-  tm_codtes int DEFAULT 0,
-  tm_codtes2 int DEFAULT 0,
-  tm_codtes3 int DEFAULT 0,
-  tm_codtes4 int DEFAULT 0,
-  tm_codtes5 int DEFAULT 0,
-  tm_codtes6 int DEFAULT 0,
-  tm_dianno smallint DEFAULT 0,
-  tm_dinumero int DEFAULT 0,
-  tm_numsco int DEFAULT 0,
-  tm_datsco datetime DEFAULT NULL,
-  PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
-);
+CREATE TABLE testprbc LIKE testmagc;
 
 -- movmag: stock document lines; CORPO/CORPOIMP (ec_*) inserted here
 CREATE TABLE movmag (
@@ -287,104 +200,7 @@ CREATE TABLE movmag (
 );
 
 -- movprb: lines of type-W documents; same layout as movmag
-CREATE TABLE movprb (
-  codditt varchar(12) NOT NULL DEFAULT '',
-  mm_tipork varchar(1) NOT NULL DEFAULT ' ',
-  mm_anno smallint NOT NULL DEFAULT 0,
-  mm_serie varchar(3) NOT NULL DEFAULT ' ',
-  mm_numdoc int NOT NULL DEFAULT 0,
-  mm_riga int NOT NULL DEFAULT 0,
-  mm_codart varchar(50) DEFAULT '',
-  mm_descr varchar(100) DEFAULT '',
-  mm_desint varchar(255) DEFAULT '',
-  mm_note text DEFAULT '',
-  mm_ump varchar(3) DEFAULT '',
-  mm_magaz int DEFAULT 0,
-  mm_magaz2 int DEFAULT 0,
-  mm_causale int DEFAULT 0,
-  mm_causale2 int DEFAULT 0,
-  mm_fase int DEFAULT 0,
-  mm_commeca int DEFAULT 0,
-  mm_subcommeca int DEFAULT 0,
-  mm_commen int DEFAULT 0,
-  mm_lotto int DEFAULT 0,
-  mm_codiva int DEFAULT 0,
-  mm_quant decimal(18,6) DEFAULT 0,
-  mm_colli decimal(18,6) DEFAULT 0,
-  mm_perqta decimal(18,6) DEFAULT 0,
-  mm_prezzo decimal(18,6) DEFAULT 0,
-  mm_preziva decimal(18,6) DEFAULT 0,
-  mm_scont1 decimal(18,6) DEFAULT 0,
-  mm_scont2 decimal(18,6) DEFAULT 0,
-  mm_scont3 decimal(18,6) DEFAULT 0,
-  mm_scont4 decimal(18,6) DEFAULT 0,
-  mm_scont5 decimal(18,6) DEFAULT 0,
-  mm_scont6 decimal(18,6) DEFAULT 0,
-  mm_scontp decimal(18,6) DEFAULT 0,
-  mm_scontv decimal(18,6) DEFAULT 0,
-  mm_valore decimal(18,6) DEFAULT 0,
-  mm_valorev decimal(18,6) DEFAULT 0,
-  mm_qtadisimp decimal(18,6) DEFAULT 0,
-  mm_coldisimp decimal(18,6) DEFAULT 0,
-  mm_valdisimp decimal(18,6) DEFAULT 0,
-  mm_salcon varchar(1) DEFAULT ' ',
-  mm_flstat varchar(1) DEFAULT ' ',
-  mm_flcom varchar(1) DEFAULT ' ',
-  mm_tcindtagl smallint DEFAULT 0,
-  mm_pmtaskid int DEFAULT 0,
-  mm_pmsalcon varchar(1) DEFAULT ' ',
-  mm_pmqtadis decimal(18,6) DEFAULT 0,
-  mm_pmvaldis decimal(18,6) DEFAULT 0,
-  mm_ortipo varchar(1) DEFAULT ' ',
-  mm_oranno smallint DEFAULT 0,
-  mm_orserie varchar(3) DEFAULT ' ',
-  mm_ornum int DEFAULT 0,
-  mm_orriga int DEFAULT 0,
-  mm_tiporkor varchar(1) DEFAULT ' ',
-  mm_annoor smallint DEFAULT 0,
-  mm_serieor varchar(3) DEFAULT ' ',
-  mm_numdocor int DEFAULT 0,
-  mm_rigaor int DEFAULT 0,
-  mm_nptipo varchar(1) DEFAULT ' ',
-  mm_npanno smallint DEFAULT 0,
-  mm_npserie varchar(3) DEFAULT ' ',
-  mm_npnum int DEFAULT 0,
-  mm_npriga int DEFAULT 0,
-  mm_npqtadis decimal(18,6) DEFAULT 0,
-  mm_npcoldis decimal(18,6) DEFAULT 0,
-  mm_npvaldis decimal(18,6) DEFAULT 0,
-  mm_npsalcon varchar(1) DEFAULT ' ',
-  mm_nprflevas varchar(1) DEFAULT ' ',
-  mm_nprquaeva decimal(18,6) DEFAULT 0,
-  mm_nprcoleva decimal(18,6) DEFAULT 0,
-  mm_nprvalore decimal(18,6) DEFAULT 0,
-  mm_prtipo varchar(1) DEFAULT ' ',
-  mm_pranno smallint DEFAULT 0,
-  mm_prserie varchar(3) DEFAULT ' ',
-  mm_prnum int DEFAULT 0,
-  mm_prriga int DEFAULT 0,
-  mm_cltipo varchar(1) DEFAULT ' ',
-  mm_clanno smallint DEFAULT 0,
-  mm_clserie varchar(3) DEFAULT ' ',
-  mm_clnum int DEFAULT 0,
-  mm_clriga int DEFAULT 0,
-  mm_cctipo varchar(1) DEFAULT ' ',
-  mm_ccanno smallint DEFAULT 0,
-  mm_ccserie varchar(3) DEFAULT ' ',
-  mm_ccnum int DEFAULT 0,
-  mm_ccriga int DEFAULT 0,
-  mm_cvtipo varchar(1) DEFAULT ' ',
-  mm_cvanno smallint DEFAULT 0,
-  mm_cvserie varchar(3) DEFAULT ' ',
-  mm_cvnum int DEFAULT 0,
-  mm_cvriga int DEFAULT 0,
-  mm_actipo varchar(1) DEFAULT ' ',
-  mm_acanno smallint DEFAULT 0,
-  mm_acserie varchar(3) DEFAULT ' ',
-  mm_acnum int DEFAULT 0,
-  mm_ultagg datetime DEFAULT NULL,
-  PRIMARY KEY (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga)
-);
+CREATE TABLE movprb LIKE movmag;
 
 -- motrans: transit copy of CORPO rows (ScriviMotransPerCreaNota): ec_* -> mm_* minus tipork/anno/serie/numdoc, + instid; no PK
 CREATE TABLE motrans (
@@ -736,22 +552,7 @@ CREATE TABLE keymag (
 );
 
 -- keyprb: movement keys of type W (strKeymag = "keyprb")
-CREATE TABLE keyprb (
-  codditt varchar(12) NOT NULL DEFAULT '',
-  km_tipork varchar(1) NOT NULL DEFAULT ' ',
-  km_anno smallint NOT NULL DEFAULT 0,
-  km_serie varchar(3) NOT NULL DEFAULT ' ',
-  km_numdoc int NOT NULL DEFAULT 0,
-  km_riga int NOT NULL DEFAULT 0,
-  km_codart varchar(50) DEFAULT '',
-  km_fase int DEFAULT 0,
-  km_magaz int DEFAULT 0,
-  km_causale int DEFAULT 0,
-  km_conto int DEFAULT 0,
-  km_aammgg datetime DEFAULT NULL,
-  km_carscar smallint DEFAULT 0,
-  PRIMARY KEY (codditt, km_tipork, km_anno, km_serie, km_numdoc, km_riga)
-);
+CREATE TABLE keyprb LIKE keymag;
 
 -- movcla: conto-lavoro load/unload links; MOVCLA inserted here; no PK
 CREATE TABLE movcla (
@@ -1448,7 +1249,7 @@ CREATE TABLE collsotl (
   PRIMARY KEY (codditt, csl_annocoll, csl_progrcoll, csl_sottolotto)
 );
 
--- valcoll: avl_sottolotto (not alv_) as written by the INSERT - see notes
+-- valcoll: the lot column is avl_sottolotto (not alv_), as the INSERT writes it
 CREATE TABLE valcoll (
   codditt varchar(12) NOT NULL DEFAULT '',
   alv_annocoll smallint NOT NULL DEFAULT 0,
@@ -1564,7 +1365,7 @@ CREATE TABLE nnrinnovi (
   PRIMARY KEY (codditt, nnr_numcontr, nnr_rinnid)
 );
 
--- nnmovctra: updated with nnrinnovi's nnr_ column names - see notes
+-- nnmovctra: its columns carry the nnr_ names the UPDATE in DeleteDocCustomerServiceContratti writes
 CREATE TABLE nnmovctra (
   codditt varchar(12) DEFAULT '',
   nnr_numcontr int DEFAULT 0,
