@@ -50,19 +50,27 @@ Partial Public Class CLDMGDOCU
     End Property
 
     ' A command on the given connection (joined to the open transaction when it is that
-    ' connection's), or on a new one that the caller must close when bNuova comes back True.
-    Private Function CreaComando(ByVal strSQL As String, ByVal dbConn As DbConnection, ByRef bNuova As Boolean) As DbCommand
+    ' connection's), or on a new one that the caller must close when bNuova comes back True. oValori
+    ' are the values of its parameters @p0, @p1, ...
+    Private Function CreaComando(ByVal strSQL As String, ByVal dbConn As DbConnection, ByRef bNuova As Boolean, _
+                                 ByVal oValori() As Object) As DbCommand
         bNuova = dbConn Is Nothing
         If bNuova Then dbConn = ApriDB()
         Dim dbCmd As DbCommand = dbConn.CreateCommand
         dbCmd.CommandText = strSQL
         If dbTrans IsNot Nothing AndAlso dbTrans.Connection Is dbConn Then dbCmd.Transaction = dbTrans
+        For i As Integer = 0 To oValori.Length - 1
+            Dim dbPar As DbParameter = dbCmd.CreateParameter
+            dbPar.ParameterName = "@p" & i
+            dbPar.Value = If(oValori(i), DBNull.Value)
+            dbCmd.Parameters.Add(dbPar)
+        Next
         Return dbCmd
     End Function
 
-    Private Sub Riempi(ByVal strSQL As String, ByVal dbConn As DbConnection, ByVal dttOut As DataTable)
+    Private Sub Riempi(ByVal strSQL As String, ByVal dbConn As DbConnection, ByVal dttOut As DataTable, ByVal oValori() As Object)
         Dim bNuova As Boolean
-        Dim dbCmd As DbCommand = CreaComando(strSQL, dbConn, bNuova)
+        Dim dbCmd As DbCommand = CreaComando(strSQL, dbConn, bNuova, oValori)
         Try
             Using da As DbDataAdapter = DbProviderFactories.GetFactory(dbCmd.Connection).CreateDataAdapter
                 da.SelectCommand = dbCmd
@@ -73,15 +81,31 @@ Partial Public Class CLDMGDOCU
         End Try
     End Sub
 
+    ''' <summary>A query of the base's own on dbConn (a new connection when Nothing), its values as parameters @p0, @p1, ...</summary>
+    Protected Function LeggiPar(ByVal strSQL As String, ByVal dbConn As DbConnection, ByVal ParamArray oValori() As Object) As DataTable
+        Dim dttOut As New DataTable
+        Riempi(strSQL, dbConn, dttOut, oValori)
+        Return dttOut
+    End Function
+
+    ''' <summary>A statement of the base's own on dbConn (a new connection when Nothing), its values as parameters @p0, @p1, ...; the rows it affected.</summary>
+    Protected Function EseguiPar(ByVal strSQL As String, ByVal dbConn As DbConnection, ByVal ParamArray oValori() As Object) As Integer
+        Dim bNuova As Boolean
+        Dim dbCmd As DbCommand = CreaComando(strSQL, dbConn, bNuova, oValori)
+        Try
+            Return dbCmd.ExecuteNonQuery
+        Finally
+            If bNuova Then dbCmd.Connection.Close()
+        End Try
+    End Function
+
     Public Function OpenRecordset(ByVal strSQL As String) As DataTable
         Return OpenRecordset(strSQL, DBTIPO.DBAZI, CType(Nothing, DbConnection))
     End Function
 
     Public Function OpenRecordset(ByVal strSQL As String, Optional ByVal tipoDb As DBTIPO = DBTIPO.DBAZI, _
                                   Optional ByVal dbConn As DbConnection = Nothing) As DataTable
-        Dim dttOut As New DataTable
-        Riempi(strSQL, dbConn, dttOut)
-        Return dttOut
+        Return LeggiPar(strSQL, dbConn)
     End Function
 
     ''' <summary>
@@ -93,20 +117,14 @@ Partial Public Class CLDMGDOCU
         Dim strTable As String = NTSCStr(oTable)
         If ds Is Nothing Then ds = New DataSet
         If Not ds.Tables.Contains(strTable) Then ds.Tables.Add(strTable)
-        Riempi(strSQL, dbConn, ds.Tables(strTable))
+        Riempi(strSQL, dbConn, ds.Tables(strTable), {})
         Return ds
     End Function
 
     ''' <summary>Runs a statement and returns the rows it affected.</summary>
     Public Function Execute(ByVal strSQL As String, Optional ByVal tipoDb As DBTIPO = DBTIPO.DBAZI, _
                             Optional ByVal dbConn As DbConnection = Nothing) As Integer
-        Dim bNuova As Boolean
-        Dim dbCmd As DbCommand = CreaComando(strSQL, dbConn, bNuova)
-        Try
-            Return dbCmd.ExecuteNonQuery
-        Finally
-            If bNuova Then dbCmd.Connection.Close()
-        End Try
+        Return EseguiPar(strSQL, dbConn)
     End Function
 #End Region
 
@@ -114,13 +132,13 @@ Partial Public Class CLDMGDOCU
     ''' <summary>Decimals of amounts in currency nValuta (0: the company's own).</summary>
     Public Function TrovaNdec(ByVal nValuta As Integer) As Integer
         If nValuta = 0 Then Return oApp.NDecImporti
-        Return NTSCInt(OpenRecordset("SELECT tb_ndec FROM tabvalu WHERE tb_codvalu = " & nValuta).Rows(0)!tb_ndec)
+        Return NTSCInt(LeggiPar("SELECT tb_ndec FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0)!tb_ndec)
     End Function
 
     ''' <summary>Decimals of unit prices in currency nValuta (0: the company's own).</summary>
     Public Function TrovaNdecSuPrzUn(Optional ByVal nValuta As Integer = 0) As Integer
         If nValuta = 0 Then Return oApp.NDecPrzUn
-        Return NTSCInt(OpenRecordset("SELECT tb_ndecpu FROM tabvalu WHERE tb_codvalu = " & nValuta).Rows(0)!tb_ndecpu)
+        Return NTSCInt(LeggiPar("SELECT tb_ndecpu FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0)!tb_ndecpu)
     End Function
 
     ''' <summary>A setting of a program, from the settings table; the default when it is not there.</summary>
@@ -134,11 +152,9 @@ Partial Public Class CLDMGDOCU
     Public Function GetSettingBusDitt(ByVal strDitta As String, ByVal strProgramma As String, ByVal strSezione As String, _
                                       ByVal strSottosezione As String, ByVal strChiave As String, ByVal strDefault As String, _
                                       ByVal strNota As String, ByVal strDefaultNota As String) As String
-        Dim dttTmp As DataTable = OpenRecordset("SELECT sb_valore FROM settbus WHERE codditt = " & CStrSQL(strDitta) & _
-                                                " AND sb_programma = " & CStrSQL(strProgramma) & _
-                                                " AND sb_sezione = " & CStrSQL(strSezione) & _
-                                                " AND sb_sottosez = " & CStrSQL(strSottosezione) & _
-                                                " AND sb_chiave = " & CStrSQL(strChiave))
+        Dim dttTmp As DataTable = LeggiPar("SELECT sb_valore FROM settbus WHERE codditt = @p0 AND sb_programma = @p1" & _
+                                           " AND sb_sezione = @p2 AND sb_sottosez = @p3 AND sb_chiave = @p4", Nothing, _
+                                           strDitta, strProgramma, strSezione, strSottosezione, strChiave)
         If dttTmp.Rows.Count = 0 Then Return strDefault
         Return NTSCStr(dttTmp.Rows(0)!sb_valore)
     End Function
@@ -152,9 +168,8 @@ Partial Public Class CLDMGDOCU
                                 Optional ByVal strPar1 As String = "", Optional ByVal strPar2 As String = "", _
                                 Optional ByVal strPar3 As String = "") As Boolean
         Dim strSuffisso As String = strTabella.ToLower.Substring(3)
-        dttOut = OpenRecordset("SELECT * FROM " & strTabella.ToLower & " WHERE codditt = " & CStrSQL(strDitta) & _
-                               " AND tb_cod" & strSuffisso & " = " & _
-                               IIf(strTipoCodice = "N", NTSCInt(strCodice).ToString, CStrSQL(strCodice)).ToString)
+        dttOut = LeggiPar("SELECT * FROM " & strTabella.ToLower & " WHERE codditt = @p0 AND tb_cod" & strSuffisso & " = @p1", Nothing, _
+                          strDitta, IIf(strTipoCodice = "N", NTSCInt(strCodice), strCodice))
         If dttOut.Rows.Count = 0 Then Return False
         If dttOut.Columns.Contains("tb_des" & strSuffisso) Then strDescr = NTSCStr(dttOut.Rows(0)("tb_des" & strSuffisso))
         Return True
@@ -165,9 +180,8 @@ Partial Public Class CLDMGDOCU
     ''' <summary>The final stock of an article in a warehouse and phase (artpro), in dttOut; True when there is a row.</summary>
     Public Overridable Function ChekEsistenzaFinale(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer, _
                                                     ByVal nMagaz As Integer, ByRef dttOut As DataTable) As Boolean
-        dttOut = OpenRecordset("SELECT ap_esist FROM artpro WHERE codditt = " & CStrSQL(strDitta) & _
-                               " AND ap_codart = " & CStrSQL(strCodart) & " AND ap_magaz = " & nMagaz & _
-                               " AND ap_fase = " & nFase)
+        dttOut = LeggiPar("SELECT ap_esist FROM artpro WHERE codditt = @p0 AND ap_codart = @p1 AND ap_magaz = @p2 AND ap_fase = @p3", _
+                          Nothing, strDitta, strCodart, nMagaz, nFase)
         Return dttOut.Rows.Count > 0
     End Function
 
