@@ -17,13 +17,11 @@ Partial Public Class CLDMGDOCU
                                  ByRef nCodPiano As Integer, ByRef nCodLivello As Integer, ByRef nFinoAQta As Integer, _
                                  ByVal dbConn As DbConnection) As Boolean
         Dim strSQL As String = "SELECT TOP 1 cd_codtcon, cd_codpcam, cd_codclaq, cd_codlivq FROM contrda" & _
-                               " WHERE codditt = " & CStrSQL(strDitta) & " AND cd_codart = " & CStrSQL(strCodart) & _
-                               " AND cd_conto IN (0, " & lConto & ") AND cd_causale IN (0, " & nCausale & ")" & _
-                               " AND cd_fase IN (0, " & nFase & ") AND cd_dtinival <= " & CDataSQL(strData) & _
-                               " AND (cd_dtfinval IS NULL OR cd_dtfinval >= " & CDataSQL(strData) & ")" & _
+                               " WHERE codditt = @p0 AND cd_codart = @p1 AND cd_conto IN (0, @p2) AND cd_causale IN (0, @p3)" & _
+                               " AND cd_fase IN (0, @p4) AND cd_dtinival <= @p5 AND (cd_dtfinval IS NULL OR cd_dtfinval >= @p5)" & _
                                " ORDER BY cd_conto DESC, cd_causale DESC, cd_fase DESC, cd_dtinival DESC"
         Try
-            Dim dttTmp As DataTable = OpenRecordset(strSQL, , dbConn)
+            Dim dttTmp As DataTable = LeggiPar(strSQL, dbConn, strDitta, strCodart, lConto, nCausale, nFase, DataPar(strData))
             Dim dtr As DataRow = If(dttTmp.Rows.Count > 0, dttTmp.Rows(0), dttTmp.NewRow)
             nTipoCollaudo = NTSCInt(dtr!cd_codtcon)
             nCodPiano = NTSCInt(dtr!cd_codpcam)

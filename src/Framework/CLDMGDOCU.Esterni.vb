@@ -10,13 +10,14 @@ Partial Public Class CLDMGDOCU
     ''' transaction of its own so that two callers never get the same id. bPar is taken as callers pass it.
     ''' </summary>
     Public Function GetTblInstId(ByVal strNome As String, ByVal bPar As Boolean) As Integer
-        Dim strWhere As String = " WHERE ti_nome = " & CStrSQL(strNome)
-        Using dbConn As DbConnection = ApriDB(), dbTr As DbTransaction = dbConn.BeginTransaction, dbCmd As DbCommand = dbConn.CreateCommand
+        Dim strWhere As String = " WHERE ti_nome = @p0"
+        Using dbConn As DbConnection = ApriDB(), dbTr As DbTransaction = dbConn.BeginTransaction, _
+              dbCmd As DbCommand = CreaComando("", dbConn, False, {strNome})
             Try
                 dbCmd.Transaction = dbTr
                 dbCmd.CommandText = "UPDATE tblinstid SET ti_instid = ti_instid + 1" & strWhere
                 If dbCmd.ExecuteNonQuery = 0 Then
-                    dbCmd.CommandText = "INSERT INTO tblinstid (ti_nome, ti_instid) VALUES (" & CStrSQL(strNome) & ", 1)"
+                    dbCmd.CommandText = "INSERT INTO tblinstid (ti_nome, ti_instid) VALUES (@p0, 1)"
                     dbCmd.ExecuteNonQuery()
                 End If
                 dbCmd.CommandText = "SELECT ti_instid FROM tblinstid" & strWhere
@@ -30,10 +31,9 @@ Partial Public Class CLDMGDOCU
 
     ''' <summary>Gives nId back to strNome when it is still the last one taken, so that the ids do not keep growing.</summary>
     Public Sub ResetTblInstId(ByVal strNome As String, ByVal bPar As Boolean, ByVal nId As Integer)
-        Dim strSQL As String = "UPDATE tblinstid SET ti_instid = " & (nId - 1) & " WHERE ti_nome = " & CStrSQL(strNome) & _
-                               " AND ti_instid = " & nId & " AND ti_instid > 0"
+        Dim strSQL As String = "UPDATE tblinstid SET ti_instid = @p0 WHERE ti_nome = @p1 AND ti_instid = @p2 AND ti_instid > 0"
         Try
-            Execute(strSQL)
+            EseguiPar(strSQL, Nothing, nId - 1, strNome, nId)
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
         End Try
@@ -52,16 +52,13 @@ Partial Public Class CLDMGDOCU
                                            ByVal nTTKey As Integer, ByVal bPar As Boolean) As Boolean
         Dim strSQL As String = "INSERT INTO priana2 (codditt, pa2_progr, pa2_numreg, pa2_mmtipork, pa2_mmanno, pa2_mmserie, pa2_mmnumdoc," & _
             " pa2_mmriga, pa2_datreg, pa2_conto, pa2_commeca, pa2_importo, pa2_ttkey)" & _
-            " SELECT testmag.codditt, (SELECT COALESCE(MAX(pa2_progr), 0) FROM priana2 WHERE codditt = " & CStrSQL(strDitta) & ")" & _
-            " + ROW_NUMBER() OVER (ORDER BY mm_tipork, mm_riga), 0, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, " & _
-            CDataSQL(strDatdoc) & ", tm_controp, mm_commeca, mm_valore, " & nTTKey & _
-            " FROM " & strJoinTestmagMovmag & _
-            " WHERE testmag.codditt = " & CStrSQL(strDitta) & _
-            " AND testmag.tm_tipork IN (" & CStrSQL(strTipork) & IIf(strTipork = "T", ", 'U'", "").ToString & ")" & _
-            " AND testmag.tm_anno = " & nAnno & " AND testmag.tm_serie = " & CStrSQL(strSerie) & _
-            " AND testmag.tm_numdoc = " & lNumdoc & " AND mm_valore <> 0"
+            " SELECT testmag.codditt, (SELECT COALESCE(MAX(pa2_progr), 0) FROM priana2 WHERE codditt = @p0)" & _
+            " + ROW_NUMBER() OVER (ORDER BY mm_tipork, mm_riga), 0, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga," & _
+            " @p1, tm_controp, mm_commeca, mm_valore, @p2 FROM " & strJoinTestmagMovmag & _
+            " WHERE testmag.codditt = @p0 AND testmag.tm_tipork IN (@p3" & IIf(strTipork = "T", ", 'U'", "").ToString & ")" & _
+            " AND testmag.tm_anno = @p4 AND testmag.tm_serie = @p5 AND testmag.tm_numdoc = @p6 AND mm_valore <> 0"
         Try
-            Execute(strSQL, , dbConn)
+            EseguiPar(strSQL, dbConn, strDitta, DataPar(strDatdoc), nTTKey, strTipork, nAnno, strSerie, lNumdoc)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
@@ -83,30 +80,32 @@ Partial Public Class CLDMGDOCU
         Dim strPref As String = IIf(ds.Tables.Contains("CORPO_DEL"), "mm_", "ec_").ToString
         Dim strDitta As String = NTSCStr(ds.Tables("TESTA").Rows(0)!codditt)
         Dim strRighe As New List(Of String)
+        Dim oValori As New List(Of Object) From {strDitta}
         For Each dtr As DataRow In ds.Tables(IIf(strPref = "mm_", "CORPO_DEL", "CORPO").ToString).Select( _
                 strPref & "ornum <> 0 AND " & strPref & "ortipo IN ('R', 'O', 'H')")
-            strRighe.Add("(mo_tipork = " & CStrSQL(dtr(strPref & "ortipo")) & " AND mo_anno = " & NTSCInt(dtr(strPref & "oranno")) & _
-                         " AND mo_serie = " & CStrSQL(dtr(strPref & "orserie")) & " AND mo_numord = " & NTSCInt(dtr(strPref & "ornum")) & _
-                         " AND mo_riga = " & NTSCInt(dtr(strPref & "orriga")) & ")")
+            Dim n As Integer = oValori.Count
+            strRighe.Add(String.Format("(mo_tipork = @p{0} AND mo_anno = @p{1} AND mo_serie = @p{2} AND mo_numord = @p{3} AND mo_riga = @p{4})", _
+                                       n, n + 1, n + 2, n + 3, n + 4))
+            oValori.AddRange({NTSCStr(dtr(strPref & "ortipo")), NTSCInt(dtr(strPref & "oranno")), NTSCStr(dtr(strPref & "orserie")), _
+                              NTSCInt(dtr(strPref & "ornum")), NTSCInt(dtr(strPref & "orriga"))})
         Next
         If strRighe.Count = 0 Then Return True
 
         Dim strDb As String = dbConn.Database
         Try
             strSQL = "SELECT mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_quant, mo_quaeva, mo_flevas FROM movord" & _
-                     " WHERE codditt = " & CStrSQL(strDitta) & " AND (" & String.Join(" OR ", strRighe.Distinct) & ")"
-            Dim dttOrd As DataTable = OpenRecordset(strSQL, , dbConn)
+                     " WHERE codditt = @p0 AND (" & String.Join(" OR ", strRighe) & ")"
+            Dim dttOrd As DataTable = LeggiPar(strSQL, dbConn, oValori.ToArray)
             dbConn.ChangeDatabase(strNetProDB)
             For Each dtr As DataRow In dttOrd.Rows
-                strSQL = "DELETE FROM statoord WHERE codditt = " & CStrSQL(strDitta) & " AND so_tipork = " & CStrSQL(dtr!mo_tipork) & _
-                         " AND so_anno = " & NTSCInt(dtr!mo_anno) & " AND so_serie = " & CStrSQL(dtr!mo_serie) & _
-                         " AND so_numord = " & NTSCInt(dtr!mo_numord) & " AND so_riga = " & NTSCInt(dtr!mo_riga)
-                Execute(strSQL, , dbConn)
+                Dim oStato() As Object = {strDitta, NTSCStr(dtr!mo_tipork), NTSCInt(dtr!mo_anno), NTSCStr(dtr!mo_serie), NTSCInt(dtr!mo_numord), _
+                                          NTSCInt(dtr!mo_riga), NTSCDec(dtr!mo_quant), NTSCDec(dtr!mo_quaeva), NTSCStr(dtr!mo_flevas)}
+                strSQL = "DELETE FROM statoord WHERE codditt = @p0 AND so_tipork = @p1 AND so_anno = @p2 AND so_serie = @p3" & _
+                         " AND so_numord = @p4 AND so_riga = @p5"
+                EseguiPar(strSQL, dbConn, oStato.Take(6).ToArray)
                 strSQL = "INSERT INTO statoord (codditt, so_tipork, so_anno, so_serie, so_numord, so_riga, so_quant, so_quaeva, so_flevas)" & _
-                         " VALUES (" & CStrSQL(strDitta) & ", " & CStrSQL(dtr!mo_tipork) & ", " & NTSCInt(dtr!mo_anno) & ", " & _
-                         CStrSQL(dtr!mo_serie) & ", " & NTSCInt(dtr!mo_numord) & ", " & NTSCInt(dtr!mo_riga) & ", " & _
-                         CDblSQL(dtr!mo_quant) & ", " & CDblSQL(dtr!mo_quaeva) & ", " & CStrSQL(dtr!mo_flevas) & ")"
-                Execute(strSQL, , dbConn)
+                         " VALUES (" & NomiPar(0, 9) & ")"
+                EseguiPar(strSQL, dbConn, oStato)
             Next
             Return True
         Catch ex As Exception

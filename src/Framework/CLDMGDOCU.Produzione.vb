@@ -10,7 +10,7 @@ Partial Public Class CLDMGDOCU
     ' stock sign of each causale (xx_esist, xx_esist2; 0 without) and the order line they fulfil.
     Private Function RigheTC(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, _
                              ByVal lNumdoc As Integer, ByVal dbConn As DbConnection) As DataTable
-        Return OpenRecordset("SELECT m.mm_codart, m.mm_magaz, m.mm_magaz2, m.mm_fase, m.mm_commeca, m.mm_lotto, m.mm_ortipo," & _
+        Return LeggiPar("SELECT m.mm_codart, m.mm_magaz, m.mm_magaz2, m.mm_fase, m.mm_commeca, m.mm_lotto, m.mm_ortipo," & _
             " m.mm_oranno, m.mm_orserie, m.mm_ornum, m.mm_orriga, COALESCE(c1.tb_esist, 0) AS xx_esist," & _
             " COALESCE(c2.tb_esist, 0) AS xx_esist2, t.*" & _
             " FROM ((" & IIf(strTipork = "W", "movprb", "movmag").ToString & " m INNER JOIN movmagtc t ON t.codditt = m.codditt" & _
@@ -18,19 +18,20 @@ Partial Public Class CLDMGDOCU
             " AND t.mm_numdoc = m.mm_numdoc AND t.mm_riga = m.mm_riga)" & _
             " LEFT JOIN tabcaum c1 ON c1.codditt = m.codditt AND c1.tb_codcaum = m.mm_causale)" & _
             " LEFT JOIN tabcaum c2 ON c2.codditt = m.codditt AND c2.tb_codcaum = m.mm_causale2 AND m.mm_causale2 <> 0" & _
-            " WHERE m.codditt = " & CStrSQL(strDitta) & " AND m.mm_tipork = " & CStrSQL(strTipork) & _
-            " AND m.mm_anno = " & nAnno & " AND m.mm_serie = " & CStrSQL(strSerie) & " AND m.mm_numdoc = " & lNumdoc, , dbConn)
+            " WHERE m.codditt = @p0 AND m.mm_tipork = @p1 AND m.mm_anno = @p2 AND m.mm_serie = @p3 AND m.mm_numdoc = @p4", _
+            dbConn, strDitta, strTipork, nAnno, strSerie, lNumdoc)
     End Function
 
-    ' The 24 size quantities of a line (mm_quant01..24) times dFattore, as SQL literals.
-    Private Shared Function QuantTaglie(ByVal dtr As DataRow, ByVal dFattore As Decimal) As String()
-        Return Enumerable.Range(1, 24).Select(Function(i) CDblSQL(dFattore * NTSCDec(dtr("mm_quant" & i.ToString("00"))))).ToArray
+    ' The values of a statement on a line's sizes: oChiave (its key, from @p0 on), then the line's 24 size
+    ' quantities (mm_quant01..24) times dFattore.
+    Private Shared Function QuantTaglie(ByVal oChiave() As Object, ByVal dtr As DataRow, ByVal dFattore As Decimal) As Object()
+        Return oChiave.Concat(Enumerable.Range(1, 24).Select(Function(i) CObj(dFattore * NTSCDec(dtr("mm_quant" & i.ToString("00")))))).ToArray
     End Function
 
-    ' "strCampo01 = strCampo01 + q01, ..." for the 24 sizes.
-    Private Shared Function SommaTaglie(ByVal strCampo As String, ByVal strQuant() As String) As String
-        Return String.Join(", ", strQuant.Select(Function(s, i) strCampo & (i + 1).ToString("00") & " = " & _
-                                                               strCampo & (i + 1).ToString("00") & " + " & s))
+    ' "strCampo01 = strCampo01 + @pN, ..." for the 24 sizes, their quantities the parameters from @p(nPrimo) on.
+    Private Shared Function SommaTaglie(ByVal strCampo As String, ByVal nPrimo As Integer) As String
+        Return String.Join(", ", Enumerable.Range(1, 24).Select(Function(i) strCampo & i.ToString("00") & " = " & _
+                                                                             strCampo & i.ToString("00") & " + @p" & (nPrimo + i - 1)))
     End Function
 
     ''' <summary>
@@ -48,17 +49,16 @@ Partial Public Class CLDMGDOCU
             For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Rows
                 For Each oMagaz() As Object In {New Object() {dtr!mm_magaz, dtr!xx_esist}, New Object() {dtr!mm_magaz2, dtr!xx_esist2}}
                     If NTSCInt(oMagaz(1)) = 0 Then Continue For
-                    Dim strQuant() As String = QuantTaglie(dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
                     Dim strCampi() As String = {"codditt", "apt_codart", "apt_magaz", "apt_fase", "apt_commeca", "apt_lotto"}
-                    Dim strValori() As String = {CStrSQL(strDitta), CStrSQL(dtr!mm_codart), NTSCInt(oMagaz(0)).ToString, _
-                                                 NTSCInt(dtr!mm_fase).ToString, NTSCInt(dtr!mm_commeca).ToString, NTSCInt(dtr!mm_lotto).ToString}
-                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", strQuant) & " WHERE apt_ubicaz = ''" & _
-                             String.Concat(strCampi.Select(Function(s, i) " AND " & s & " = " & strValori(i)))
-                    If Execute(strSQL, , dbConn) = 0 Then
+                    Dim oValori() As Object = QuantTaglie({strDitta, NTSCStr(dtr!mm_codart), NTSCInt(oMagaz(0)), NTSCInt(dtr!mm_fase), _
+                                                           NTSCInt(dtr!mm_commeca), NTSCInt(dtr!mm_lotto)}, dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
+                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", 6) & " WHERE apt_ubicaz = ''" & _
+                             String.Concat(strCampi.Select(Function(s, i) " AND " & s & " = @p" & i))
+                    If EseguiPar(strSQL, dbConn, oValori) = 0 Then
                         strSQL = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & ", " & _
                                  String.Join(", ", Enumerable.Range(1, 24).Select(Function(i) "apt_esist" & i.ToString("00"))) & _
-                                 ") VALUES (" & String.Join(", ", strValori) & ", " & String.Join(", ", strQuant) & ")"
-                        Execute(strSQL, , dbConn)
+                                 ") VALUES (" & NomiPar(0, 30) & ")"
+                        EseguiPar(strSQL, dbConn, oValori)
                     End If
                 Next
             Next
@@ -79,12 +79,10 @@ Partial Public Class CLDMGDOCU
         Dim strSQL As String = ""
         Try
             For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Select("mm_ornum <> 0")
-                strSQL = "UPDATE movordtc SET " & SommaTaglie(IIf(strTipork = "W", "mo_quapre", "mo_quaeva").ToString, _
-                                                             QuantTaglie(dtr, IIf(nStorna = 0, 1, -1))) & _
-                         " WHERE codditt = " & CStrSQL(strDitta) & " AND mo_tipork = " & CStrSQL(dtr!mm_ortipo) & _
-                         " AND mo_anno = " & NTSCInt(dtr!mm_oranno) & " AND mo_serie = " & CStrSQL(dtr!mm_orserie) & _
-                         " AND mo_numord = " & NTSCInt(dtr!mm_ornum) & " AND mo_riga = " & NTSCInt(dtr!mm_orriga)
-                Execute(strSQL, , dbConn)
+                strSQL = "UPDATE movordtc SET " & SommaTaglie(IIf(strTipork = "W", "mo_quapre", "mo_quaeva").ToString, 6) & _
+                         " WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4 AND mo_riga = @p5"
+                EseguiPar(strSQL, dbConn, QuantTaglie({strDitta, NTSCStr(dtr!mm_ortipo), NTSCInt(dtr!mm_oranno), NTSCStr(dtr!mm_orserie), _
+                                                       NTSCInt(dtr!mm_ornum), NTSCInt(dtr!mm_orriga)}, dtr, IIf(nStorna = 0, 1, -1)))
             Next
             Return True
         Catch ex As Exception
@@ -105,12 +103,11 @@ Partial Public Class CLDMGDOCU
                                           ByVal strDestinazione As String, ByVal nPar2 As Integer, ByVal strTipork As String, ByVal nAnno As Integer, _
                                           ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByVal strData As String, _
                                           ByVal dbConn As DbConnection, ByVal dttCorpo As DataTable) As Boolean
-        Dim strChiave() As String = {CStrSQL(strDitta), CStrSQL(strTipork), nAnno.ToString, CStrSQL(strSerie), lNumdoc.ToString, lRiga.ToString}
-        Dim strSQL As String = "DELETE FROM proeseb WHERE codditt = " & strChiave(0) & " AND peb_tipork = " & strChiave(1) & _
-                               " AND peb_anno = " & strChiave(2) & " AND peb_serie = " & strChiave(3) & _
-                               " AND peb_numdoc = " & strChiave(4) & " AND peb_riga = " & strChiave(5)
+        Dim oChiave() As Object = {strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga}
+        Dim strSQL As String = "DELETE FROM proeseb WHERE codditt = @p0 AND peb_tipork = @p1 AND peb_anno = @p2 AND peb_serie = @p3" & _
+                               " AND peb_numdoc = @p4 AND peb_riga = @p5"
         Try
-            Execute(strSQL, , dbConn)
+            EseguiPar(strSQL, dbConn, oChiave)
             If nStorna <> 0 Then Return True
             Dim dtr As DataRow
             Dim strPref As String = "mm_"
@@ -118,18 +115,16 @@ Partial Public Class CLDMGDOCU
                 strPref = "ec_"
                 dtr = dttCorpo.Select("ec_riga = " & lRiga)(0)
             Else
-                strSQL = "SELECT * FROM movmag WHERE codditt = " & strChiave(0) & " AND mm_tipork = " & strChiave(1) & _
-                         " AND mm_anno = " & strChiave(2) & " AND mm_serie = " & strChiave(3) & _
-                         " AND mm_numdoc = " & strChiave(4) & " AND mm_riga = " & strChiave(5)
-                dtr = OpenRecordset(strSQL, , dbConn).Rows(0)
+                strSQL = "SELECT * FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3" & _
+                         " AND mm_numdoc = @p4 AND mm_riga = @p5"
+                dtr = LeggiPar(strSQL, dbConn, oChiave).Rows(0)
             End If
             If NTSCInt(dtr(strPref & "pmtaskid")) = 0 Then Return True
             strSQL = "INSERT INTO proeseb (codditt, peb_tipork, peb_anno, peb_serie, peb_numdoc, peb_riga, peb_taskid, peb_commeca," & _
-                     " peb_data, peb_quant, peb_valore, peb_qtadis, peb_valdis, peb_salcon) VALUES (" & String.Join(", ", strChiave) & ", " & _
-                     NTSCInt(dtr(strPref & "pmtaskid")) & ", " & NTSCInt(dtr(strPref & "commeca")) & ", " & CDataSQL(strData) & ", " & _
-                     CDblSQL(dtr(strPref & "quant")) & ", " & CDblSQL(dtr(strPref & "valore")) & ", " & CDblSQL(dtr(strPref & "pmqtadis")) & ", " & _
-                     CDblSQL(dtr(strPref & "pmvaldis")) & ", " & CStrSQL(dtr(strPref & "pmsalcon")) & ")"
-            Execute(strSQL, , dbConn)
+                     " peb_data, peb_quant, peb_valore, peb_qtadis, peb_valdis, peb_salcon) VALUES (" & NomiPar(0, 14) & ")"
+            EseguiPar(strSQL, dbConn, oChiave.Concat({NTSCInt(dtr(strPref & "pmtaskid")), NTSCInt(dtr(strPref & "commeca")), DataPar(strData), _
+                      NTSCDec(dtr(strPref & "quant")), NTSCDec(dtr(strPref & "valore")), NTSCDec(dtr(strPref & "pmqtadis")), _
+                      NTSCDec(dtr(strPref & "pmvaldis")), NTSCStr(dtr(strPref & "pmsalcon"))}).ToArray)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))

@@ -5,20 +5,16 @@ Imports System.Data.Common
 Partial Public Class CLDMGDOCU
 
 #Region "Numberings"
-    ' A numbering is a tabnuma row: company, type (numbering group), series and year; tb_numval is
-    ' the last number taken.
-    Private Shared Function WhereNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, _
-                                      ByVal nAnno As Integer) As String
-        Return " WHERE codditt = " & CStrSQL(strDitta) & " AND tb_numtipo = " & CStrSQL(strTipo) & _
-               " AND tb_numserie = " & CStrSQL(strSerie) & " AND tb_numcodl = " & nAnno
-    End Function
+    ' A numbering is a tabnuma row: company, type (numbering group), series and year (parameters @p0 to
+    ' @p3 of the statements on it); tb_numval is the last number taken.
+    Private Const strWhereNuma As String = " WHERE codditt = @p0 AND tb_numtipo = @p1 AND tb_numserie = @p2 AND tb_numcodl = @p3"
 
     ' The last number taken in a numbering, -1 when it has no row; with bBlocca the row stays locked
     ' until the transaction of dbConn ends.
     Private Function UltimoNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
                                 ByVal bBlocca As Boolean, ByVal dbConn As DbConnection) As Integer
-        If bBlocca Then Execute("UPDATE tabnuma SET tb_numval = tb_numval" & WhereNuma(strDitta, strTipo, strSerie, nAnno), , dbConn)
-        Dim dttTmp As DataTable = OpenRecordset("SELECT tb_numval FROM tabnuma" & WhereNuma(strDitta, strTipo, strSerie, nAnno), , dbConn)
+        If bBlocca Then EseguiPar("UPDATE tabnuma SET tb_numval = tb_numval" & strWhereNuma, dbConn, strDitta, strTipo, strSerie, nAnno)
+        Dim dttTmp As DataTable = LeggiPar("SELECT tb_numval FROM tabnuma" & strWhereNuma, dbConn, strDitta, strTipo, strSerie, nAnno)
         If dttTmp.Rows.Count = 0 Then Return -1
         Return NTSCInt(dttTmp.Rows(0)!tb_numval)
     End Function
@@ -50,9 +46,8 @@ Partial Public Class CLDMGDOCU
             End If
             Dim lUltimo As Integer = UltimoNuma(strDitta, strTipo, strSerie, nAnno, True, dbConn)
             If lUltimo < 0 Then
-                strSQL = "INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numcodl, tb_numval) VALUES (" & _
-                         CStrSQL(strDitta) & ", " & CStrSQL(strTipo) & ", " & CStrSQL(strSerie) & ", " & nAnno & ", 0)"
-                Execute(strSQL, , dbConn)
+                strSQL = "INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numcodl, tb_numval) VALUES (@p0, @p1, @p2, @p3, 0)"
+                EseguiPar(strSQL, dbConn, strDitta, strTipo, strSerie, nAnno)
                 lUltimo = 0
             End If
             If bControlla AndAlso lNumero <= lUltimo Then
@@ -63,8 +58,8 @@ Partial Public Class CLDMGDOCU
                 lNumero = lUltimo + 1
             End If
             If lNumero > lUltimo Then
-                strSQL = "UPDATE tabnuma SET tb_numval = " & lNumero & WhereNuma(strDitta, strTipo, strSerie, nAnno)
-                Execute(strSQL, , dbConn)
+                strSQL = "UPDATE tabnuma SET tb_numval = @p4" & strWhereNuma
+                EseguiPar(strSQL, dbConn, strDitta, strTipo, strSerie, nAnno, lNumero)
             End If
             Return lNumero
         Catch ex As Exception
@@ -76,10 +71,9 @@ Partial Public Class CLDMGDOCU
     ''' <summary>Gives lNumero back to its numbering when it is the last one taken; True when done or nothing to do.</summary>
     Public Function DelNuma(ByVal strDitta As String, ByVal strTipo As String, ByVal strSerie As String, ByVal nAnno As Integer, _
                             ByVal lNumero As Integer, ByVal dbConn As DbConnection) As Boolean
-        Dim strSQL As String = "UPDATE tabnuma SET tb_numval = " & (lNumero - 1) & WhereNuma(strDitta, strTipo, strSerie, nAnno) & _
-                               " AND tb_numval = " & lNumero
+        Dim strSQL As String = "UPDATE tabnuma SET tb_numval = @p4" & strWhereNuma & " AND tb_numval = @p5"
         Try
-            Execute(strSQL, , dbConn)
+            EseguiPar(strSQL, dbConn, strDitta, strTipo, strSerie, nAnno, lNumero - 1, lNumero)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
@@ -151,12 +145,10 @@ Partial Public Class CLDMGDOCU
                             ByVal strChiave As String, ByVal strOperazione As String, ByVal strTipo As String, ByVal strDescr As String, _
                             ByVal bMostra As Boolean)
         Dim strSQL As String = "INSERT INTO actlog (codditt, al_data, al_opnome, al_programma, al_tabella, al_nomefile, al_chiave," & _
-                               " al_operaz, al_tipo, al_descr) VALUES (" & CStrSQL(strDitta) & ", " & CDataOraSQL(Now) & ", " & _
-                               CStrSQL(oApp.User.Nome) & ", " & CStrSQL(strProgramma) & ", " & CStrSQL(strNomeTabella) & ", " & _
-                               CStrSQL(strNomeFile) & ", " & CStrSQL(strChiave) & ", " & CStrSQL(strOperazione) & ", " & _
-                               CStrSQL(strTipo) & ", " & CStrSQL(strDescr) & ")"
+                               " al_operaz, al_tipo, al_descr) VALUES (" & NomiPar(0, 10) & ")"
         Try
-            Execute(strSQL)
+            EseguiPar(strSQL, Nothing, strDitta, NTSCDate(Now.ToString("s")), oApp.User.Nome, strProgramma, strNomeTabella, _
+                      strNomeFile, strChiave, strOperazione, strTipo, strDescr)
         Catch ex As Exception
             If bMostra Then Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError))
         End Try

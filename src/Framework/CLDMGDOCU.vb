@@ -99,6 +99,17 @@ Partial Public Class CLDMGDOCU
         End Try
     End Function
 
+    ' "@pN, @pN+1, ...": nQuanti parameter names from @p(nPrimo) on, e.g. a VALUES list.
+    Private Shared Function NomiPar(ByVal nPrimo As Integer, ByVal nQuanti As Integer) As String
+        Return String.Join(", ", Enumerable.Range(nPrimo, nQuanti).Select(Function(i) "@p" & i))
+    End Function
+
+    ' A date as a parameter's value, as CDataSQL writes it: the day alone, Nothing (NULL) when empty.
+    Private Shared Function DataPar(ByVal oValue As Object) As Object
+        Dim dtValue As Date = NTSCDate(oValue)
+        Return If(dtValue = Date.MinValue, Nothing, CObj(dtValue.Date))
+    End Function
+
     Public Function OpenRecordset(ByVal strSQL As String) As DataTable
         Return OpenRecordset(strSQL, DBTIPO.DBAZI, CType(Nothing, DbConnection))
     End Function
