@@ -173,7 +173,7 @@ Partial Public Class CLDVEBOLL
                         "tb_utipreg, tb_udatreg, tb_unureg " & _
                         " FROM tabduri " & _
                         "INNER JOIN moviva ON tabduri.codditt = moviva.codditt AND tabduri.tb_utipreg = moviva.mi_tregiva " & _
-                            "AND tabduri.tb_unureg = moviva.mi_nregiva AND tabduri.tb_anno = year(moviva.mi_datreg) " & _
+                            "AND tabduri.tb_unumreg = moviva.mi_nregiva AND tabduri.tb_anno = year(moviva.mi_datreg) " & _
                         "WHERE moviva.codditt = " & CStrSQL(strDitta) & " AND moviva.mi_datreg = " & CDataSQL(strDatreg) & _
                             " AND moviva.mi_numreg = " & CStr(lNumreg) & " AND moviva.mi_nregiva <> 0"
             ' This keeps only entries at or after the given registration, ordered by date and then

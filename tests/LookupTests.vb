@@ -276,16 +276,21 @@ Public Class LookupTests
     <Fact>
     Public Sub RegistriIvaAllaRegistrazioneODopo()
         Dim strDitta As String = NuovaDitta()
-        Inserisci("moviva", "codditt", strDitta, "mi_tregiva", "V", "mi_nregiva", 1, "mi_datreg", New Date(2026, 3, 10), "mi_numreg", 50)
-        ' Registers joined on tb_unureg: 1 (later date, kept), 2 (another register) and 1 again (earlier date, dropped).
-        For Each n As Integer() In {New Integer() {0, 1, 11}, New Integer() {1, 2, 12}, New Integer() {2, 1, 9}}
-            Inserisci("tabduri", "codditt", strDitta, "tb_anno", 2026, "tb_utipreg", "V", "tb_unumreg", n(0), "tb_unureg", n(1), _
-                      "tb_udatreg", New Date(2026, 3, n(2)))
-        Next
-        Dim dtt As DataTable = Nothing
+        ' Register 1's last entry is number 61 of 11/03; register 2, whose last entry is later still, is another register.
+        Inserisci("tabduri", "codditt", strDitta, "tb_anno", 2026, "tb_utipreg", "V", "tb_unumreg", 1, "tb_udatreg", New Date(2026, 3, 11), "tb_unureg", 61)
+        Inserisci("tabduri", "codditt", strDitta, "tb_anno", 2026, "tb_utipreg", "V", "tb_unumreg", 2, "tb_udatreg", New Date(2026, 3, 12), "tb_unureg", 1)
+        ' The last entries (tb_unureg) of the registers found for a registration on register 1.
+        Dim Registri = Function(nGiorno As Integer, lNumreg As Integer) As Integer()
+                           Inserisci("moviva", "codditt", strDitta, "mi_tregiva", "V", "mi_nregiva", 1, "mi_datreg", New Date(2026, 3, nGiorno), "mi_numreg", lNumreg)
+                           Dim dtt As DataTable = Nothing
+                           Assert.True(NuovaClasse().GetTabduri(strDitta, New Date(2026, 3, nGiorno).ToShortDateString, lNumreg, dtt))
+                           Return dtt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r!tb_unureg)).ToArray
+                       End Function
 
-        Assert.True(NuovaClasse().GetTabduri(strDitta, strData, 50, dtt))
-        Assert.Equal(New Date(2026, 3, 11), CDate(dtt.Rows.Cast(Of DataRow).Single!tb_udatreg))
+        Assert.Equal({61}, Registri(10, 50))
+        ' On the date of the last entry its number decides: 61 is that entry, 62 comes after it.
+        Assert.Equal({61}, Registri(11, 61))
+        Assert.Empty(Registri(11, 62))
     End Sub
 
     <Fact>

@@ -1497,7 +1497,8 @@ CREATE TABLE tabpaga (
   PRIMARY KEY (tb_codpaga)
 );
 
--- tabduri: GetTabduri joins, selects and filters the register as tb_unureg; IsFatturaFigurativa joins tabnuma.tb_numval to tb_unumreg
+-- tabduri: a VAT register (tb_utipreg, tb_unumreg), which GetTabduri joins to moviva.mi_nregiva and IsFatturaFigurativa to
+-- tabnuma.tb_numval; tb_udatreg and tb_unureg are the date and number of its last entry
 CREATE TABLE tabduri (
   codditt varchar(12) NOT NULL DEFAULT '',
   tb_anno smallint NOT NULL DEFAULT 0,
