@@ -120,14 +120,12 @@ Public Class ControlliTests
         Assert.Equal({"1"}, Where(0, 6))
         Assert.Empty(Where(3, 0))
 
-        ' With the company's option on, a job filters the advances; the base form has no job.
+        ' With the company's option on, a job filters the advances.
         Inserisci("settbus", "codditt", strDitta, "sb_programma", "Bsveboll", "sb_sezione", "Opzioni", "sb_sottosez", ".", _
                   "sb_chiave", "SelAccontiCommeca", "sb_valore", "1")
         Assert.Equal({False, True}, {Check(True, False, 6), Check(True, False, 5)})
         Assert.Empty(Where(0, 6))
         Assert.Equal({"1"}, Where(0, 0))
-        Assert.Equal({"1"}, Scelti(strDitta, oCl.GetWhereHltmAcconti(strDitta, True, 0, 1001, "N", strData)))
-        Assert.Empty(Scelti(strDitta, oCl.GetWhereHltmAcconti(strDitta, False, 0, 1001, "N", strData)))
     End Sub
 
     <Fact>

@@ -94,8 +94,8 @@ Partial Public Class CLDMGDOCU
 #Region "Project progress"
     ''' <summary>
     ''' Keeps the project progress of one document line (proeseb, one row per line booked on a task) in
-    ''' step: nStorna 1 removes the line's row, 0 writes it anew from the line as strOrigine has it, "MOVMAG"
-    ''' the saved line, "MMTRANS" the line being saved (ec_ fields of the dttCorpo row with ec_riga lRiga),
+    ''' step: nStorna 1 removes the line's row (strOrigine "MOVMAG", the saved line), 0 writes it anew from
+    ''' the line being saved (strOrigine "MMTRANS": the ec_ fields of the dttCorpo row with ec_riga lRiga),
     ''' dated strData; a line without a task writes none. strDestinazione is "PROESEB", the only one; nPar1
     ''' and nPar2 are taken as callers pass them. Runs on dbConn, in its transaction.
     ''' </summary>
@@ -109,22 +109,13 @@ Partial Public Class CLDMGDOCU
         Try
             EseguiPar(strSQL, dbConn, oChiave)
             If nStorna <> 0 Then Return True
-            Dim dtr As DataRow
-            Dim strPref As String = "mm_"
-            If strOrigine = "MMTRANS" Then
-                strPref = "ec_"
-                dtr = dttCorpo.Select("ec_riga = " & lRiga)(0)
-            Else
-                strSQL = "SELECT * FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3" & _
-                         " AND mm_numdoc = @p4 AND mm_riga = @p5"
-                dtr = LeggiPar(strSQL, dbConn, oChiave).Rows(0)
-            End If
-            If NTSCInt(dtr(strPref & "pmtaskid")) = 0 Then Return True
+            Dim dtr As DataRow = dttCorpo.Select("ec_riga = " & lRiga)(0)
+            If NTSCInt(dtr("ec_pmtaskid")) = 0 Then Return True
             strSQL = "INSERT INTO proeseb (codditt, peb_tipork, peb_anno, peb_serie, peb_numdoc, peb_riga, peb_taskid, peb_commeca," & _
                      " peb_data, peb_quant, peb_valore, peb_qtadis, peb_valdis, peb_salcon) VALUES (" & NomiPar(0, 14) & ")"
-            EseguiPar(strSQL, dbConn, oChiave.Concat({NTSCInt(dtr(strPref & "pmtaskid")), NTSCInt(dtr(strPref & "commeca")), DataPar(strData), _
-                      NTSCDec(dtr(strPref & "quant")), NTSCDec(dtr(strPref & "valore")), NTSCDec(dtr(strPref & "pmqtadis")), _
-                      NTSCDec(dtr(strPref & "pmvaldis")), NTSCStr(dtr(strPref & "pmsalcon"))}).ToArray)
+            EseguiPar(strSQL, dbConn, oChiave.Concat({NTSCInt(dtr("ec_pmtaskid")), NTSCInt(dtr("ec_commeca")), DataPar(strData), _
+                      NTSCDec(dtr("ec_quant")), NTSCDec(dtr("ec_valore")), NTSCDec(dtr("ec_pmqtadis")), _
+                      NTSCDec(dtr("ec_pmvaldis")), NTSCStr(dtr("ec_pmsalcon"))}).ToArray)
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))

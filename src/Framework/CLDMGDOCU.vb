@@ -195,21 +195,6 @@ Partial Public Class CLDMGDOCU
                           Nothing, strDitta, strCodart, nMagaz, nFase)
         Return dttOut.Rows.Count > 0
     End Function
-
-    ''' <summary>
-    ''' WHERE fragment (no leading AND) for the advance-payment documents of account lConto not yet
-    ''' fully used, dated no later than strDatdoc.
-    ''' </summary>
-    Public Overridable Function GetWhereHltmAcconti(ByVal strDitta As String, ByVal bDocemesso As Boolean, ByVal nValuta As Integer, _
-                                                    ByVal lConto As Integer, ByVal strScorpo As String, ByVal strDatdoc As String) As String
-        Dim strTmp As String = " tm_conto = " & lConto & " AND " & _
-            IIf(bDocemesso, "(testmag.tm_tipork = 'A' OR testmag.tm_tipork = 'F' OR testmag.tm_tipork = 'S')", "testmag.tm_tipork = 'L'").ToString & _
-            " AND tm_salacceva = 'N' AND tm_totmerce >= tm_totacceva AND tb_flacconto = 'S'" & _
-            " AND tm_datdoc <= " & CDataSQL(strDatdoc) & " "
-        If strScorpo = "S" Then Return strTmp & " AND tm_scorpo = 'S' "
-        If nValuta <> 0 Then Return strTmp & " AND tm_valuta = " & nValuta & " "
-        Return strTmp & " AND tm_scorpo = 'N' AND tm_valuta = 0 "
-    End Function
 #End Region
 
 End Class

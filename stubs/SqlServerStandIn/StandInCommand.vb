@@ -11,14 +11,6 @@ Public NotInheritable Class StandInCommand
     Private _connection As StandInConnection
     Private _transaction As StandInTransaction
 
-    Public Sub New()
-    End Sub
-
-    Public Sub New(commandText As String, Optional connection As StandInConnection = Nothing)
-        _text = commandText
-        _connection = connection
-    End Sub
-
     Public Overrides Property CommandText As String
         Get
             Return _text

@@ -14,7 +14,6 @@ Public NotInheritable Class StandInConnection
 
     Public Sub New(connectionString As String)
         Inner = New MySqlConnection(connectionString)
-        AddHandler Inner.StateChange, Sub(s, e) OnStateChange(e)
     End Sub
 
     Public Overrides Property ConnectionString As String
@@ -47,12 +46,6 @@ Public NotInheritable Class StandInConnection
     Public Overrides ReadOnly Property State As ConnectionState
         Get
             Return Inner.State
-        End Get
-    End Property
-
-    Public Overrides ReadOnly Property ConnectionTimeout As Integer
-        Get
-            Return Inner.ConnectionTimeout
         End Get
     End Property
 

@@ -1,6 +1,5 @@
 ' Stand-in for SQL Server: the DbProviderFactory to register as "System.Data.SqlClient"; creates the stand-in objects.
 Imports System.Data.Common
-Imports MySqlConnector
 
 Public NotInheritable Class StandInFactory
     Inherits DbProviderFactory
@@ -12,14 +11,6 @@ Public NotInheritable Class StandInFactory
 
     Public Overrides Function CreateConnection() As DbConnection
         Return New StandInConnection()
-    End Function
-
-    Public Overrides Function CreateCommand() As DbCommand
-        Return New StandInCommand()
-    End Function
-
-    Public Overrides Function CreateParameter() As DbParameter
-        Return New MySqlParameter()
     End Function
 
     Public Overrides Function CreateDataAdapter() As DbDataAdapter
@@ -36,11 +27,4 @@ End Class
 ''' <summary>Plain data adapter: DbDataAdapter.Fill works with any DbCommand.</summary>
 Public NotInheritable Class StandInDataAdapter
     Inherits DbDataAdapter
-
-    Public Sub New()
-    End Sub
-
-    Public Sub New(selectCommand As DbCommand)
-        Me.SelectCommand = selectCommand
-    End Sub
 End Class
