@@ -18,7 +18,7 @@ Partial Public Class CLDMGDOCU
             For Each dtr As DataRow In LeggiPar(strSQL, dbConn, oChiave).Rows
                 ' fcancella takes the start of the financial year as its callers pass it, and needs none (@p5).
                 strSQL = "bussp_bsveboll9_fcancella @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8"
-                EseguiPar(strSQL, dbConn, NTSCStr(dtr!ale_tiporkl), NTSCInt(dtr!ale_annol), NTSCStr(dtr!ale_seriel), NTSCInt(dtr!ale_numdocl), _
+                EseguiPar(strSQL, dbConn, NTSCStr(dtr("ale_tiporkl")), NTSCInt(dtr("ale_annol")), NTSCStr(dtr("ale_seriel")), NTSCInt(dtr("ale_numdocl")), _
                           1, Nothing, TrovaNdecSuPrzUn(0), strDitta, "S")
             Next
             strSQL = "DELETE FROM allole" & strWhere

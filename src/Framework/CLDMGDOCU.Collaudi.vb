@@ -22,11 +22,12 @@ Partial Public Class CLDMGDOCU
                                " ORDER BY cd_conto DESC, cd_causale DESC, cd_fase DESC, cd_dtinival DESC"
         Try
             Dim dttTmp As DataTable = LeggiPar(strSQL, dbConn, strDitta, strCodart, lConto, nCausale, nFase, DataPar(strData))
-            Dim dtr As DataRow = If(dttTmp.Rows.Count > 0, dttTmp.Rows(0), dttTmp.NewRow)
-            nTipoCollaudo = NTSCInt(dtr!cd_codtcon)
-            nCodPiano = NTSCInt(dtr!cd_codpcam)
-            nCodLivello = NTSCInt(dtr!cd_codclaq)
-            nFinoAQta = NTSCInt(dtr!cd_codlivq)
+            Dim dtr As DataRow = dttTmp.NewRow
+            If dttTmp.Rows.Count > 0 Then dtr = dttTmp.Rows(0)
+            nTipoCollaudo = NTSCInt(dtr("cd_codtcon"))
+            nCodPiano = NTSCInt(dtr("cd_codpcam"))
+            nCodLivello = NTSCInt(dtr("cd_codclaq"))
+            nFinoAQta = NTSCInt(dtr("cd_codlivq"))
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))

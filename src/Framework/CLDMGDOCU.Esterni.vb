@@ -78,7 +78,7 @@ Partial Public Class CLDMGDOCU
         Dim strSQL As String = ""
         If strNetProDB = "" Then Return True
         Dim strPref As String = IIf(ds.Tables.Contains("CORPO_DEL"), "mm_", "ec_").ToString
-        Dim strDitta As String = NTSCStr(ds.Tables("TESTA").Rows(0)!codditt)
+        Dim strDitta As String = NTSCStr(ds.Tables("TESTA").Rows(0).Item("codditt"))
         Dim strRighe As New List(Of String)
         Dim oValori As New List(Of Object) From {strDitta}
         For Each dtr As DataRow In ds.Tables(IIf(strPref = "mm_", "CORPO_DEL", "CORPO").ToString).Select( _
@@ -98,11 +98,11 @@ Partial Public Class CLDMGDOCU
             Dim dttOrd As DataTable = LeggiPar(strSQL, dbConn, oValori.ToArray)
             dbConn.ChangeDatabase(strNetProDB)
             For Each dtr As DataRow In dttOrd.Rows
-                Dim oStato() As Object = {strDitta, NTSCStr(dtr!mo_tipork), NTSCInt(dtr!mo_anno), NTSCStr(dtr!mo_serie), NTSCInt(dtr!mo_numord), _
-                                          NTSCInt(dtr!mo_riga), NTSCDec(dtr!mo_quant), NTSCDec(dtr!mo_quaeva), NTSCStr(dtr!mo_flevas)}
+                Dim oStato() As Object = {strDitta, NTSCStr(dtr("mo_tipork")), NTSCInt(dtr("mo_anno")), NTSCStr(dtr("mo_serie")), NTSCInt(dtr("mo_numord")), _
+                                          NTSCInt(dtr("mo_riga")), NTSCDec(dtr("mo_quant")), NTSCDec(dtr("mo_quaeva")), NTSCStr(dtr("mo_flevas"))}
                 strSQL = "DELETE FROM statoord WHERE codditt = @p0 AND so_tipork = @p1 AND so_anno = @p2 AND so_serie = @p3" & _
                          " AND so_numord = @p4 AND so_riga = @p5"
-                EseguiPar(strSQL, dbConn, oStato.Take(6).ToArray)
+                EseguiPar(strSQL, dbConn, oStato(0), oStato(1), oStato(2), oStato(3), oStato(4), oStato(5))
                 strSQL = "INSERT INTO statoord (codditt, so_tipork, so_anno, so_serie, so_numord, so_riga, so_quant, so_quaeva, so_flevas)" & _
                          " VALUES (" & NomiPar(0, 9) & ")"
                 EseguiPar(strSQL, dbConn, oStato)

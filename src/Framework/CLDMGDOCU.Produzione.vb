@@ -25,13 +25,21 @@ Partial Public Class CLDMGDOCU
     ' The values of a statement on a line's sizes: oChiave (its key, from @p0 on), then the line's 24 size
     ' quantities (mm_quant01..24) times dFattore.
     Private Shared Function QuantTaglie(ByVal oChiave() As Object, ByVal dtr As DataRow, ByVal dFattore As Decimal) As Object()
-        Return oChiave.Concat(Enumerable.Range(1, 24).Select(Function(i) CObj(dFattore * NTSCDec(dtr("mm_quant" & i.ToString("00")))))).ToArray
+        Dim oValori(oChiave.Length + 23) As Object
+        oChiave.CopyTo(oValori, 0)
+        For i As Integer = 1 To 24
+            oValori(oChiave.Length + i - 1) = dFattore * NTSCDec(dtr("mm_quant" & i.ToString("00")))
+        Next
+        Return oValori
     End Function
 
     ' "strCampo01 = strCampo01 + @pN, ..." for the 24 sizes, their quantities the parameters from @p(nPrimo) on.
     Private Shared Function SommaTaglie(ByVal strCampo As String, ByVal nPrimo As Integer) As String
-        Return String.Join(", ", Enumerable.Range(1, 24).Select(Function(i) strCampo & i.ToString("00") & " = " & _
-                                                                             strCampo & i.ToString("00") & " + @p" & (nPrimo + i - 1)))
+        Dim strSomme As String = ""
+        For i As Integer = 1 To 24
+            strSomme &= IIf(i = 1, "", ", ").ToString & strCampo & i.ToString("00") & " = " & strCampo & i.ToString("00") & " + @p" & (nPrimo + i - 1)
+        Next
+        Return strSomme
     End Function
 
     ''' <summary>
@@ -47,17 +55,22 @@ Partial Public Class CLDMGDOCU
         If strTipork = "W" Then Return True
         Try
             For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Rows
-                For Each oMagaz() As Object In {New Object() {dtr!mm_magaz, dtr!xx_esist}, New Object() {dtr!mm_magaz2, dtr!xx_esist2}}
+                For Each oMagaz() As Object In {New Object() {dtr("mm_magaz"), dtr("xx_esist")}, New Object() {dtr("mm_magaz2"), dtr("xx_esist2")}}
                     If NTSCInt(oMagaz(1)) = 0 Then Continue For
                     Dim strCampi() As String = {"codditt", "apt_codart", "apt_magaz", "apt_fase", "apt_commeca", "apt_lotto"}
-                    Dim oValori() As Object = QuantTaglie({strDitta, NTSCStr(dtr!mm_codart), NTSCInt(oMagaz(0)), NTSCInt(dtr!mm_fase), _
-                                                           NTSCInt(dtr!mm_commeca), NTSCInt(dtr!mm_lotto)}, dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
-                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", 6) & " WHERE apt_ubicaz = ''" & _
-                             String.Concat(strCampi.Select(Function(s, i) " AND " & s & " = @p" & i))
+                    Dim oValori() As Object = QuantTaglie({strDitta, NTSCStr(dtr("mm_codart")), NTSCInt(oMagaz(0)), NTSCInt(dtr("mm_fase")), _
+                                                           NTSCInt(dtr("mm_commeca")), NTSCInt(dtr("mm_lotto"))}, dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
+                    Dim strWhere As String = ""
+                    For i As Integer = 0 To strCampi.Length - 1
+                        strWhere &= " AND " & strCampi(i) & " = @p" & i
+                    Next
+                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", 6) & " WHERE apt_ubicaz = ''" & strWhere
                     If EseguiPar(strSQL, dbConn, oValori) = 0 Then
-                        strSQL = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & ", " & _
-                                 String.Join(", ", Enumerable.Range(1, 24).Select(Function(i) "apt_esist" & i.ToString("00"))) & _
-                                 ") VALUES (" & NomiPar(0, 30) & ")"
+                        Dim strTaglie As String = ""
+                        For i As Integer = 1 To 24
+                            strTaglie &= ", apt_esist" & i.ToString("00")
+                        Next
+                        strSQL = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & strTaglie & ") VALUES (" & NomiPar(0, 30) & ")"
                         EseguiPar(strSQL, dbConn, oValori)
                     End If
                 Next
@@ -81,8 +94,8 @@ Partial Public Class CLDMGDOCU
             For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Select("mm_ornum <> 0")
                 strSQL = "UPDATE movordtc SET " & SommaTaglie(IIf(strTipork = "W", "mo_quapre", "mo_quaeva").ToString, 6) & _
                          " WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4 AND mo_riga = @p5"
-                EseguiPar(strSQL, dbConn, QuantTaglie({strDitta, NTSCStr(dtr!mm_ortipo), NTSCInt(dtr!mm_oranno), NTSCStr(dtr!mm_orserie), _
-                                                       NTSCInt(dtr!mm_ornum), NTSCInt(dtr!mm_orriga)}, dtr, IIf(nStorna = 0, 1, -1)))
+                EseguiPar(strSQL, dbConn, QuantTaglie({strDitta, NTSCStr(dtr("mm_ortipo")), NTSCInt(dtr("mm_oranno")), NTSCStr(dtr("mm_orserie")), _
+                                                       NTSCInt(dtr("mm_ornum")), NTSCInt(dtr("mm_orriga"))}, dtr, IIf(nStorna = 0, 1, -1)))
             Next
             Return True
         Catch ex As Exception
@@ -113,9 +126,9 @@ Partial Public Class CLDMGDOCU
             If NTSCInt(dtr("ec_pmtaskid")) = 0 Then Return True
             strSQL = "INSERT INTO proeseb (codditt, peb_tipork, peb_anno, peb_serie, peb_numdoc, peb_riga, peb_taskid, peb_commeca," & _
                      " peb_data, peb_quant, peb_valore, peb_qtadis, peb_valdis, peb_salcon) VALUES (" & NomiPar(0, 14) & ")"
-            EseguiPar(strSQL, dbConn, oChiave.Concat({NTSCInt(dtr("ec_pmtaskid")), NTSCInt(dtr("ec_commeca")), DataPar(strData), _
-                      NTSCDec(dtr("ec_quant")), NTSCDec(dtr("ec_valore")), NTSCDec(dtr("ec_pmqtadis")), _
-                      NTSCDec(dtr("ec_pmvaldis")), NTSCStr(dtr("ec_pmsalcon"))}).ToArray)
+            EseguiPar(strSQL, dbConn, strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga, NTSCInt(dtr("ec_pmtaskid")), _
+                      NTSCInt(dtr("ec_commeca")), DataPar(strData), NTSCDec(dtr("ec_quant")), NTSCDec(dtr("ec_valore")), _
+                      NTSCDec(dtr("ec_pmqtadis")), NTSCDec(dtr("ec_pmvaldis")), NTSCStr(dtr("ec_pmsalcon")))
             Return True
         Catch ex As Exception
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))

@@ -16,7 +16,7 @@ Partial Public Class CLDMGDOCU
         If bBlocca Then EseguiPar("UPDATE tabnuma SET tb_numval = tb_numval" & strWhereNuma, dbConn, strDitta, strTipo, strSerie, nAnno)
         Dim dttTmp As DataTable = LeggiPar("SELECT tb_numval FROM tabnuma" & strWhereNuma, dbConn, strDitta, strTipo, strSerie, nAnno)
         If dttTmp.Rows.Count = 0 Then Return -1
-        Return NTSCInt(dttTmp.Rows(0)!tb_numval)
+        Return NTSCInt(dttTmp.Rows(0).Item("tb_numval"))
     End Function
 
     ''' <summary>
@@ -87,11 +87,15 @@ Partial Public Class CLDMGDOCU
     ' (names separated by commas). The rest (xx_, xxo_ ...) lives only in memory.
     Private Shared Function CampiInsert(ByVal dtt As DataTable, ByVal strPrefDb As String, ByVal strEscludi As String, _
                                         ByVal strPrefDt As String) As List(Of DataColumn)
-        Dim strEscl() As String = strEscludi.Split(","c).Select(Function(s) s.Trim.ToLower).ToArray
-        Return dtt.Columns.Cast(Of DataColumn).Where(Function(dtc) Not strEscl.Contains(dtc.ColumnName.ToLower) AndAlso _
-            (dtc.ColumnName.ToLower = "codditt" OrElse _
-             (strPrefDt <> "" AndAlso dtc.ColumnName.StartsWith(strPrefDt, StringComparison.OrdinalIgnoreCase)) OrElse _
-             dtc.ColumnName.StartsWith(strPrefDb, StringComparison.OrdinalIgnoreCase))).ToList
+        Dim strEscl As String = "," & strEscludi.Replace(" ", "").ToLower & ","
+        Dim dtcCampi As New List(Of DataColumn)
+        For Each dtc As DataColumn In dtt.Columns
+            If strEscl.Contains("," & dtc.ColumnName.ToLower & ",") Then Continue For
+            If dtc.ColumnName.ToLower = "codditt" OrElse _
+               (strPrefDt <> "" AndAlso dtc.ColumnName.StartsWith(strPrefDt, StringComparison.OrdinalIgnoreCase)) OrElse _
+               dtc.ColumnName.StartsWith(strPrefDb, StringComparison.OrdinalIgnoreCase) Then dtcCampi.Add(dtc)
+        Next
+        Return dtcCampi
     End Function
 
     ''' <summary>
@@ -108,7 +112,7 @@ Partial Public Class CLDMGDOCU
             End If
             If dttAlias IsNot Nothing Then
                 Dim dtrAlias() As DataRow = dttAlias.Select("datatable = " & CStrSQL(dtc.ColumnName))
-                If dtrAlias.Length > 0 Then strCampo = NTSCStr(dtrAlias(0)!database)
+                If dtrAlias.Length > 0 Then strCampo = NTSCStr(dtrAlias(0).Item("database"))
             End If
             strCampi.Add(strCampo)
         Next
@@ -118,7 +122,11 @@ Partial Public Class CLDMGDOCU
     ''' <summary>"(v1, v2, ...)": the values of dtr as SQL literals, in the order of GetQueryInsertField.</summary>
     Public Function GetQueryInsertValue(ByVal dtt As DataTable, ByVal dtr As DataRow, ByVal strPrefDb As String, _
                                         Optional ByVal strEscludi As String = "", Optional ByVal strPrefDt As String = "") As String
-        Return "(" & String.Join(", ", CampiInsert(dtt, strPrefDb, strEscludi, strPrefDt).Select(Function(dtc) ValoreSQL(dtr(dtc), dtc.DataType))) & ")"
+        Dim strValori As New List(Of String)
+        For Each dtc As DataColumn In CampiInsert(dtt, strPrefDb, strEscludi, strPrefDt)
+            strValori.Add(ValoreSQL(dtr(dtc), dtc.DataType))
+        Next
+        Return "(" & String.Join(", ", strValori) & ")"
     End Function
 
     Private Shared Function ValoreSQL(ByVal oValore As Object, ByVal tpCampo As Type) As String

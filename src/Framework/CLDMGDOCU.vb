@@ -62,7 +62,7 @@ Partial Public Class CLDMGDOCU
         For i As Integer = 0 To oValori.Length - 1
             Dim dbPar As DbParameter = dbCmd.CreateParameter
             dbPar.ParameterName = "@p" & i
-            dbPar.Value = If(oValori(i), DBNull.Value)
+            dbPar.Value = IIf(oValori(i) Is Nothing, DBNull.Value, oValori(i))
             dbCmd.Parameters.Add(dbPar)
         Next
         Return dbCmd
@@ -101,13 +101,17 @@ Partial Public Class CLDMGDOCU
 
     ' "@pN, @pN+1, ...": nQuanti parameter names from @p(nPrimo) on, e.g. a VALUES list.
     Private Shared Function NomiPar(ByVal nPrimo As Integer, ByVal nQuanti As Integer) As String
-        Return String.Join(", ", Enumerable.Range(nPrimo, nQuanti).Select(Function(i) "@p" & i))
+        Dim strNomi As String = ""
+        For i As Integer = nPrimo To nPrimo + nQuanti - 1
+            strNomi &= IIf(i = nPrimo, "", ", ").ToString & "@p" & i
+        Next
+        Return strNomi
     End Function
 
     ' A date as a parameter's value, as CDataSQL writes it: the day alone, Nothing (NULL) when empty.
     Private Shared Function DataPar(ByVal oValue As Object) As Object
         Dim dtValue As Date = NTSCDate(oValue)
-        Return If(dtValue = Date.MinValue, Nothing, CObj(dtValue.Date))
+        Return IIf(dtValue = Date.MinValue, Nothing, dtValue.Date)
     End Function
 
     Public Function OpenRecordset(ByVal strSQL As String) As DataTable
@@ -143,13 +147,13 @@ Partial Public Class CLDMGDOCU
     ''' <summary>Decimals of amounts in currency nValuta (0: the company's own).</summary>
     Public Function TrovaNdec(ByVal nValuta As Integer) As Integer
         If nValuta = 0 Then Return oApp.NDecImporti
-        Return NTSCInt(LeggiPar("SELECT tb_ndec FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0)!tb_ndec)
+        Return NTSCInt(LeggiPar("SELECT tb_ndec FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0).Item("tb_ndec"))
     End Function
 
     ''' <summary>Decimals of unit prices in currency nValuta (0: the company's own).</summary>
     Public Function TrovaNdecSuPrzUn(Optional ByVal nValuta As Integer = 0) As Integer
         If nValuta = 0 Then Return oApp.NDecPrzUn
-        Return NTSCInt(LeggiPar("SELECT tb_ndecpu FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0)!tb_ndecpu)
+        Return NTSCInt(LeggiPar("SELECT tb_ndecpu FROM tabvalu WHERE tb_codvalu = @p0", Nothing, nValuta).Rows(0).Item("tb_ndecpu"))
     End Function
 
     ''' <summary>A setting of a program, from the settings table; the default when it is not there.</summary>
@@ -167,7 +171,7 @@ Partial Public Class CLDMGDOCU
                                            " AND sb_sezione = @p2 AND sb_sottosez = @p3 AND sb_chiave = @p4", Nothing, _
                                            strDitta, strProgramma, strSezione, strSottosezione, strChiave)
         If dttTmp.Rows.Count = 0 Then Return strDefault
-        Return NTSCStr(dttTmp.Rows(0)!sb_valore)
+        Return NTSCStr(dttTmp.Rows(0).Item("sb_valore"))
     End Function
 
     ''' <summary>

@@ -99,10 +99,15 @@ Namespace CLN__STD
         End Function
 
         '--- Errors and custom classes --------------------------------------------------------------
-        ''' <summary>The message for an exception, with the SQL text when one is given.</summary>
+        ''' <summary>
+        ''' The message for an exception, with the SQL text when one is given. An exception that these classes
+        ''' built already (NTSException, SOLNONEXException), which each level of a call catches and throws
+        ''' again, keeps its message as it is.
+        ''' </summary>
         Public Function GestError(ByVal ex As Exception, ByVal oCaller As Object, Optional ByVal strSQL As String = "", _
                                   Optional ByVal strInfoError As String = "", Optional ByVal strMsgAgg As String = "", _
                                   Optional ByVal bMostra As Boolean = True) As String
+            If TypeOf ex Is NTSException OrElse TypeOf ex Is SOLNONEXException Then Return ex.Message
             Dim strMsg As String = ex.Message
             If oCaller IsNot Nothing Then strMsg = oCaller.GetType.Name & ": " & strMsg
             If strInfoError <> "" Then strMsg = strInfoError & " - " & strMsg
@@ -119,11 +124,16 @@ Namespace CLN__STD
         Public Function CheckInvokeCustomFunction(ByVal oCustomClass As Object, ByVal oCaller As Object, ByVal mbCaller As MethodBase, _
                                                   ByVal oParams As ArrayList, ByRef oOut As Object) As Boolean
             If oCustomClass Is Nothing Then Return False
-            Dim tpCaller() As Type = mbCaller.GetParameters.Select(Function(p) p.ParameterType).ToArray
+            Dim piCaller() As ParameterInfo = mbCaller.GetParameters
             Dim miFound As MethodInfo = Nothing
             For Each mi As MethodInfo In oCustomClass.GetType.GetMethods(BindingFlags.Public Or BindingFlags.Instance)
-                If mi.Name <> mbCaller.Name OrElse mi.GetParameters.Length <> tpCaller.Length Then Continue For
-                If miFound Is Nothing OrElse mi.GetParameters.Select(Function(p) p.ParameterType).SequenceEqual(tpCaller) Then miFound = mi
+                Dim piCustom() As ParameterInfo = mi.GetParameters
+                If mi.Name <> mbCaller.Name OrElse piCustom.Length <> piCaller.Length Then Continue For
+                Dim bStessiTipi As Boolean = True
+                For i As Integer = 0 To piCaller.Length - 1
+                    If Not piCustom(i).ParameterType.Equals(piCaller(i).ParameterType) Then bStessiTipi = False
+                Next
+                If miFound Is Nothing OrElse bStessiTipi Then miFound = mi
             Next
             If miFound Is Nothing Then Return False
             Dim oArgs() As Object = oParams.ToArray
