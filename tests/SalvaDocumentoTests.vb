@@ -269,7 +269,10 @@ Public Class SalvaDocumentoTests
         Dim strTab() As String = {"testmag", "movmag", "keymag", "artpro", "tabnuma"}
 
         ' The second CONAI row repeats the key of the first: its INSERT fails after the lines and the stock were written.
-        Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, strError))
+        ' The levels of the save each catch and throw it again; the message tells it once, with its statement.
+        Dim ex As CLN__STD.NTSException = Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, strError))
+        Assert.StartsWith("SytaVan - CLDVEBOLL: Duplicate entry", ex.Message)
+        Assert.Equal(ex.Message.IndexOf("SQL: INSERT INTO movcona"), ex.Message.LastIndexOf("SQL: "))
         Assert.Equal(0, strTab.Sum(Function(t) Conta(strDitta, t)))
 
         ds.Tables("MOVCONA").Rows(1).Delete()
