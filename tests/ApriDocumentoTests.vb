@@ -7,8 +7,7 @@ Public Class ApriDocumentoTests
     ''' <summary>A row keyed codditt, type, 2026, series " ", number under the table's prefix, plus the given columns.</summary>
     Private Shared Sub Ins(ByVal strTabella As String, ByVal strPref As String, ByVal strDitta As String, ByVal strTipo As String, _
                            ByVal lNumdoc As Integer, ByVal ParamArray oCampi() As Object)
-        Inserisci(strTabella, New Object() {"codditt", strDitta, strPref & "tipork", strTipo, strPref & "anno", 2026, _
-                  strPref & "serie", " ", strPref & "numdoc", lNumdoc}.Concat(oCampi).ToArray)
+        Inserisci(strTabella, Chiave(strPref, strDitta, strTipo, lNumdoc).Concat(oCampi).ToArray)
     End Sub
 
     Private Shared Function Apri(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer, _

@@ -6,20 +6,6 @@ Public Class CancellaDocumentoTests
 
     Private Shared ReadOnly dtInizio As New Date(2026, 1, 1)
 
-    Private Shared Function Salva(ByVal ds As DataSet, ByVal strState As String, ByRef strError As String, _
-                                  Optional ByVal bImportExport As Boolean = False, Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
-        Return If(oCl, NuovaClasse()).SalvaDocumento(ds, strState, False, False, False, bImportExport, dtInizio, False, False, strError)
-    End Function
-
-    ''' <summary>The rows of a table of the company (the columns given), in their order.</summary>
-    Private Shared Function Tab(ByVal strDitta As String, ByVal strCampi As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As String()
-        Return S.Righe("SELECT " & strCampi & " FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd & " ORDER BY " & strCampi)
-    End Function
-
-    Private Shared Function Ordine(ByVal nRiga As Integer) As Object()
-        Return {"ec_ortipo", "O", "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 3, "ec_orriga", nRiga}
-    End Function
-
     Private Shared Sub Stock(ByVal strDitta As String, ByVal ParamArray dQuant() As Decimal)
         Inserisci("artpro", "codditt", strDitta, "ap_codart", "ART", "ap_magaz", 1, "ap_fase", 0, "ap_esist", 10)
         For i As Integer = 0 To dQuant.Length - 1
@@ -43,7 +29,7 @@ Public Class CancellaDocumentoTests
         Dim nCau As Integer = S.Causale(strDitta, -1)
         Stock(strDitta, 4D)
         Dim ds As DataSet = S.Documento(strDitta, "B", 1)
-        S.Linea(ds, 1, 1, nCau, 4D, Ordine(1))
+        S.Linea(ds, 1, 1, nCau, 4D, Ordine("O", 1))
         S.Linea(ds, 2, 1, nCau, 3D)
         Dim strError As String = ""
         Assert.True(Salva(ds, "N", strError), strError)
@@ -77,7 +63,7 @@ Public Class CancellaDocumentoTests
         S.Linea(ds, 1, 1, nCau, 2D)
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, "N", strError, True), strError)
+        Assert.True(Salva(ds, "N", strError, bNuovoDaImportExport:=True), strError)
         Assert.Equal({"1|2.000000"}, Tab(strDitta, "mm_riga, mm_quant", "movmag"))
         Assert.Equal({"1|1001"}, Tab(strDitta, "tm_numdoc, tm_conto", "testmag"))
         Assert.Equal({"-2.000000"}, Tab(strDitta, "ap_esist", "artpro"))
@@ -91,7 +77,7 @@ Public Class CancellaDocumentoTests
         Stock(strDitta, 10D)
         Inserisci("tabpecs", "codditt", strDitta, "tb_codpecs", 1, "tb_agganmatr", "S", "tb_agganmatrtpbf", "")
         Dim ds As DataSet = S.Documento(strDitta, "B", 1)
-        S.Linea(ds, 1, 1, S.Causale(strDitta, -1, " ", 1), 4D, Ordine(1).Concat({"ec_magaz2", 5, "ec_causale2", S.Causale(strDitta, 1)}).ToArray)
+        S.Linea(ds, 1, 1, S.Causale(strDitta, -1, " ", 1), 4D, Ordine("O", 1).Concat({"ec_magaz2", 5, "ec_causale2", S.Causale(strDitta, 1)}).ToArray)
         S.Riga(ds, "MOVCLA", "codditt", strDitta, "mc_outipo", "B", "mc_ouanno", 2026, "mc_ouserie", " ", "mc_ounum", 1, "mc_ouriga", 1)
         S.Riga(ds, "MOVCONA", "codditt", strDitta, "mma_tipork", "B", "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 1, "mma_riga", 1, "mma_rigaa", 1)
         S.Riga(ds, "MOVMATR", "codditt", strDitta, "mma_tipork", "B", "mma_anno", 2026, "mma_serie", " ", "mma_numdoc", 1, "mma_riga", 1, "mma_rigaa", 1, _
@@ -138,21 +124,6 @@ Public Class CancellaDocumentoTests
     End Sub
 
     <Fact>
-    Public Sub DocStornaImportExportTogliePoiLeQuantitaDelDocumento()
-        Dim strDitta As String = NuovaDitta()
-        Stock(strDitta, 4D)
-        Dim ds As DataSet = S.Documento(strDitta, "B", 1)
-        S.Linea(ds, 1, 1, S.Causale(strDitta, -1), 4D, Ordine(1))
-        Dim strError As String = ""
-        Assert.True(Salva(ds, "N", strError), strError)
-
-        Assert.True(NuovaClasse().DocStornaImportExport(strDitta, False, dtInizio.ToShortDateString, "B", 2026, " ", 1, strError), strError)
-        Assert.Equal({"10.000000"}, Tab(strDitta, "ap_esist", "artpro"))
-        Assert.Equal({"0.000000|C"}, Tab(strDitta, "mo_quaeva, mo_flevas", "movord"))
-        Assert.Equal(1, S.Conta(strDitta, "movmag"))
-    End Sub
-
-    <Fact>
     Public Sub IlNumeroTornaLiberoSoloSeEraLUltimo()
         Dim strDitta As String = NuovaDitta()
         Dim oCl As CLDVEBOLL = NuovaClasse()
@@ -170,7 +141,7 @@ Public Class CancellaDocumentoTests
         With dsL.Tables("TESTA").Rows(0)
             !et_alfpro = "X" : !et_nregiva = 2 : !et_numprot = 1
         End With
-        Assert.True(S.Salva(dsL, strError, True), strError)
+        Assert.True(Salva(dsL, "N", strError, bAggnumprot:=True), strError)
         Assert.Equal(2, oCl.LegNuma(strDitta, "P", "AX002", 2026, False, Nothing))
         Assert.True(Salva(dsL, "D", strError), strError)
         Assert.Equal({1, 1}, {oCl.LegNuma(strDitta, "P", "AX002", 2026, False, Nothing), oCl.LegNuma(strDitta, "L", " ", 2026, False, Nothing)})
@@ -261,7 +232,7 @@ Public Class CancellaDocumentoTests
 
         ' A step of DeleteDoc refuses after the linked documents went: all is rolled back.
         Dim oCl As New ContrattoRifiutato With {.oApp = NuovaClasse().oApp}
-        Assert.False(Salva(ds, "D", strError, False, oCl))
+        Assert.False(Salva(ds, "D", strError, oCl:=oCl))
         Assert.Equal(strPrima, Stato())
         Assert.Equal(2, oCl.LegNuma(strDitta, "B", " ", 2026, False, Nothing))
     End Sub

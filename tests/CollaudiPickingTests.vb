@@ -3,19 +3,9 @@ Imports S = SytaVan.Tests.SalvaDocumentoTests
 ''' <summary>Issue 7: quality inspections, picking, pallets and labels.</summary>
 Public Class CollaudiPickingTests
 
-    ''' <summary>Saves ds in strState under quality control (bModSQ).</summary>
-    Private Shared Sub SalvaSQ(ByVal ds As DataSet, ByVal strState As String)
-        Dim strError As String = ""
-        Assert.True(NuovaClasse().SalvaDocumento(ds, strState, False, False, False, False, New Date(2026, 1, 1), False, False, strError, False, True), strError)
-    End Sub
-
-    Private Shared Function Tab(ByVal strDitta As String, ByVal strCampi As String, ByVal strTab As String) As String()
-        Return S.Righe("SELECT " & strCampi & " FROM " & strTab & " WHERE codditt = '" & strDitta & "' ORDER BY " & strCampi)
-    End Function
-
     ''' <summary>A received delivery note (M) of supplier 1001 with header causale nCau; lines are added by the test.</summary>
-    Private Shared Function Ricevuto(ByVal strDitta As String, ByVal nCau As Integer) As DataSet
-        Dim ds As DataSet = S.Documento(strDitta, "M", 1)
+    Private Shared Function Ricevuto(ByVal strDitta As String, ByVal nCau As Integer, Optional ByVal lNumdoc As Integer = 1) As DataSet
+        Dim ds As DataSet = S.Documento(strDitta, "M", lNumdoc)
         ds.Tables("TESTA").Columns.Add("et_causale", GetType(Integer))
         ds.Tables("TESTA").Columns.Add("et_magimp", GetType(Integer))
         ds.Tables("TESTA").Rows(0)!et_causale = nCau
@@ -49,8 +39,9 @@ Public Class CollaudiPickingTests
         Dim ds As DataSet = Ricevuto(strDitta, S.Causale(strDitta, 1))
         S.Linea(ds, 1, 1, S.Causale(strDitta, 1), 50D, "ec_flcom", "S")
         S.Linea(ds, 2, 1, S.Causale(strDitta, 1), 5D, "ec_flcom", "N")
+        Dim strError As String = ""
 
-        SalvaSQ(ds, "N")
+        Assert.True(Salva(ds, "N", strError, bModSQ:=True), strError)
         ' 50 falls in the band up to 100, which asks for 11.
         Assert.Equal({"2026|1|3|4|5|6|11.000000|0.000000|C"}, Tab(strDitta, "ce_annocoll, ce_progrcoll, ce_codtcon, ce_codpcam, ce_codclaq, ce_codlivq, ce_qtadacon, ce_qtacontr, ce_result", "collaudi"))
         Assert.Equal({"2026|1|0|C"}, Tab(strDitta, "csl_annocoll, csl_progrcoll, csl_sottolotto, csl_result", "collsotl"))
@@ -64,21 +55,19 @@ Public Class CollaudiPickingTests
     End Sub
 
     <Fact>
-    Public Sub CercaContrdaPrendeLAccordoPiuPrecisoInVigore()
+    Public Sub IlCollaudoPrendeLAccordoInVigoreAllaDataDelDocumento()
         Dim strDitta As String = NuovaDitta()
         Contratti(strDitta)
-        Dim oCl As CLDVEBOLL = NuovaClasse()
-        Dim n(3) As Integer
-        Dim Cerca = Function(lConto As Integer, strData As String) oCl.CercaContrda(strDitta, "BSVEBOLL", "M", 1, lConto, 0, "ART", 7, 0, strData, True, n(0), n(1), n(2), n(3), Nothing)
-
-        Assert.True(Cerca(1001, New Date(2026, 3, 1).ToShortDateString))
-        Assert.Equal({3, 4, 5, 6}, n)
+        Dim strError As String = ""
         ' In mid January the supplier's old agreement has ended and the new one has not started: the generic one.
-        Assert.True(Cerca(1001, New Date(2026, 1, 15).ToShortDateString))
-        Assert.Equal({9, 0, 0, 0}, n)
-        ' Nothing in force in 2024: all 0 (an inspection without a plan), and still True.
-        Assert.True(Cerca(1001, New Date(2024, 3, 1).ToShortDateString))
-        Assert.Equal({0, 0, 0, 0}, n)
+        ' Nothing is in force in 2024: an inspection of type 0, without a plan.
+        For Each oDoc As Object() In {New Object() {1, New Date(2026, 1, 15)}, New Object() {2, New Date(2024, 3, 1)}}
+            Dim ds As DataSet = Ricevuto(strDitta, S.Causale(strDitta, 1), CInt(oDoc(0)))
+            ds.Tables("TESTA").Rows(0)!et_datdoc = oDoc(1)
+            S.Linea(ds, 1, 1, S.Causale(strDitta, 1), 10D, "ec_flcom", "S")
+            Assert.True(Salva(ds, "N", strError, bModSQ:=True), strError)
+        Next
+        Assert.Equal({"0|0", "9|0"}, Tab(strDitta, "ce_codtcon, ce_codpcam", "collaudi"))
     End Sub
 
     <Fact>
@@ -88,17 +77,18 @@ Public Class CollaudiPickingTests
         Dim ds As DataSet = Ricevuto(strDitta, S.Causale(strDitta, 1))
         S.Linea(ds, 1, 1, S.Causale(strDitta, 1), 10D, "ec_flcom", "S")
         S.Linea(ds, 2, 1, S.Causale(strDitta, 1), 2D, "ec_flcom", "S")
-        SalvaSQ(ds, "N")
+        Dim strError As String = ""
+        Assert.True(Salva(ds, "N", strError, bModSQ:=True), strError)
         Assert.Equal({"1|1", "2|2"}, Tab(strDitta, "cm_riga, cm_progrcoll", "keycoll"))
 
         ' Line 1 changes quantity: its inspection goes and a new one is numbered; line 2 keeps its own.
         ds.Tables("CORPO").Rows(0)!ec_quant = 50D
-        SalvaSQ(ds, "U")
+        Assert.True(Salva(ds, "U", strError, bModSQ:=True), strError)
         Assert.Equal({"1|3", "2|2"}, Tab(strDitta, "cm_riga, cm_progrcoll", "keycoll"))
         Assert.Equal({"2|2.000000", "3|11.000000"}, Tab(strDitta, "ce_progrcoll, ce_qtadacon", "collaudi"))
         Assert.Equal({"2", "3"}, Tab(strDitta, "csl_progrcoll", "collsotl"))
 
-        SalvaSQ(ds, "D")
+        Assert.True(Salva(ds, "D", strError, bModSQ:=True), strError)
         Assert.All({"keycoll", "collaudi", "collsotl", "valcoll"}, Sub(t) Assert.Equal(0, S.Conta(strDitta, t)))
     End Sub
 
@@ -109,9 +99,10 @@ Public Class CollaudiPickingTests
         NuovaClasse().Execute("UPDATE tabcaum SET tb_causec = 1 WHERE codditt = '" & strDitta & "' AND tb_codcaum = " & nCau)
         Dim ds As DataSet = Ricevuto(strDitta, nCau)
         S.Linea(ds, 1, 1, nCau, 10D, "ec_flcom", "S")
-        SalvaSQ(ds, "N")
+        Dim strError As String = ""
+        Assert.True(Salva(ds, "N", strError, bModSQ:=True), strError)
 
-        SalvaSQ(ds, "D")
+        Assert.True(Salva(ds, "D", strError, bModSQ:=True), strError)
         Assert.Equal(0, S.Conta(strDitta, "keycoll"))
         Assert.Equal({1, 1}, {"collaudi", "collsotl"}.Select(Function(t) S.Conta(strDitta, t)))
     End Sub
@@ -142,13 +133,13 @@ Public Class CollaudiPickingTests
         Assert.True(oCl.CheckNotaPrelVistatoDB(strDitta, 2026, " ", 1, dtt))
         Assert.Equal(0, dtt.Rows.Count)
         Dim strError As String = ""
-        Assert.True(S.Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal({"5|S", "6|N"}, Tab(strDitta, "tb_codpick, tb_chiuso", "tabpick"))
         Assert.Equal({"5|1|S|5.000000", "5|2|S|5.000000", "6|1| |0.000000"}, Tab(strDitta, "tp_idpick, tp_rigapick, tp_vistato, tp_totcoll", "testpic"))
         Assert.True(oCl.CheckNotaPrelVistatoDB(strDitta, 2026, " ", 1, dtt))
-        Assert.Equal({"S"}, S.Testo(dtt))
+        Assert.Equal({"S"}, Testo(dtt))
         Assert.True(oCl.StatoPickingRicevimento(strDitta, 6, dtt))
-        Assert.Equal({"N"}, S.Testo(dtt))
+        Assert.Equal({"N"}, Testo(dtt))
     End Sub
 
     <Fact>
@@ -186,7 +177,7 @@ Public Class CollaudiPickingTests
         Dim dtt As DataTable = Nothing
 
         Assert.True(oCl.GetDettaglioEvasioneNota(strDitta, "W", 2026, " ", 4, 1, dtt))
-        Assert.Equal({"B|2026| |1|1|1.000000|5.000000", "B|2026| |2|1|2.000000|5.000000"}, S.Testo(dtt).OrderBy(Function(s) s).ToArray)
+        Assert.Equal({"B|2026| |1|1|1.000000|5.000000", "B|2026| |2|1|2.000000|5.000000"}, Testo(dtt).OrderBy(Function(s) s).ToArray)
         Assert.True(oCl.GetNoteDiPrelievoDaOrdine(strDitta, "R", 2026, " ", 9, 1, dtt))
         Assert.Equal({"1|S", "1|S", "2|N"}, dtt.Rows.Cast(Of DataRow).Select(Function(r) r!mm_riga.ToString & "|" & r!xx_evaso.ToString).OrderBy(Function(s) s).ToArray)
         ' SN1: 5 on the note less the 2 delivered by B 1 (B 2 is the document being read); SN2 is all delivered.

@@ -5,11 +5,11 @@ Imports SytaVan.Tests.SalvaDocumentoTests
 Public Class ControlliTests
 
     Private Shared Sub Tm(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer, ByVal ParamArray oAltri() As Object)
-        Inserisci("testmag", New Object() {"codditt", strDitta, "tm_tipork", strTipo, "tm_anno", 2026, "tm_serie", " ", "tm_numdoc", lNumdoc}.Concat(oAltri).ToArray)
+        Inserisci("testmag", Chiave("tm_", strDitta, strTipo, lNumdoc).Concat(oAltri).ToArray)
     End Sub
 
     Private Shared Sub Mm(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer, ByVal nRiga As Integer, ByVal ParamArray oAltri() As Object)
-        Inserisci("movmag", New Object() {"codditt", strDitta, "mm_tipork", strTipo, "mm_anno", 2026, "mm_serie", " ", "mm_numdoc", lNumdoc, "mm_riga", nRiga}.Concat(oAltri).ToArray)
+        Inserisci("movmag", Chiave("mm_", strDitta, strTipo, lNumdoc).Concat({"mm_riga", nRiga}).Concat(oAltri).ToArray)
     End Sub
 
     ''' <summary>The fields of a movcla row: line 1 of load strIn lIn, taken by line 1 of strOu lOu.</summary>
@@ -228,13 +228,11 @@ Public Class ControlliTests
     Public Sub IntraContabilitaAnaliticaGiftCardEPunti()
         Dim strDitta As String = NuovaDitta()
         Dim oCl As CLDVEBOLL = NuovaClasse()
-        Dim Chiave = Function(strPref As String, n As Integer) New Object() {"codditt", strDitta, strPref & "tipork", "A", strPref & "anno", 2026, _
-                                                                             strPref & "serie", " ", strPref & "numdoc", n}
-        Inserisci("intrac", Chiave("ik_tm", 1))
-        Inserisci("priana2", Chiave("pa2_mm", 1).Concat({"pa2_progr", 1, "pa2_numreg", 0}).ToArray)
-        Inserisci("priana2", Chiave("pa2_mm", 2).Concat({"pa2_progr", 2, "pa2_numreg", 9}).ToArray)
-        Inserisci("movgift", Chiave("mg_", 1))
-        Inserisci("movpunti", Chiave("mp_", 2))
+        Inserisci("intrac", Chiave("ik_tm", strDitta, "A", 1))
+        Inserisci("priana2", Chiave("pa2_mm", strDitta, "A", 1).Concat({"pa2_progr", 1, "pa2_numreg", 0}).ToArray)
+        Inserisci("priana2", Chiave("pa2_mm", strDitta, "A", 2).Concat({"pa2_progr", 2, "pa2_numreg", 9}).ToArray)
+        Inserisci("movgift", Chiave("mg_", strDitta, "A", 1))
+        Inserisci("movpunti", Chiave("mp_", strDitta, "A", 2))
 
         Assert.Equal({True, False}, {1, 2}.Select(Function(n) oCl.CheckDatiIntra(strDitta, "A", 2026, " ", n)))
         ' Only a line already registered in general accounting counts.
@@ -259,14 +257,14 @@ Public Class ControlliTests
                           Return Testo(dtt).Concat(Testo(dttMm)).ToArray
                       End Function
 
-        Assert.True(Salva(dsCar, strError), strError)
+        Assert.True(Salva(dsCar, "N", strError), strError)
         ' The load only links itself.
         Assert.Empty(Blocchi())
 
         Dim dsSca As DataSet = Documento(strDitta, "M", 1)
         Linea(dsSca, 1, 1, Causale(strDitta, -1), 4D, "ec_cltipo", "B", "ec_clanno", 2026, "ec_clserie", " ", "ec_clnum", 1, "ec_clriga", 1)
         Riga(dsSca, "MOVCLA", Cla(strDitta, "B", 1, "M", 1, 4D, -1, "ART"))
-        Assert.True(Salva(dsSca, strError), strError)
+        Assert.True(Salva(dsSca, "N", strError), strError)
 
         Assert.Equal({"M|2026| |1|1", "M|2026| |1|1"}, Blocchi())
         Dim dtt4 As DataTable = Nothing
@@ -294,7 +292,7 @@ Public Class ControlliTests
         Dim strError As String = ""
         Dim strCorr As String = "SELECT tm_flfatt, tm_tiporkfat, tm_annfat, tm_numfat, tm_datfat FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'C'"
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal({"S|D|2026|1|" & New Date(2026, 3, 10).ToString(CultureInfo.InvariantCulture)}, Righe(strCorr))
         Assert.True(NuovaClasse().VerificaInEvasioneFattFigurativa(strDitta, "D", 2026, " ", 1))
 
@@ -318,7 +316,7 @@ Public Class ControlliTests
                   End Function
 
         ' The shorter overloads pass bModDII and bCollegaMG_DI as False.
-        Assert.True(Salva(Doc(1), strError), strError)
+        Assert.True(Salva(Doc(1), "N", strError), strError)
         Assert.Equal("N", Chiusa())
         Assert.True(NuovaClasse().SalvaDocumento(Doc(2), "N", False, False, False, False, New Date(2026, 1, 1), False, False, strError, _
                                                  False, False, False, "", False, True, True), strError)

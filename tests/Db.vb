@@ -1,4 +1,5 @@
 Imports System.Data.Common
+Imports System.Globalization
 Imports System.Threading
 
 ''' <summary>
@@ -43,6 +44,40 @@ Public Module Db
 
     Public Function Leggi(ByVal strSQL As String) As DataTable
         Return NuovaClasse().OpenRecordset(strSQL)
+    End Function
+
+    Public Function Righe(ByVal strSQL As String) As String()
+        Return Testo(Leggi(strSQL))
+    End Function
+
+    ''' <summary>Each row as its values joined by "|".</summary>
+    Public Function Testo(ByVal dtt As DataTable) As String()
+        Return dtt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
+    End Function
+
+    ''' <summary>The rows of a table of the company (the columns given), in their order.</summary>
+    Public Function Tab(ByVal strDitta As String, ByVal strCampi As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As String()
+        Return Righe("SELECT " & strCampi & " FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd & " ORDER BY " & strCampi)
+    End Function
+
+    ''' <summary>The key fields of a document (or of one of its lines) in 2026 with a blank series, under the table's prefix.</summary>
+    Public Function Chiave(ByVal strPref As String, ByVal strDitta As String, ByVal strTipo As String, ByVal lNum As Integer) As Object()
+        Return {"codditt", strDitta, strPref & "tipork", strTipo, strPref & "anno", 2026, strPref & "serie", " ", strPref & "numdoc", lNum}
+    End Function
+
+    ''' <summary>The fields of a document line that fulfils line nRiga of order strTipo 2026/3.</summary>
+    Public Function Ordine(ByVal strTipo As String, ByVal nRiga As Integer) As Object()
+        Return {"ec_ortipo", strTipo, "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 3, "ec_orriga", nRiga}
+    End Function
+
+    ''' <summary>Saves ds in strState as the document screens do (financial year from 1/1/2026), with the options given.</summary>
+    Public Function Salva(ByVal ds As DataSet, ByVal strState As String, ByRef strError As String, Optional ByVal bModPM As Boolean = False, _
+                          Optional ByVal bModTCO As Boolean = False, Optional ByVal bNuovoDaImportExport As Boolean = False, _
+                          Optional ByVal bAggnumprot As Boolean = False, Optional ByVal bCa2 As Boolean = False, _
+                          Optional ByVal bModSQ As Boolean = False, Optional ByVal strNetProDB As String = "", _
+                          Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
+        Return If(oCl, NuovaClasse()).SalvaDocumento(ds, strState, bModPM, bModTCO, False, bNuovoDaImportExport, New Date(2026, 1, 1), False, _
+                                                    bAggnumprot, strError, bCa2, bModSQ, False, strNetProDB)
     End Function
 
 End Module

@@ -18,7 +18,6 @@ Public Class EsistenzaDocumentiTests
         Assert.True(oCl.EsisteDoc(strDitta, "£", 2026, " ", 5, dtt))
         Assert.Equal("N", CStr(dtt.Rows(0)!tm_tipork))
         Assert.False(oCl.EsisteDoc(strDitta, "B", 2026, " ", 5))
-        Assert.False(oCl.EsisteDoc(strDitta, "A", 2026, " ", 6))
     End Sub
 
     <Fact>

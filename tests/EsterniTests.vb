@@ -6,13 +6,6 @@ Public Class EsterniTests
 
     Private Const strNetPro As String = "sytavan_netpro"
 
-    Private Shared Function Salva(ByVal ds As DataSet, ByVal strState As String, ByVal bCa2 As Boolean, ByVal strNetProDB As String) As String
-        Dim strError As String = ""
-        Assert.True(NuovaClasse().SalvaDocumento(ds, strState, False, False, False, False, New Date(2026, 1, 1), False, False, strError, _
-                                                 bCa2, False, False, strNetProDB), strError)
-        Return strError
-    End Function
-
     Private Shared Function UltimoTTKey() As Integer
         Dim dtt As DataTable = Leggi("SELECT ti_instid FROM tblinstid WHERE ti_nome = 'TTKEYS'")
         Return If(dtt.Rows.Count = 0, 0, CInt(dtt.Rows(0)(0)))
@@ -38,10 +31,11 @@ Public Class EsterniTests
     <Fact>
     Public Sub BollaValorizzataScriveLaPrimaNotaAnaliticaConLaChiaveDiTransazione()
         Dim strDitta As String = NuovaDitta()
+        Dim strError As String = ""
         Inserisci("priana2", "codditt", strDitta, "pa2_progr", 7, "pa2_mmtipork", "B", "pa2_mmnumdoc", 99)
         Dim nTTKey As Integer = UltimoTTKey() + 1
 
-        Salva(BollaValorizzata(strDitta, 1), "N", True, "")
+        Assert.True(Salva(BollaValorizzata(strDitta, 1), "N", strError, bCa2:=True), strError)
         ' One entry per valued line, numbered on from the company's last, not yet in general accounting.
         Dim strComune As String = "|" & New Date(2026, 3, 10).ToString(CultureInfo.InvariantCulture) & "|4010|"
         Assert.Equal({"8|0|B|1|1" & strComune & "12|40.000000|" & nTTKey, "9|0|B|1|3" & strComune & "0|10.000000|" & nTTKey}, _
@@ -54,15 +48,16 @@ Public Class EsterniTests
     <Fact>
     Public Sub SenzaValoreOSenzaCa2NessunaPrimaNotaAnalitica()
         Dim strDitta As String = NuovaDitta()
+        Dim strError As String = ""
         Dim nTTKey As Integer = UltimoTTKey()
         Dim ds As DataSet = BollaValorizzata(strDitta, 1)
         ds.Tables("TESTA").Rows(0)!et_flfatt = "S"
 
-        Salva(ds, "N", True, "")
-        Salva(BollaValorizzata(strDitta, 2), "N", False, "")
+        Assert.True(Salva(ds, "N", strError, bCa2:=True), strError)
+        Assert.True(Salva(BollaValorizzata(strDitta, 2), "N", strError), strError)
         Dim dsFattura As DataSet = BollaValorizzata(strDitta, 3)
         dsFattura.Tables("TESTA").Rows(0)!et_tipork = "A"
-        Salva(dsFattura, "N", True, "")
+        Assert.True(Salva(dsFattura, "N", strError, bCa2:=True), strError)
         Assert.Empty(Priana2(strDitta))
         Assert.Equal(nTTKey, UltimoTTKey())
     End Sub
@@ -100,24 +95,27 @@ Public Class EsterniTests
     <Fact>
     Public Sub SalvataggioScriveLoStatoDegliOrdiniNelDatabaseOrdini()
         Dim strDitta As String = NuovaDitta()
+        Dim strError As String = ""
         Dim ds As DataSet = BollaSuOrdine(strDitta)
 
-        Assert.Equal("", Salva(ds, "N", False, strNetPro))
+        Assert.True(Salva(ds, "N", strError, strNetProDB:=strNetPro), strError)
+        Assert.Equal("", strError)
         ' Read from movord after the save: line 1 now fulfilled; the X order is not one the order database keeps.
         Assert.Equal({"O|1|10.000000|10.000000|S", "O|2|5.000000|1.000000|C"}, StatoOrdini(strDitta))
         ' Without an order database nothing is written.
         Dim strAltra As String = NuovaDitta()
-        Salva(BollaSuOrdine(strAltra), "N", False, "")
+        Assert.True(Salva(BollaSuOrdine(strAltra), "N", strError), strError)
         Assert.Equal({"O|1|10.000000|0.000000|C"}, StatoOrdini(strAltra))
     End Sub
 
     <Fact>
     Public Sub CancellazioneRiportaLoStatoDegliOrdiniNelDatabaseOrdini()
         Dim strDitta As String = NuovaDitta()
+        Dim strError As String = ""
         Dim ds As DataSet = BollaSuOrdine(strDitta)
-        Salva(ds, "N", False, strNetPro)
+        Assert.True(Salva(ds, "N", strError, strNetProDB:=strNetPro), strError)
 
-        Salva(ds, "D", False, strNetPro)
+        Assert.True(Salva(ds, "D", strError, strNetProDB:=strNetPro), strError)
         Assert.Equal({"O|1|10.000000|3.000000|C", "O|2|5.000000|0.000000|C"}, StatoOrdini(strDitta))
     End Sub
 

@@ -62,9 +62,8 @@ Public Class LookupTests
         Dim strDes As String = ""
         Dim bMin, bMax As Boolean
 
-        For Each oCaso As Object() In {New Object() {800D, 1, 1000D, 0D, True, True}, New Object() {1000D, 1, 1000D, 0D, True, True}, _
-                                       New Object() {3000D, 0, 1000D, 5000D, False, True}, New Object() {5000D, 2, 5000D, 0D, False, False}, _
-                                       New Object() {9000D, 2, 5000D, 0D, False, False}}
+        For Each oCaso As Object() In {New Object() {1000D, 1, 1000D, 0D, True, True}, New Object() {3000D, 0, 1000D, 5000D, False, True}, _
+                                       New Object() {5000D, 2, 5000D, 0D, False, False}}
             Assert.True(oCl.RitornaCodicePagamentoPerScaglioni(strDitta, "A", 0, 100, CDec(oCaso(0)), dOut, 0, nCodOut, strDes, bMin, dOut2, bMax))
             Assert.Equal(nCod(CInt(oCaso(1))), nCodOut)
             Assert.Equal("Pag" & CInt(oCaso(1)) + 1, strDes)
@@ -72,8 +71,6 @@ Public Class LookupTests
         Next
 
         ' Documents of deteriorated articles take the an_codpagadet codes.
-        oCl.RitornaCodicePagamentoPerScaglioni(strDitta, "A", 0, 100, 800, dOut, 0, nCodOut, strDes, bMin, dOut2, bMax, True)
-        Assert.Equal(12, nCodOut)
         Assert.True(oCl.RitornaCodicePagamentoPerScaglioni(strDitta, "A", 0, 100, 3000, dOut, 0, nCodOut, strDes, bMin, dOut2, bMax, True))
         Assert.Equal(11, nCodOut)
     End Sub

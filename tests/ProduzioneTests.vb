@@ -12,25 +12,6 @@ End Class
 <Collection("Produzione")>
 Public Class ProduzioneTests
 
-    Private Shared Sub Salva(ByVal ds As DataSet, ByVal strState As String, Optional ByVal bModPM As Boolean = False, _
-                             Optional ByVal bModTCO As Boolean = False)
-        Dim strError As String = ""
-        Assert.True(NuovaClasse().SalvaDocumento(ds, strState, bModPM, bModTCO, False, False, New Date(2026, 1, 1), False, False, strError), strError)
-    End Sub
-
-    ''' <summary>The rows of a table of the company (the columns given), in their order.</summary>
-    Private Shared Function Tab(ByVal d As String, ByVal strCampi As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As String()
-        Return S.Righe("SELECT " & strCampi & " FROM " & strTab & " WHERE codditt = '" & d & "'" & strAnd & " ORDER BY " & strCampi)
-    End Function
-
-    Private Shared Function Chiave(ByVal strPref As String, ByVal d As String, ByVal strTipo As String, ByVal lNum As Integer) As Object()
-        Return {"codditt", d, strPref & "tipork", strTipo, strPref & "anno", 2026, strPref & "serie", " ", strPref & "numdoc", lNum}
-    End Function
-
-    Private Shared Function Ordine(ByVal strTipo As String, ByVal nRiga As Integer) As Object()
-        Return {"ec_ortipo", strTipo, "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 3, "ec_orriga", nRiga}
-    End Function
-
     ''' <summary>
     ''' A production load T number 1, invoiced, of product ART (2 on warehouse 1) unloading 4 of C1 (type U), with its
     ''' work-centre row and serials of types T, U and B.
@@ -55,8 +36,9 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub CaricoDiProduzioneScriveLoScaricoULavorazioniEMatricoleERiapre()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Dim ds As DataSet = Carico(d)
-        Salva(ds, "N")
+        Assert.True(Salva(ds, "N", strError), strError)
 
         ' The unload has the load's number, not its invoice.
         Assert.Equal({"T|1|9|0", "U|1|0|1"}, Tab(d, "tm_tipork, tm_numdoc, tm_numfat, tm_datfat IS NULL", "testmag"))
@@ -68,7 +50,7 @@ Public Class ProduzioneTests
 
         ' The screen changes the unloaded quantity and saves again.
         ds.Tables("CORPOIMP").Rows(0)!ec_quant = 3D
-        Salva(ds, "U")
+        Assert.True(Salva(ds, "U", strError), strError)
         Assert.Equal({"T|2.000000", "U|3.000000"}, Tab(d, "mm_tipork, mm_quant", "movmag"))
         Assert.Equal({"ART|2.000000", "C1|-3.000000"}, Tab(d, "ap_codart, ap_esist", "artpro"))
 
@@ -82,16 +64,17 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub CaricoDiProduzioneCancellatoRiportaGiacenzeOrdiniERigheU()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Inserisci("artpro", "codditt", d, "ap_codart", "C1", "ap_magaz", 1, "ap_fase", 0, "ap_esist", 10)
         For Each oOrd() As Object In {New Object() {"H", 1, 5}, New Object() {"Y", 2, 4}}
             Inserisci("movord", "codditt", d, "mo_tipork", oOrd(0), "mo_anno", 2026, "mo_numord", 3, "mo_riga", oOrd(1), _
                       "mo_quant", oOrd(2), "mo_quaeva", 1, "mo_flevas", "C")
         Next
         Dim ds As DataSet = Carico(d)
-        Salva(ds, "N")
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal({"H|3.000000|C", "Y|5.000000|S"}, Tab(d, "mo_tipork, mo_quaeva, mo_flevas", "movord"))
 
-        Salva(ds, "D")
+        Assert.True(Salva(ds, "D", strError), strError)
         Assert.Equal({"C1|10.000000"}, Tab(d, "ap_codart, ap_esist", "artpro", " AND ap_esist <> 0"))
         Assert.Equal({"H|1.000000|C", "Y|1.000000|C"}, Tab(d, "mo_tipork, mo_quaeva, mo_flevas", "movord"))
         Assert.All({"testmag", "testmagc", "movmag", "keymag", "movmatr", "lavcent"}, Sub(t) Assert.Equal(0, S.Conta(d, t)))
@@ -109,16 +92,17 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub TaglieDiCaricoEScaricoMuovonoIProgressiviPerTaglia()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Dim ds As DataSet = Carico(d)
         Taglie(ds, "CORPOTC", "T", "ec_quant01", 1D, "ec_quant02", 1D)
         Taglie(ds, "CORPOIMPTC", "U", "ec_quant03", 4D)
-        Salva(ds, "N", False, True)
+        Assert.True(Salva(ds, "N", strError, bModTCO:=True), strError)
 
         Assert.Equal({"T|1.000000|1.000000|0.000000", "U|0.000000|0.000000|4.000000"}, _
                      Tab(d, "mm_tipork, mm_quant01, mm_quant02, mm_quant03", "movmagtc"))
         Assert.Equal({"ART|1|1.000000|1.000000|0.000000", "C1|1|0.000000|0.000000|-4.000000"}, Tab(d, strTaglie, "lotcprotc"))
 
-        Salva(ds, "D", False, True)
+        Assert.True(Salva(ds, "D", strError, bModTCO:=True), strError)
         Assert.Equal(0, S.Conta(d, "movmagtc"))
         Assert.Equal({"ART|1|0.000000|0.000000|0.000000", "C1|1|0.000000|0.000000|0.000000"}, Tab(d, strTaglie, "lotcprotc"))
     End Sub
@@ -126,6 +110,7 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub UnaRigaATaglieEvadeLaSuaTagliaDellOrdine()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Inserisci("movord", "codditt", d, "mo_tipork", "O", "mo_anno", 2026, "mo_numord", 3, "mo_riga", 1, "mo_quant", 5, "mo_flevas", "C")
         Inserisci("movordtc", "codditt", d, "mo_tipork", "O", "mo_anno", 2026, "mo_numord", 3, "mo_riga", 1, "mo_quant02", 5, "mo_quaeva02", 1)
         Inserisci("lotcprotc", "codditt", d, "apt_codart", "ART", "apt_magaz", 1, "apt_esist02", 7)
@@ -133,7 +118,7 @@ Public Class ProduzioneTests
         ' The transfer's second causale loads the sizes on warehouse 5.
         S.Linea(ds, 1, 1, S.Causale(d, -1), 3D, Ordine("O", 1).Concat({"ec_magaz2", 5, "ec_causale2", S.Causale(d, 1)}).ToArray)
         Taglie(ds, "CORPOTC", "B", "ec_quant02", 3D, "ec_qtadis02", 3D)
-        Salva(ds, "N", False, True)
+        Assert.True(Salva(ds, "N", strError, bModTCO:=True), strError)
 
         Assert.Equal({"4.000000"}, Tab(d, "mo_quaeva02", "movordtc"))
         Assert.Equal({"ART|1|0.000000|4.000000|0.000000", "ART|5|0.000000|3.000000|0.000000"}, Tab(d, strTaglie, "lotcprotc"))
@@ -142,8 +127,7 @@ Public Class ProduzioneTests
         Assert.Equal("C", CStr(dtt.Rows(0)!Flevas))
         Assert.Equal({1D, 3D}, {CDec(dtt.Rows(0)!QuaDiff02), dQuaEvasa(2)})
 
-        Dim strMsg As String = ""
-        Assert.True(NuovaClasse().DocStornaImportExport(d, True, New Date(2026, 1, 1).ToShortDateString, "B", 2026, " ", 1, strMsg), strMsg)
+        Assert.True(NuovaClasse().DocStornaImportExport(d, True, New Date(2026, 1, 1).ToShortDateString, "B", 2026, " ", 1, strError), strError)
         Assert.Equal({"1.000000"}, Tab(d, "mo_quaeva02", "movordtc"))
         Assert.Equal({"ART|1|0.000000|7.000000|0.000000", "ART|5|0.000000|0.000000|0.000000"}, Tab(d, strTaglie, "lotcprotc"))
 
@@ -151,7 +135,7 @@ Public Class ProduzioneTests
         ds = S.Documento(d, "W", 1)
         S.Linea(ds, 1, 1, S.Causale(d, -1), 2D, Ordine("O", 1))
         Taglie(ds, "CORPOTC", "W", "ec_quant02", 2D)
-        Salva(ds, "N", False, True)
+        Assert.True(Salva(ds, "N", strError, bModTCO:=True), strError)
         Assert.Equal({"1.000000|2.000000"}, Tab(d, "mo_quaeva02, mo_quapre02", "movordtc"))
         Assert.Equal({"1|7.000000", "5|0.000000"}, Tab(d, "apt_magaz, apt_esist02", "lotcprotc"))
     End Sub
@@ -233,7 +217,7 @@ Public Class ProduzioneTests
         Dim dQ(3) As Decimal
 
         Assert.True(NuovaClasse().GetLavcentFromOrd(d, "O", 2026, " ", 3, 1, 2, dtt))
-        Assert.Equal({"G|8|1"}, S.Testo(dtt.DefaultView.ToTable(False, "lce_tipork", "lce_numdoc", "lce_riga")))
+        Assert.Equal({"G|8|1"}, Testo(dtt.DefaultView.ToTable(False, "lce_tipork", "lce_numdoc", "lce_riga")))
         Assert.True(NuovaClasse().GetQuaevaAttivit(d, "T", 2026, " ", 1, "O", 2026, " ", 3, 1, 2, dQ(0), dQ(1), dtt))
         Assert.Equal({6D, 4D, 2D}, {CDec(dtt.Rows(0)!QuantDiff), dQ(0), dQ(1)})
         Assert.True(NuovaClasse().GetQuaevaLavcentG(d, "T", 2026, " ", 1, "G", 2026, " ", 8, 1, 1, dtt, dQ(0), dQ(1), dQ(2), dQ(3)))
@@ -259,11 +243,12 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub RigheSuUnTaskScrivonoLAvanzamentoDelProgetto()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Inserisci("proesec", "codditt", d, "pes_commeca", 7)
         Dim ds As DataSet = S.Documento(d, "B", 1)
         S.Linea(ds, 1, 1, S.Causale(d, -1), 2D, Progetto(10, 2D))
         S.Linea(ds, 2, 1, S.Causale(d, -1), 1D, Progetto(0, 1D))
-        Salva(ds, "N", True)
+        Assert.True(Salva(ds, "N", strError, bModPM:=True), strError)
 
         Assert.Equal({"1|10|7|2026-03-10 00:00:00|2.000000|20.000000|N"}, _
                      Tab(d, "peb_riga, peb_taskid, peb_commeca, DATE_FORMAT(peb_data, '%Y-%m-%d %T'), peb_quant, peb_valore, peb_salcon", "proeseb"))
@@ -279,21 +264,22 @@ Public Class ProduzioneTests
     <Fact>
     Public Sub UnaRigaCheCambiaTaskSpostaLAvanzamento()
         Dim d As String = NuovaDitta()
+        Dim strError As String = ""
         Dim nCau As Integer = S.Causale(d, -1)
         Dim ds As DataSet = S.Documento(d, "B", 1)
         S.Linea(ds, 1, 1, nCau, 2D, Progetto(10, 2D))
         S.Linea(ds, 2, 1, nCau, 1D, Progetto(20, 1D))
         S.Linea(ds, 3, 1, nCau, 5D, Progetto(20, 5D))
-        Salva(ds, "N", True)
+        Assert.True(Salva(ds, "N", strError, bModPM:=True), strError)
 
         ' Line 1 moves to task 30, line 2 leaves the document, line 3 stays as it was, line 4 is new.
         ds.Tables("CORPO").Rows(0)!ec_pmtaskid = 30
         ds.Tables("CORPO").Rows.RemoveAt(1)
         S.Linea(ds, 4, 1, nCau, 3D, Progetto(10, 3D))
-        Salva(ds, "U", True)
+        Assert.True(Salva(ds, "U", strError, bModPM:=True), strError)
         Assert.Equal({"1|30|2.000000", "3|20|5.000000", "4|10|3.000000"}, Tab(d, "peb_riga, peb_taskid, peb_quant", "proeseb"))
 
-        Salva(ds, "D", True)
+        Assert.True(Salva(ds, "D", strError, bModPM:=True), strError)
         Assert.Equal(0, S.Conta(d, "proeseb"))
     End Sub
 

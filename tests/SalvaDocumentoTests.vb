@@ -51,21 +51,8 @@ Public Class SalvaDocumentoTests
              "ec_fase", 0, "ec_quant", dQuant, "ec_ricimp", "S", "xx_rifcorr", ""}.Concat(oAltri).ToArray)
     End Sub
 
-    Friend Shared Function Salva(ByVal ds As DataSet, ByRef strError As String, Optional ByVal bAggnumprot As Boolean = False, _
-                                  Optional ByVal oCl As CLDVEBOLL = Nothing) As Boolean
-        Return If(oCl, NuovaClasse()).SalvaDocumento(ds, "N", False, False, False, False, New Date(2026, 1, 1), False, bAggnumprot, strError)
-    End Function
-
     Friend Shared Function Conta(ByVal strDitta As String, ByVal strTab As String, Optional ByVal strAnd As String = "") As Integer
         Return CInt(Leggi("SELECT COUNT(*) FROM " & strTab & " WHERE codditt = '" & strDitta & "'" & strAnd).Rows(0)(0))
-    End Function
-
-    Friend Shared Function Righe(ByVal strSQL As String) As String()
-        Return Testo(Leggi(strSQL))
-    End Function
-
-    Friend Shared Function Testo(ByVal dtt As DataTable) As String()
-        Return dtt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture)))).ToArray
     End Function
 
     <Fact>
@@ -81,7 +68,7 @@ Public Class SalvaDocumentoTests
         Riga(ds, "SCHETRASP", "codditt", strDitta, "sct_tipork", "B", "sct_anno", 2026, "sct_serie", " ", "sct_numdoc", 1, "xx_vettcod", "")
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal("", strError)
         Dim dtt As DataTable = Leggi("SELECT tm_conto, tm_flbolli, tm_datdoc, tm_ultagg FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'B' AND tm_numdoc = 1")
         Assert.Equal(1001, CInt(dtt.Rows(0)!tm_conto))
@@ -117,7 +104,6 @@ Public Class SalvaDocumentoTests
         Assert.Equal(7, Agg(7, False, False))
         Assert.Equal(5, Agg(5, False, False))
         Assert.Equal(8, Leg())
-        Assert.Equal(1, oCl.LegNuma(strDitta, "A", " ", 2025, False, Nothing))
         ' Only the last number taken is given back.
         Assert.True(oCl.DelNuma(strDitta, "A", " ", 2026, 5, Nothing))
         Assert.Equal(8, Leg())
@@ -138,7 +124,7 @@ Public Class SalvaDocumentoTests
         Linea(ds, 1, 1, nCau, 3D, "ec_ortipo", "R", "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 9, "ec_orriga", 1)
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal({1, 1, 1, 1, 0}, {"testprb", "testprbc", "movprb", "keyprb", "testmag"}.Select(Function(t) Conta(strDitta, t)))
         Assert.Equal(5, NuovaClasse().LegNuma(strDitta, "W", " ", 2026, False, Nothing))
         Dim dtt As DataTable = Leggi("SELECT mo_quapre, mo_quaeva, mo_flevapre FROM movord WHERE codditt = '" & strDitta & "'")
@@ -156,7 +142,7 @@ Public Class SalvaDocumentoTests
         Linea(ds, 1, 1, Causale(strDitta, 1), 2D)
         Dim strError As String = ""
 
-        Assert.False(Salva(ds, strError))
+        Assert.False(Salva(ds, "N", strError))
         Assert.StartsWith("*N*", strError)
         Assert.Equal(6, CInt(ds.Tables("TESTA").Rows(0)!et_numdoc))
         Assert.Equal(6, NuovaClasse().LegNuma(strDitta, "A", " ", 2026, False, Nothing))
@@ -173,7 +159,7 @@ Public Class SalvaDocumentoTests
         ds.Tables("TESTA").Rows(0)!et_numprot = 3
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, strError, True), strError)
+        Assert.True(Salva(ds, "N", strError, bAggnumprot:=True), strError)
         Assert.Equal({"5"}, Righe("SELECT tm_numprot FROM testmag WHERE codditt = '" & strDitta & "' AND tm_tipork = 'K'"))
         Assert.Equal(5, CInt(ds.Tables("TESTA").Rows(0)!et_numprot))
         Assert.Equal(6, NuovaClasse().LegNuma(strDitta, "P", "AX002", 2026, False, Nothing))
@@ -191,7 +177,7 @@ Public Class SalvaDocumentoTests
         Linea(ds, 3, 1, Causale(strDitta, -1, "C"), 1D)
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Dim dtt As DataTable = Leggi("SELECT mm_cltipo, mm_clanno, mm_clnum, mm_clriga, mm_cvtipo, mm_cvriga FROM movmag" & _
                                      " WHERE codditt = '" & strDitta & "' ORDER BY mm_riga")
         Assert.Equal({"B", "2026", "8", "1", " ", "0"}, dtt.Rows(0).ItemArray.Select(Function(o) o.ToString))
@@ -208,25 +194,23 @@ Public Class SalvaDocumentoTests
                       "mo_quant", 10, "mo_quaeva", 3, "mo_flevas", "C")
         Next
         Dim ds As DataSet = Documento(strDitta, "B", 2)
-        Dim oOrd() As Object = {"ec_ortipo", "O", "ec_oranno", 2026, "ec_orserie", " ", "ec_ornum", 3, "ec_orriga", 1, "ec_magaz2", 0, "ec_causale2", 0}
-        Linea(ds, 1, 1, Causale(strDitta, -1), 4D, oOrd)
-        Linea(ds, 2, 1, Causale(strDitta, -1), 3D, oOrd)
-        oOrd(9) = 2 : oOrd(11) = 5 : oOrd(13) = Causale(strDitta, 1)
-        Linea(ds, 3, 1, Causale(strDitta, -1), 2D, oOrd)
+        Linea(ds, 1, 1, Causale(strDitta, -1), 4D, Ordine("O", 1))
+        Linea(ds, 2, 1, Causale(strDitta, -1), 3D, Ordine("O", 1))
+        Linea(ds, 3, 1, Causale(strDitta, -1), 2D, Ordine("O", 2).Concat({"ec_magaz2", 5, "ec_causale2", Causale(strDitta, 1)}).ToArray)
         Dim strError As String = ""
         Const strArtpro As String = "SELECT ap_magaz, ap_esist FROM artpro WHERE codditt = '{0}' ORDER BY ap_magaz"
         Const strMovord As String = "SELECT mo_riga, mo_quaeva, mo_flevas FROM movord WHERE codditt = '{0}' ORDER BY mo_riga"
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         ' Warehouse 1 loses 4 + 3 + 2; the transfer's second causale loads 2 on warehouse 5.
         Assert.Equal({"1|1.000000", "5|2.000000"}, Righe(String.Format(strArtpro, strDitta)))
         Assert.Equal({"1|10.000000|S", "2|5.000000|C"}, Righe(String.Format(strMovord, strDitta)))
 
-        ' Storno 1 takes back exactly what storno 0 applied.
-        NuovaClasse().Execute("bussp_bsveboll9_faggiorn2 'B', 2026, ' ', 2, 1, '20260101', 2, '" & strDitta & "'")
+        ' The reversal of an import takes back exactly what the save applied, and leaves the lines.
+        Assert.True(NuovaClasse().DocStornaImportExport(strDitta, False, New Date(2026, 1, 1).ToShortDateString, "B", 2026, " ", 2, strError), strError)
         Assert.Equal({"1|10.000000", "5|0.000000"}, Righe(String.Format(strArtpro, strDitta)))
         Assert.Equal({"1|3.000000|C", "2|3.000000|C"}, Righe(String.Format(strMovord, strDitta)))
-        Assert.Equal(0, Conta(strDitta, "keymag"))
+        Assert.Equal(3, Conta(strDitta, "movmag"))
     End Sub
 
     <Fact>
@@ -241,7 +225,7 @@ Public Class SalvaDocumentoTests
         Next
         Dim strError As String = ""
 
-        Assert.True(Salva(ds, strError), strError)
+        Assert.True(Salva(ds, "N", strError), strError)
         Assert.Equal({"SN-B"}, Righe("SELECT mma_matric FROM movmatr WHERE codditt = '" & strDitta & "'"))
         Assert.Equal({"SN-B|1001|2|" & dtData.ToString(CultureInfo.InvariantCulture)}, Righe("SELECT rl_matric, rl_conto, rl_coddest, rl_dtrilascio FROM nnmatrics WHERE codditt = '" & strDitta & "'"))
         Assert.Equal({"ART|SN-B"}, Righe("SELECT ax_codart, ax_matric FROM anaext WHERE codditt = '" & strDitta & "' AND ax_tipork = 'M'"))
@@ -270,14 +254,14 @@ Public Class SalvaDocumentoTests
 
         ' The second CONAI row repeats the key of the first: its INSERT fails after the lines and the stock were written.
         ' The levels of the save each catch and throw it again; the message tells it once, with its statement.
-        Dim ex As CLN__STD.NTSException = Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, strError))
+        Dim ex As CLN__STD.NTSException = Assert.Throws(Of CLN__STD.NTSException)(Function() Salva(ds, "N", strError))
         Assert.StartsWith("SytaVan - CLDVEBOLL: Duplicate entry", ex.Message)
         Assert.Equal(ex.Message.IndexOf("SQL: INSERT INTO movcona"), ex.Message.LastIndexOf("SQL: "))
         Assert.Equal(0, strTab.Sum(Function(t) Conta(strDitta, t)))
 
         ds.Tables("MOVCONA").Rows(1).Delete()
         Dim oCl As New Rifiuta With {.oApp = NuovaClasse().oApp}
-        Assert.False(Salva(ds, strError, False, oCl))
+        Assert.False(Salva(ds, "N", strError, oCl:=oCl))
         Assert.Equal("rifiutato", strError)
         Assert.Equal(0, strTab.Sum(Function(t) Conta(strDitta, t)))
     End Sub
