@@ -53,24 +53,27 @@ Partial Public Class CLDMGDOCU
                                 ByVal lNumdoc As Integer, ByVal nStorna As Integer, ByVal dbConn As DbConnection) As Boolean
         Dim strSQL As String = ""
         If strTipork = "W" Then Return True
+        ' The row's key (@p0 to @p5) and its 24 sizes (@p6 on), the same for every line.
+        Dim strCampi() As String = {"codditt", "apt_codart", "apt_magaz", "apt_fase", "apt_commeca", "apt_lotto"}
+        Dim strWhere As String = ""
+        For i As Integer = 0 To strCampi.Length - 1
+            strWhere &= " AND " & strCampi(i) & " = @p" & i
+        Next
+        Dim strTaglie As String = ""
+        For i As Integer = 1 To 24
+            strTaglie &= ", apt_esist" & i.ToString("00")
+        Next
+        Dim strUpdate As String = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", 6) & " WHERE apt_ubicaz = ''" & strWhere
+        Dim strInsert As String = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & strTaglie & ") VALUES (" & NomiPar(0, 30) & ")"
         Try
             For Each dtr As DataRow In RigheTC(strDitta, strTipork, nAnno, strSerie, lNumdoc, dbConn).Rows
                 For Each oMagaz() As Object In {New Object() {dtr("mm_magaz"), dtr("xx_esist")}, New Object() {dtr("mm_magaz2"), dtr("xx_esist2")}}
                     If NTSCInt(oMagaz(1)) = 0 Then Continue For
-                    Dim strCampi() As String = {"codditt", "apt_codart", "apt_magaz", "apt_fase", "apt_commeca", "apt_lotto"}
                     Dim oValori() As Object = QuantTaglie({strDitta, NTSCStr(dtr("mm_codart")), NTSCInt(oMagaz(0)), NTSCInt(dtr("mm_fase")), _
                                                            NTSCInt(dtr("mm_commeca")), NTSCInt(dtr("mm_lotto"))}, dtr, IIf(nStorna = 0, 1, -1) * NTSCInt(oMagaz(1)))
-                    Dim strWhere As String = ""
-                    For i As Integer = 0 To strCampi.Length - 1
-                        strWhere &= " AND " & strCampi(i) & " = @p" & i
-                    Next
-                    strSQL = "UPDATE lotcprotc SET " & SommaTaglie("apt_esist", 6) & " WHERE apt_ubicaz = ''" & strWhere
+                    strSQL = strUpdate
                     If EseguiPar(strSQL, dbConn, oValori) = 0 Then
-                        Dim strTaglie As String = ""
-                        For i As Integer = 1 To 24
-                            strTaglie &= ", apt_esist" & i.ToString("00")
-                        Next
-                        strSQL = "INSERT INTO lotcprotc (" & String.Join(", ", strCampi) & strTaglie & ") VALUES (" & NomiPar(0, 30) & ")"
+                        strSQL = strInsert
                         EseguiPar(strSQL, dbConn, oValori)
                     End If
                 Next
