@@ -405,10 +405,10 @@ Partial Public Class CLDVEBOLL
                 " AND so_datscad >= " & CDataSQL(strDatdoc) & _
                 " AND so_daquant <= " & CDblSQL(dQta) & _
                 " AND so_aquant >= " & CDblSQL(dQta) & _
-                " ORDER BY so_datagg ASC "
+                " ORDER BY so_datagg DESC "
             dtTemp = OpenRecordset(strSQL)
 
-            ' With ORDER BY so_datagg ASC, the first row is the match with the earliest start
+            ' With ORDER BY so_datagg DESC, the first row is the match with the latest start
             ' date.
             If dtTemp.Rows.Count > 0 Then
                 dScont1 = NTSCDec(dtTemp.Rows(0).Item("so_scont1"))
@@ -423,7 +423,7 @@ Partial Public Class CLDVEBOLL
                 " AND so_datscad >= " & CDataSQL(strDatdoc) & _
                 " AND so_daquant <= " & CDblSQL(dQta) & _
                 " AND so_aquant >= " & CDblSQL(dQta) & _
-                " ORDER BY so_datagg ASC "
+                " ORDER BY so_datagg DESC "
                 dtTemp = OpenRecordset(strSQL)
 
                 If dtTemp.Rows.Count > 0 Then

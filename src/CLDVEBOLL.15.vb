@@ -236,12 +236,12 @@ Partial Public Class CLDVEBOLL
 
             strSelect = "SELECT mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_ultagg " & _
                             " FROM movord WHERE codditt = " & CStrSQL(strDitta)
-' The conditions are collected in chunks. A chunk is closed when c reaches 50 or at the last row,
-' then checked after Tera. app holds the row offset where the next pass starts.
+' The conditions are collected in chunks. A chunk is closed when c reaches 50 or at the end of the
+' rows, then checked after Tera. app holds the row offset where the next pass starts.
 Riesegui:
             For c = 0 To Rows.Length - 1
                 If c + app >= Rows.Length Then
-                    Return True
+                    Exit For
                 End If 'sicurezza
                 If NTSCStr(Rows(c + app)("xxo_orultagg")).Trim <> "" And NTSCDate(Rows(c + app)("xxo_orultagg")) <> New Date(1900, 1, 1) Then
                     sbSql.Append(vbCrLf & _
@@ -330,14 +330,12 @@ Tera:
                 Return True
             End If
 
-            ' Top 1 limits the result to a single movprb row. Lines whose row is not returned find
-            ' no match below and are not compared.
-            strSelect = "SELECT Top 1 mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_ultagg " & _
+            strSelect = "SELECT mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_ultagg " & _
                             " FROM movprb WHERE codditt = " & CStrSQL(strDitta)
 Riesegui:
             For c = 0 To Rows.Length - 1
                 If c + app >= Rows.Length Then
-                    Return True
+                    Exit For
                 End If 'sicurezza
                 If NTSCStr(Rows(c + app)("xxo_npultagg")).Trim <> "" And NTSCDate(Rows(c + app)("xxo_npultagg")) <> New Date(1900, 1, 1) Then
                     sbSql.Append(vbCrLf & _

@@ -314,6 +314,7 @@ Partial Public Class CLDVEBOLL
         Dim strSQL As String = ""
         Dim dttResult As New DataTable
         Dim strCampiPagamenti As String = ""
+        Dim strColPagamenti() As String
 
         Try
             Dim oRitorno As Object = Nothing
@@ -329,11 +330,14 @@ Partial Public Class CLDVEBOLL
             End If
 
             ' The deteriorated-article columns are aliased to the standard names, so the band
-            ' logic below reads the same column names in both cases.
+            ' logic below reads the same column names in both cases; the descriptions are joined
+            ' on the columns selected.
             If bDocArtDeterior = True Then
                 strCampiPagamenti = "an_codpagadet AS an_codpag, an_codpagadet2 AS an_codpaga2, an_codpagadet3 AS an_codpaga3,"
+                strColPagamenti = New String() {"an_codpagadet2", "an_codpagadet3", "an_codpagadet"}
             Else
                 strCampiPagamenti = "an_codpag, an_codpaga2, an_codpaga3,"
+                strColPagamenti = New String() {"an_codpaga2", "an_codpaga3", "an_codpag"}
             End If
             ' These document types never get a payment code from thresholds, and no query is run
             ' for them.
@@ -358,9 +362,9 @@ Partial Public Class CLDVEBOLL
             strSQL = "SELECT " & strCampiPagamenti & " an_codpagscagl1, an_codpagscagl2, " & _
                      "      tabpaga_1.tb_despaga AS Despaga1, tabpaga_2.tb_despaga AS Despaga2, tabpaga_3.tb_despaga AS Despaga " & _
                      " FROM anagra  " & _
-                     " LEFT JOIN tabpaga AS tabpaga_1 ON anagra.an_codpaga2 = tabpaga_1.tb_codpaga " & _
-                     " LEFT JOIN tabpaga AS tabpaga_2 ON anagra.an_codpaga3 = tabpaga_2.tb_codpaga " & _
-                     " LEFT JOIN tabpaga AS tabpaga_3 ON anagra.an_codpag = tabpaga_3.tb_codpaga" & _
+                     " LEFT JOIN tabpaga AS tabpaga_1 ON anagra." & strColPagamenti(0) & " = tabpaga_1.tb_codpaga " & _
+                     " LEFT JOIN tabpaga AS tabpaga_2 ON anagra." & strColPagamenti(1) & " = tabpaga_2.tb_codpaga " & _
+                     " LEFT JOIN tabpaga AS tabpaga_3 ON anagra." & strColPagamenti(2) & " = tabpaga_3.tb_codpaga" & _
                      " WHERE codditt = " & CStrSQL(strDitta) & _
                      "   AND an_conto = " & CStr(lConto) & _
                      "   AND (an_codpagscagl1 <> 0 OR an_codpagscagl2 <> 0)"

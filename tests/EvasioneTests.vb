@@ -27,6 +27,17 @@ Public Class EvasioneTests
         Return dtt
     End Function
 
+    ''' <summary>60 lines of document 1 stamped dtAgg but line 54, changed since; the last four have no loaded timestamp.</summary>
+    Private Shared Function SessantaRighe(ByVal strTabella As String, ByVal strDitta As String, ByVal strTipo As String, _
+                                          ByVal strLink As String, ByVal strUltagg As String) As DataTable
+        Dim dttEc As DataTable = Corpo(strLink, strUltagg)
+        For n As Integer = 1 To 60
+            Riga(strTabella, strDitta, strTipo, 1, n, IIf(strTabella = "movord", "mo_", "mm_").ToString & "ultagg", IIf(n = 54, dtAgg.AddMinutes(1), dtAgg))
+            dttEc.Rows.Add(strTipo, " ", 2026, 1, n, IIf(n > 56, DBNull.Value, dtAgg))
+        Next
+        Return dttEc
+    End Function
+
     Private Shared Function Colonna(ByVal dtt As DataTable, ByVal strCol As String) As Integer()
         Return dtt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(strCol))).ToArray
     End Function
@@ -271,6 +282,8 @@ Public Class EvasioneTests
         Assert.False(NuovaClasse().GetTimeStampTestmagOrdin(strDitta, dttEc, New DataTable))
         dttEc.Rows.RemoveAt(1)
         Assert.True(NuovaClasse().GetTimeStampTestmagOrdin(strDitta, dttEc, New DataTable))
+        ' Checked in passes of 50: the changed line is in the second, which ends on lines with no timestamp.
+        Assert.False(NuovaClasse().GetTimeStampTestmagOrdin(strDitta, SessantaRighe("movord", strDitta, "Q", "or", "xxo_orultagg"), New DataTable))
     End Sub
 
     <Fact>
@@ -283,6 +296,8 @@ Public Class EvasioneTests
         Assert.True(NuovaClasse().GetTimeStampTestmagNotePrel(strDitta, dttEc, New DataTable))
         dttEc.Rows(0)!xxo_npultagg = dtAgg.AddSeconds(-4)
         Assert.False(NuovaClasse().GetTimeStampTestmagNotePrel(strDitta, dttEc, New DataTable))
+        ' Every line of the note is compared, in passes of 50.
+        Assert.False(NuovaClasse().GetTimeStampTestmagNotePrel(strDitta, SessantaRighe("movprb", strDitta, "X", "np", "xxo_npultagg"), New DataTable))
     End Sub
 
     <Fact>

@@ -13,15 +13,16 @@ Public Class LookupTests
     Private Shared ReadOnly strData As String = New Date(2026, 3, 10).ToShortDateString
 
     Private Shared Sub Sconto(ByVal strDitta As String, ByVal lConto As Integer, ByVal lClasse As Integer, ByVal dScont1 As Decimal, _
-                              Optional ByVal nClscar As Integer = 999, Optional ByVal dAquant As Decimal = 100)
+                              Optional ByVal nClscar As Integer = 999, Optional ByVal dAquant As Decimal = 100, Optional ByVal nMese As Integer = 1)
         Inserisci("sconti", "codditt", strDitta, "so_conto", lConto, "so_clscan", lClasse, "so_clscar", nClscar, "so_scont1", dScont1, _
-                  "so_scont2", 1, "so_datagg", New Date(2026, 1, 1), "so_datscad", New Date(2026, 3, 10), "so_daquant", 5, "so_aquant", dAquant)
+                  "so_scont2", 1, "so_datagg", New Date(2026, nMese, 1), "so_datscad", New Date(2026, 3, 10), "so_daquant", 5, "so_aquant", dAquant)
     End Sub
 
     <Fact>
     Public Sub ScontiDiTestataDelClienteOppureDellaClasse()
         Dim strDitta As String = NuovaDitta()
         Sconto(strDitta, 100, 0, 10)
+        Sconto(strDitta, 100, 0, 15, nMese:=2)
         Sconto(strDitta, 200, 0, 11, 5)
         Sconto(strDitta, 200, 0, 12, 999, 50)
         Sconto(strDitta, 0, 3, 7)
@@ -30,7 +31,8 @@ Public Class LookupTests
         Dim bTrovati As Boolean
 
         Assert.True(oCl.CalcolaScontiTestataTrovaSconti(strDitta, 100, strData, 60, dScont1, dScont2, 3, bTrovati))
-        Assert.Equal({True, 10D, 1D}, New Object() {bTrovati, dScont1, dScont2})
+        ' Of the customer's rows in force, the one that started last counts.
+        Assert.Equal({True, 15D, 1D}, New Object() {bTrovati, dScont1, dScont2})
         ' The customer's rows of another article class or below the quantity do not count.
         oCl.CalcolaScontiTestataTrovaSconti(strDitta, 200, strData, 60, dScont1, dScont2, 3, bTrovati)
         Assert.Equal({True, 7D}, New Object() {bTrovati, dScont1})
@@ -41,14 +43,14 @@ Public Class LookupTests
         Assert.False(bTrovati)
     End Sub
 
-    ''' <summary>Bands 1000/5000; codes (between, below, above) are returned, 11-13 for deteriorated articles.</summary>
+    ''' <summary>Bands 1000/5000; codes (between, below, above) are returned, the last three (Det1-3) for deteriorated articles.</summary>
     Private Shared Function Cliente(ByVal strDitta As String, ByVal lConto As Integer) As Integer()
-        Dim nCod() As Integer = {NuovoCodice(), NuovoCodice(), NuovoCodice()}
-        For i As Integer = 0 To 2
-            Inserisci("tabpaga", "tb_codpaga", nCod(i), "tb_despaga", "Pag" & i + 1)
+        Dim nCod() As Integer = {NuovoCodice(), NuovoCodice(), NuovoCodice(), NuovoCodice(), NuovoCodice(), NuovoCodice()}
+        For i As Integer = 0 To 5
+            Inserisci("tabpaga", "tb_codpaga", nCod(i), "tb_despaga", IIf(i < 3, "Pag", "Det").ToString & i Mod 3 + 1)
         Next
         Inserisci("anagra", "codditt", strDitta, "an_conto", lConto, "an_codpag", nCod(0), "an_codpaga2", nCod(1), "an_codpaga3", nCod(2), _
-                  "an_codpagadet", 11, "an_codpagadet2", 12, "an_codpagadet3", 13, "an_codpagscagl1", 1000, "an_codpagscagl2", 5000)
+                  "an_codpagadet", nCod(3), "an_codpagadet2", nCod(4), "an_codpagadet3", nCod(5), "an_codpagscagl1", 1000, "an_codpagscagl2", 5000)
         Return nCod
     End Function
 
@@ -70,9 +72,9 @@ Public Class LookupTests
             Assert.Equal({oCaso(2), oCaso(3), oCaso(4), oCaso(5)}, New Object() {dOut, dOut2, bMin, bMax})
         Next
 
-        ' Documents of deteriorated articles take the an_codpagadet codes.
+        ' Documents of deteriorated articles take the an_codpagadet codes, with their descriptions.
         Assert.True(oCl.RitornaCodicePagamentoPerScaglioni(strDitta, "A", 0, 100, 3000, dOut, 0, nCodOut, strDes, bMin, dOut2, bMax, True))
-        Assert.Equal(11, nCodOut)
+        Assert.Equal({nCod(3), "Det1"}, New Object() {nCodOut, strDes})
     End Sub
 
     <Fact>
