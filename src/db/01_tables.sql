@@ -1490,7 +1490,7 @@ CREATE TABLE tabcage (
   PRIMARY KEY (codditt, tb_codcage)
 );
 
--- tabpaga: MUST NOT have codditt: joined without it while WHERE has an unqualified codditt (CLDVEBOLL.20.vb:358-364)
+-- tabpaga: MUST NOT have codditt: joined without it while WHERE has an unqualified codditt (CLDVEBOLL.Pagamenti.vb, RitornaCodicePagamentoPerScaglioni)
 CREATE TABLE tabpaga (
   tb_codpaga int NOT NULL DEFAULT 0,
   tb_despaga varchar(100) DEFAULT '',
@@ -1518,7 +1518,7 @@ CREATE TABLE tabvalu (
   PRIMARY KEY (tb_codvalu)
 );
 
--- settbus: Framework GetSettingBus/GetSettingBusDitt (called from CLDVEBOLL.2/.7/.18)
+-- settbus: Framework GetSettingBus/GetSettingBusDitt (called from CLDVEBOLL.Movcla, .SalvaDocumento and .AccontiPicking)
 CREATE TABLE settbus (
   codditt varchar(12) NOT NULL DEFAULT '',
   sb_programma varchar(50) NOT NULL DEFAULT '',
