@@ -1,4 +1,4 @@
-''' <summary>Issue 3: opening a document for editing or preparing a new one, its lines, statuses out of step.</summary>
+''' <summary>Opening a document for editing or preparing a new one, its lines, statuses out of step.</summary>
 Public Class ApriDocumentoTests
 
     Private Shared ReadOnly dtOrd As New Date(2026, 3, 1, 10, 0, 0)

@@ -1,7 +1,7 @@
 Imports System.Data.Common
 Imports S = SytaVan.Tests.SalvaDocumentoTests
 
-''' <summary>Issue 5: changing and deleting a saved document (SalvaDocumento "U"/"D", DeleteDoc, DocStornaImportExport).</summary>
+''' <summary>Changing and deleting a saved document (SalvaDocumento "U"/"D", DeleteDoc, DocStornaImportExport).</summary>
 Public Class CancellaDocumentoTests
 
     Private Shared ReadOnly dtInizio As New Date(2026, 1, 1)

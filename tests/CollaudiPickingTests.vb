@@ -1,6 +1,6 @@
 Imports S = SytaVan.Tests.SalvaDocumentoTests
 
-''' <summary>Issue 7: quality inspections, picking, pallets and labels.</summary>
+''' <summary>Quality inspections, picking, pallets and labels.</summary>
 Public Class CollaudiPickingTests
 
     ''' <summary>A received delivery note (M) of supplier 1001 with header causale nCau; lines are added by the test.</summary>

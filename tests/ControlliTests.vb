@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports SytaVan.Tests.SalvaDocumentoTests
 
-''' <summary>Issue 9: checks before changing or deleting, and the links between documents.</summary>
+''' <summary>Checks before changing or deleting, and the links between documents.</summary>
 Public Class ControlliTests
 
     Private Shared Sub Tm(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer, ByVal ParamArray oAltri() As Object)

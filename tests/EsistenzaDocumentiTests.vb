@@ -1,4 +1,4 @@
-''' <summary>Issue 2: does a document or line exist, last and neighbouring documents, protocol numbering.</summary>
+''' <summary>Does a document or line exist, last and neighbouring documents, protocol numbering.</summary>
 Public Class EsistenzaDocumentiTests
 
     Private Shared Sub Testata(ByVal strDitta As String, ByVal strTipo As String, ByVal lNumdoc As Integer, _

@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports SytaVan.Tests.SalvaDocumentoTests
 
-''' <summary>Issue 11: save options that reach other systems (analytic accounting, the order database) and custom classes.</summary>
+''' <summary>Save options that reach other systems (analytic accounting, the order database) and custom classes.</summary>
 Public Class EsterniTests
 
     Private Const strNetPro As String = "sytavan_netpro"

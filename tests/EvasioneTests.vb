@@ -1,4 +1,4 @@
-''' <summary>Issue 8: reading orders and notes to fulfil them, residual quantities, change detection, blocked fulfilment.</summary>
+''' <summary>Reading orders and notes to fulfil them, residual quantities, change detection, blocked fulfilment.</summary>
 Public Class EvasioneTests
 
     Private Shared ReadOnly dtAgg As New Date(2026, 3, 1, 10, 0, 0)

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-''' <summary>Issue 10: lookups and rules for document entry (discounts, payment bands, stock, master data).</summary>
+''' <summary>Lookups and rules for document entry (discounts, payment bands, stock, master data).</summary>
 Public Class LookupTests
 
     Private Shared nCodice As Integer

@@ -8,7 +8,7 @@ Imports S = SytaVan.Tests.SalvaDocumentoTests
 Public Class ProduzioneCollezione
 End Class
 
-''' <summary>Issue 6: production documents (T with its U), sizes, project progress, production lookups.</summary>
+''' <summary>Production documents (T with its U), sizes, project progress, production lookups.</summary>
 <Collection("Produzione")>
 Public Class ProduzioneTests
 

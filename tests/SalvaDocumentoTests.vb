@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.Threading
 
-''' <summary>Issue 4: saving a new document (SalvaDocumento "N") and its numberings.</summary>
+''' <summary>Saving a new document (SalvaDocumento "N") and its numberings.</summary>
 Public Class SalvaDocumentoTests
 
     Private Shared nCodice As Integer = (Environment.ProcessId Mod 20000) * 100
