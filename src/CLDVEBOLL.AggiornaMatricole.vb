@@ -4,7 +4,7 @@ Imports SytaVan.CLE__APP
 
 Partial Public Class CLDVEBOLL : Inherits CLDMGDOCU
 
-#Region "Classe entitï¿½ส documenti Vendita e Acquisto"
+#Region "Classe entità documenti Vendita e Acquisto"
 
 #Region "Metodi Documento Vendita e Acquisto"
 
@@ -23,7 +23,7 @@ Partial Public Class CLDVEBOLL : Inherits CLDMGDOCU
         Dim i As Integer = 0
         Dim strSQL As String = ""
         Dim dtr As DataRow
-        Dim bCaricoProduzione As Boolean = False
+        Dim bAgganmatr As Boolean = False
         Dim dtTemp As New DataTable
         Dim dtMovMag As New DataTable
         Dim dtNNMatricsCarico As New DataTable
@@ -57,18 +57,18 @@ Partial Public Class CLDVEBOLL : Inherits CLDMGDOCU
                      " AND tb_agganmatr = 'S'"
             dtTemp = OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             ' The settings row only matches when tb_agganmatr = 'S'. With no row,
-            ' bCaricoProduzione stays False and the method returns True at the next check without
+            ' bAgganmatr stays False and the method returns True at the next check without
             ' writing anything.
             If dtTemp.Rows.Count > 0 Then
                 ' An empty tb_agganmatrtpbf enables every tm_tipobf. Otherwise it is a semicolon
                 ' list: "1;3" enables only documents whose tm_tipobf is 1 or 3.
                 If NTSCStr(dtTemp.Rows(0).Item("tb_agganmatrtpbf")).Trim = "" Then
-                    bCaricoProduzione = True
+                    bAgganmatr = True
                 Else
                     arrStr = NTSCStr(dtTemp.Rows(0).Item("tb_agganmatrtpbf")).Trim.Split(";"c)
                     For i = 0 To arrStr.Length - 1
                         If NTSCInt(arrStr(i)) = nTipoOperazione Then
-                            bCaricoProduzione = True
+                            bAgganmatr = True
                             Exit For
                         End If
                     Next
@@ -77,7 +77,7 @@ Partial Public Class CLDVEBOLL : Inherits CLDMGDOCU
             dtTemp.Clear()
             dtTemp.Dispose()
 
-            If bCaricoProduzione = False Then Return True
+            If bAgganmatr = False Then Return True
 
             ' One row per serial number per document line. km_carscar <> 0 keeps only lines that
             ' move stock. The tabcaum filter keeps only reasons flagged as customer shipment
@@ -581,6 +581,6 @@ Partial Public Class CLDVEBOLL : Inherits CLDMGDOCU
 
 #End Region 'Metodi Documento Vendita e Acquisto
 
-#End Region 'Classe entitï¿½ส documenti Vendita e Acquisto
+#End Region 'Classe entità documenti Vendita e Acquisto
 
 End Class

@@ -73,7 +73,7 @@ CREATE TABLE testmag (
   PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
 );
 
--- testprb: header of type-W documents (notes di prelievo); same layout as testmag
+-- testprb: header of type-W documents (picking notes); same layout as testmag
 CREATE TABLE testprb LIKE testmag;
 
 -- testmagc: header complement (carriers, intent declaration, receipt); TESTAC inserted here. Must NOT share tm_dianno/tm_dinumero with testmag
