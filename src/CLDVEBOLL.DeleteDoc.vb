@@ -69,10 +69,10 @@ Partial Public Class CLDVEBOLL
             If strState = "D" Then 'Delete
 
                 'Cancella i documenti legati ad allocazioni/Storni di un documento (anche di tipo D,E,M,K,£ c/acconto,...)
-                If Not DeleteDocAllole(CType(ds.Tables("TESTA").Rows(0).Item("codditt").ToString, String), _
-                                       CType(ds.Tables("TESTA").Rows(0).Item("et_tipork").ToString, String), _
+                If Not DeleteDocAllole(ds.Tables("TESTA").Rows(0).Item("codditt").ToString, _
+                                       ds.Tables("TESTA").Rows(0).Item("et_tipork").ToString, _
                                        NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno").ToString), _
-                                       CType(ds.Tables("TESTA").Rows(0).Item("et_serie").ToString, String), _
+                                       ds.Tables("TESTA").Rows(0).Item("et_serie").ToString, _
                                        NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_numdoc").ToString), False, dbConn) Then
                     ' Pattern for every handled failure below: roll back if a transaction is open,
                     ' close dbConn, return False. The caller must reopen the connection before

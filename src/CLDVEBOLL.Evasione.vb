@@ -141,7 +141,6 @@ Inherits CLDMGDOCU
         Dim strSQL As String = ""
         Dim strSQLValue As String = ""
         Dim i As Integer = 0
-        Dim Codice_Query As Integer = 0
         Dim dtb As New DataTable
         Try
             'travaso il contenuto della table EC in dtb
@@ -176,7 +175,7 @@ Inherits CLDMGDOCU
 
                 ' Each row is its own INSERT; if one fails, the rows before it have already been
                 ' executed when the exception is raised.
-                Codice_Query = Execute(strSQL & " VALUES " & strSQLValue, CLE__APP.DBTIPO.DBAZI, Nothing)
+                Execute(strSQL & " VALUES " & strSQLValue, CLE__APP.DBTIPO.DBAZI, Nothing)
             Next
 
             Return True

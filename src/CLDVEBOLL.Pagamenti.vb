@@ -55,7 +55,7 @@ Partial Public Class CLDVEBOLL
             strSQL = "SELECT codditt FROM movgift  " & _
                 "WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND " & _
                 "mg_tipork = " & CLN__STD.CStrSQL(strTipo) & " AND " & _
-                "mg_anno = " & CLN__STD.NTSCInt(lAnno) & " AND " & _
+                "mg_anno = " & lAnno & " AND " & _
                 "mg_serie = " & CLN__STD.CStrSQL(strSerie) & " AND " & _
                 "mg_numdoc = " & lNum
             ' True means no gift card movement exists for the document. A document that already
@@ -74,7 +74,7 @@ Partial Public Class CLDVEBOLL
             strSQL = "SELECT codditt FROM movpunti  " & _
                 "WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND " & _
                 "mp_tipork = " & CLN__STD.CStrSQL(strTipo) & " AND " & _
-                "mp_anno = " & CLN__STD.NTSCInt(lAnno) & " AND " & _
+                "mp_anno = " & lAnno & " AND " & _
                 "mp_serie = " & CLN__STD.CStrSQL(strSerie) & " AND " & _
                 "mp_numdoc = " & lNum
             ' True means no points movement exists for the document, the same convention as for
@@ -266,10 +266,10 @@ Partial Public Class CLDVEBOLL
 
         Try
 
-            ' decimal.Zero and False are passed to ByRef parameters as temporaries. Whatever the
+            ' Decimal.Zero and False are passed to ByRef parameters as temporaries. Whatever the
             ' full overload writes into them is lost, so callers of this overload never see
             ' lImportoOut2 or bInferioreAImportoMassimo.
-            Return RitornaCodicePagamentoPerScaglioni(strDitta, strTipork, nCodtpbf, lConto, lImportoIn, lImportoOut, nCodpagaIn, nCodpagaOut, strDespagaOut, bInferioreAImportoMinimo, decimal.Zero, False)
+            Return RitornaCodicePagamentoPerScaglioni(strDitta, strTipork, nCodtpbf, lConto, lImportoIn, lImportoOut, nCodpagaIn, nCodpagaOut, strDespagaOut, bInferioreAImportoMinimo, Decimal.Zero, False)
 
         Catch ex As Exception
             Throw New NTSException(CLN__STD.GestError(ex, Me, Passo, Me.oApp.InfoError))
