@@ -22,7 +22,7 @@ Partial Public Class CLDVEBOLL
         Dim i As Integer = 0
         Dim rsaRighe() As DataRow = Nothing
         Dim strTabpar As String = "testmag"
-        Dim strTimestamp As String = "movmag"
+        Dim strMovmag As String = "movmag"
 
         Try
             '======================================
@@ -46,9 +46,9 @@ Partial Public Class CLDVEBOLL
             If strTipoDoc = "W" Then
                 ' Production documents read their header, carriers and lines from the
                 ' testprb/movprb tables. strTabpar also names the carrier table through the "c"
-                ' suffix, and strTimestamp names the line table used for supplier codes.
+                ' suffix, and strMovmag names the line table used for supplier codes.
                 strTabpar = "testprb"
-                strTimestamp = "movprb"
+                strMovmag = "movprb"
             End If
 
             ' *** apro testata (tabella temporanea)
@@ -270,17 +270,17 @@ Partial Public Class CLDVEBOLL
                 End If
 
                 '== Carico il campo del timestamp per cambi situaz.
-                If Not ApriDocumentoCaricaTimestamp(strDitta, strTipoDoc, nAnno, strSerie, lNumdoc, ds, strTimestamp) Then Return False
+                If Not ApriDocumentoCaricaTimestamp(strDitta, strTipoDoc, nAnno, strSerie, lNumdoc, ds, strMovmag) Then Return False
 
                 '== RECUPERO EVENTUALI CODICI ARTICOLO FORNITORE
                 strSQL = "SELECT caf_codart, caf_codarfo" & _
                          " FROM codarfo" & _
                          " WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & _
                                 " AND caf_conto = " & ds.Tables("TESTMAG").Rows(0).Item("tm_conto").ToString & _
-                                " AND caf_codart IN (SELECT mm_codart FROM " & strTimestamp & " WHERE " & strTimestamp & ".codditt = " & CLN__STD.CStrSQL(strDitta) & _
-                                                                                " AND " & strTimestamp & ".mm_tipork = " & CLN__STD.CStrSQL(strTipoDoc) & _
-                                                                                " AND " & strTimestamp & ".mm_anno = " & nAnno & _
-                                                                                " AND " & strTimestamp & ".mm_serie = " & CLN__STD.CStrSQL(strSerie) & _
+                                " AND caf_codart IN (SELECT mm_codart FROM " & strMovmag & " WHERE " & strMovmag & ".codditt = " & CLN__STD.CStrSQL(strDitta) & _
+                                                                                " AND " & strMovmag & ".mm_tipork = " & CLN__STD.CStrSQL(strTipoDoc) & _
+                                                                                " AND " & strMovmag & ".mm_anno = " & nAnno & _
+                                                                                " AND " & strMovmag & ".mm_serie = " & CLN__STD.CStrSQL(strSerie) & _
                                                                                 " GROUP BY mm_codart)"
                 ' The subquery is not limited by document number, so it can return codes for items
                 ' of other documents in the same type, year and series. Lines are matched only by

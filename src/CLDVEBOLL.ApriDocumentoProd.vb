@@ -119,7 +119,7 @@ Partial Public Class CLDVEBOLL
 
         Dim rwRilevaz As DataRow
 
-        Dim aRowsMovmag() As DataRow = Nothing
+        Dim aRowsLavcent() As DataRow = Nothing
 
         Dim iCount As Integer = 0
 
@@ -217,13 +217,13 @@ Partial Public Class CLDVEBOLL
 
                 ' The filter is built from the raw values, so lce_riga and lce_rigaa must be
                 ' numeric. When several activity rows match the same line, the last one read wins.
-                aRowsMovmag = ds.Tables("LAVCENT").Select("lce_riga = " & rwRilevaz("lce_riga").ToString & _
+                aRowsLavcent = ds.Tables("LAVCENT").Select("lce_riga = " & rwRilevaz("lce_riga").ToString & _
                                                     " AND lce_rigaa = " & rwRilevaz("lce_rigaa").ToString)
-                For iCount = 0 To aRowsMovmag.Length - 1
+                For iCount = 0 To aRowsLavcent.Length - 1
                     ' The grid shows the activity's current status, not the one stored on the
                     ' work-centre line. Lines without a linked activity keep their stored
                     ' lce_flevas.
-                    aRowsMovmag(iCount)("lce_flevas") = rwRilevaz("at_flevas")
+                    aRowsLavcent(iCount)("lce_flevas") = rwRilevaz("at_flevas")
                 Next
             Next
 

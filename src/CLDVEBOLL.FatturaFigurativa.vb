@@ -60,7 +60,7 @@ Partial Public Class CLDVEBOLL
     ''' </summary>
     Public Overridable Function GestisciFlagChiusura(ByVal strState As String, ByVal strDitta As String, ByVal strTipo As String, ByVal nAnno As Integer, ByVal nNumero As Integer, ByRef dbConn As DbConnection) As Boolean
         Dim Sql As String = ""
-        Dim dtrMovMag As New DataTable
+        Dim dttTmp As New DataTable
         Dim nResult As Integer
 
         Try
@@ -72,10 +72,10 @@ Partial Public Class CLDVEBOLL
                         " AND di_anno = " & nAnno & _
                         " AND di_numero = " & nNumero & _
                         " AND di_tipodich = '1'"
-            dtrMovMag = OpenRecordset(Sql, CLE__APP.DBTIPO.DBAZI, dbConn)
+            dttTmp = OpenRecordset(Sql, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             'Non è una intenta
-            If dtrMovMag.Rows.Count = 0 Then
+            If dttTmp.Rows.Count = 0 Then
                 Return True
             End If
 
@@ -92,10 +92,10 @@ Partial Public Class CLDVEBOLL
                                 " AND pn_dianno = " & nAnno & _
                                 " AND pn_dinumero = " & nNumero
 
-                dtrMovMag = OpenRecordset(Sql, CLE__APP.DBTIPO.DBAZI, dbConn)
+                dttTmp = OpenRecordset(Sql, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                 'Non ha nessun movimento contabile. Posso liberare l'intenta
-                If dtrMovMag.Rows.Count = 0 Then
+                If dttTmp.Rows.Count = 0 Then
 
                     Sql = " UPDATE dichint SET di_chiusa = 'N'" & _
                             " WHERE codditt = " & CStrSQL(strDitta) & _
@@ -135,9 +135,9 @@ Partial Public Class CLDVEBOLL
             Throw New SOLNONEXException(GestError(ex, Me, Sql, oApp.InfoError, "", False))
 
         Finally
-            ' Only the last table assigned to dtrMovMag is disposed here.
-            dtrMovMag.Clear()
-            dtrMovMag.Dispose()
+            ' Only the last table assigned to dttTmp is disposed here.
+            dttTmp.Clear()
+            dttTmp.Dispose()
         End Try
     End Function
 

@@ -50,7 +50,7 @@ Partial Public Class CLDVEBOLL
         strTMPRV = "testmag"
         strMOVMAG = "movmag"
         Dim nNewTTKEY As Integer = 0
-        Dim strSerie As String = ""
+        Dim strChiave As String = ""
 
         Dim strStatoOriginario As String = ""
         Dim strProDB As String = ""
@@ -157,7 +157,7 @@ Partial Public Class CLDVEBOLL
 
                 strActLogRow = IIf(strState = "D", "Cancella", "Modifica").ToString & " " & strNomeFile
 
-                strSerie = "'" & ds.Tables("TESTA").Rows(0).Item("codditt").ToString & _
+                strChiave = "'" & ds.Tables("TESTA").Rows(0).Item("codditt").ToString & _
                             "', '" & ds.Tables("TESTA").Rows(0).Item("et_tipork").ToString & _
                             "', " & ds.Tables("TESTA").Rows(0).Item("et_anno").ToString & _
                             ", '" & ds.Tables("TESTA").Rows(0).Item("et_serie").ToString & _
@@ -196,7 +196,7 @@ Partial Public Class CLDVEBOLL
                              "BSVEBOLL", _
                              strTMPRV, _
                              strTMPRV, _
-                             strSerie, _
+                             strChiave, _
                              IIf(strState = "D", "A", "M").ToString, _
                              "D", _
                              strActLogRow, _

@@ -19,7 +19,7 @@ Partial Public Class CLDVEBOLL
                                                                   ByRef dttFieldAlias As DataTable, _
                                                                   ByRef dbConn As Common.DbConnection) As Boolean
         Dim strSQL As String = ""
-        Dim strFields As String = ""
+        Dim strSQLValues As String = ""
         Dim intCount As Integer = 0
         Dim intRows As Integer = 0
 
@@ -28,8 +28,8 @@ Partial Public Class CLDVEBOLL
             'SCRIVO I DATI NEL DATABASE MOVMAGTC
             strSQL = "INSERT INTO movmagtc " & GetQueryInsertField(ds.Tables("CORPOTC"), "mm_", , "ec_", dttFieldAlias)
             For intCount = 0 To ds.Tables("CORPOTC").Rows.Count - 1
-                strFields = GetQueryInsertValue(ds.Tables("CORPOTC"), ds.Tables("CORPOTC").Rows(intCount), "mm_", , "ec_")
-                intRows = Execute(strSQL & " VALUES " & strFields, , dbConn)
+                strSQLValues = GetQueryInsertValue(ds.Tables("CORPOTC"), ds.Tables("CORPOTC").Rows(intCount), "mm_", , "ec_")
+                intRows = Execute(strSQL & " VALUES " & strSQLValues, , dbConn)
                 ' On a failed insert, any open transaction is rolled back and the connection is
                 ' closed before throwing. The Catch below then wraps that exception through
                 ' GestError.
@@ -58,7 +58,7 @@ Partial Public Class CLDVEBOLL
                                         ByRef dttFieldAlias As DataTable, _
                                         ByRef dbConn As Common.DbConnection) As Boolean
         Dim strSQL As String = ""
-        Dim strFields As String = ""
+        Dim strSQLValues As String = ""
         Dim intCount As Integer = 0
         Dim intRows As Integer = 0
 
@@ -67,8 +67,8 @@ Partial Public Class CLDVEBOLL
             'SCRIVO I DATI NEL DATABASE MOVMAGTC
             strSQL = "INSERT INTO movmagtc " & GetQueryInsertField(ds.Tables("CORPOIMPTC"), "mm_", , "ec_", dttFieldAlias)
             For intCount = 0 To ds.Tables("CORPOIMPTC").Rows.Count - 1
-                strFields = GetQueryInsertValue(ds.Tables("CORPOIMPTC"), ds.Tables("CORPOIMPTC").Rows(intCount), "mm_", , "ec_")
-                intRows = Execute(strSQL & " VALUES " & strFields, , dbConn)
+                strSQLValues = GetQueryInsertValue(ds.Tables("CORPOIMPTC"), ds.Tables("CORPOIMPTC").Rows(intCount), "mm_", , "ec_")
+                intRows = Execute(strSQL & " VALUES " & strSQLValues, , dbConn)
                 If intRows = -1 Then
                     If Me.IsInTrans = True Then
                         Me.AnnullaTrans()
@@ -145,7 +145,7 @@ Partial Public Class CLDVEBOLL
                                       ByVal bModSQ As Boolean, _
                                       ByRef dbConn As Common.DbConnection) As Boolean
         Dim strSQL As String = ""
-        Dim intAnnoColl As Integer = 0
+        Dim intProgrColl As Integer = 0
         Dim dttKeyColl As DataTable = New DataTable
         Dim dttValColl As New DataTable
         Dim intCount As Integer = 0
@@ -210,7 +210,7 @@ Partial Public Class CLDVEBOLL
                 ' progressive in the collaudi, COLLSOTL, VALCOLL and KEYCOLL rows, while their
                 ' year column gets et_anno. It is read once per line, so each line gets its own
                 ' number.
-                intAnnoColl = Me.LegNuma(ds.Tables("TESTA").Rows(0).Item("codditt").ToString, _
+                intProgrColl = Me.LegNuma(ds.Tables("TESTA").Rows(0).Item("codditt").ToString, _
                     "CL", _
                     " ", _
                     NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")), _
@@ -221,7 +221,7 @@ Partial Public Class CLDVEBOLL
                            "CL", _
                            " ", _
                            NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")), _
-                           intAnnoColl, _
+                           intProgrColl, _
                            False, _
                            False, _
                            "", _
@@ -255,7 +255,7 @@ Partial Public Class CLDVEBOLL
                 strSQL = "INSERT INTO collaudi (codditt, ce_annocoll, ce_progrcoll, ce_codtcon, ce_codpcam, ce_codclaq, ce_codlivq, ce_dtcontr, ce_qtadacon, ce_qtacontr, ce_result, ce_qtanconf, ce_insdati, ce_trattato, ce_rilev, ce_codtdif, ce_numdif)" & _
                         " VALUES (" & CStrSQL(ds.Tables("TESTA").Rows(0).Item("codditt").ToString) & _
                         ", " & NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")) & _
-                        ", " & intAnnoColl & _
+                        ", " & intProgrColl & _
                         ", " & intTipoCollaudo & _
                         ", " & intCodPiano & _
                         ", " & intCodLivello & _
@@ -277,7 +277,7 @@ Partial Public Class CLDVEBOLL
                 strSQL = "INSERT INTO COLLSOTL (codditt, csl_annocoll, csl_progrcoll, csl_sottolotto, csl_result, csl_qtacontr, csl_codtdif)" & _
                           " VALUES (" & CStrSQL(ds.Tables("TESTA").Rows(0).Item("codditt").ToString) & _
                           ", " & NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")) & _
-                          ", " & intAnnoColl & _
+                          ", " & intProgrColl & _
                           ", 0" & _
                           ", 'C'" & _
                           ", 0" & _
@@ -345,7 +345,7 @@ Partial Public Class CLDVEBOLL
                     strSQL = "INSERT INTO VALCOLL (codditt, alv_annocoll, alv_progrcoll, alv_ncampo, alv_valdouble, alv_valdata, alv_valtext, alv_valcombo, alv_tipcamp, alv_result, alv_codtcon, alv_desval, alv_descamp, avl_sottolotto)" & _
                         " VALUES (" & CStrSQL(ds.Tables("TESTA").Rows(0).Item("codditt").ToString) & _
                         ", " & NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")) & _
-                        ", " & intAnnoColl & _
+                        ", " & intProgrColl & _
                         ", " & dttKeyColl.Rows(intCount).Item("ct_ncampo").ToString & _
                         ", 0" & _
                         ", NULL" & _
@@ -367,7 +367,7 @@ Partial Public Class CLDVEBOLL
                 strSQL = "INSERT INTO KEYCOLL (codditt, cm_annocoll, cm_progrcoll, cm_tipork, cm_anno, cm_serie, cm_numdoc, cm_riga, cm_rigaa, cm_fase, cm_primario)" & _
                            " VALUES (" & CStrSQL(ds.Tables("TESTA").Rows(0).Item("codditt").ToString) & _
                         ", " & NTSCInt(ds.Tables("TESTA").Rows(0).Item("et_anno")) & _
-                        ", " & intAnnoColl & _
+                        ", " & intProgrColl & _
                            ", " & CStrSQL(ds.Tables("TESTA").Rows(0).Item("et_tipork").ToString) & _
                            ", " & ds.Tables("TESTA").Rows(0).Item("et_anno").ToString & _
                            ", " & CStrSQL(ds.Tables("TESTA").Rows(0).Item("et_serie").ToString) & _

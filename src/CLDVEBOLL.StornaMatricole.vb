@@ -31,7 +31,7 @@ Partial Public Class CLDVEBOLL
         Dim aTipoBF As String()
         Dim k As Integer
 
-        Dim rigTesta As DataRow
+        Dim dtrMatricola As DataRow
 
         Try
 
@@ -108,15 +108,15 @@ Partial Public Class CLDVEBOLL
             rs = OpenRecordset(strSQL, , dbConn)
 
             ' A row whose reason code has both flags set passes through both blocks below.
-            For Each rigTesta In rs.Rows
+            For Each dtrMatricola In rs.Rows
 
                 bMatricolaTrovata = False
                 bUpdateEsegui = True
 
-                If NTSCInt(rigTesta("tb_carfor")) = 1 Then
+                If NTSCInt(dtrMatricola("tb_carfor")) = 1 Then
                     ' A serial already assigned to a customer account keeps its record and only
                     ' loses the purchase date.
-                    If NTSCInt(rigTesta("rl_conto")) <> 0 Then
+                    If NTSCInt(dtrMatricola("rl_conto")) <> 0 Then
                         'se valorizzato conto allora qualsiasi sia il movimento devo fare solo update dei campi impostati
                         bUpdateEsegui = True
                     Else
@@ -132,8 +132,8 @@ Partial Public Class CLDVEBOLL
                                 ' number.
                                 Dc = ds.Tables("CORPO").Select("ec_riga = " & Dd(i)("mma_riga").ToString)
                                 If Dc.Length > 0 Then
-                                    If NTSCStr(Dd(i)("mma_matric")) = NTSCStr(rigTesta("rl_matric")) And _
-                                    NTSCStr(rigTesta("rl_codart")) = NTSCStr(Dc(0)("ec_codart")) Then
+                                    If NTSCStr(Dd(i)("mma_matric")) = NTSCStr(dtrMatricola("rl_matric")) And _
+                                    NTSCStr(dtrMatricola("rl_codart")) = NTSCStr(Dc(0)("ec_codart")) Then
                                         bMatricolaTrovata = True
                                         Exit For
                                     End If
@@ -150,8 +150,8 @@ Partial Public Class CLDVEBOLL
                         strSQL = "UPDATE nnmatrics SET rl_dtacqf = null, rl_ultagg = " & _
                                 CDataOraSQL(Now) & ", rl_opnome = " & CStrSQL(Me.oApp.User.Nome) & _
                                 " WHERE codditt = " & CStrSQL(strDitta) & _
-                                " AND rl_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND rl_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND rl_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND rl_matric = " & CStrSQL(dtrMatricola("rl_matric"))
 
                         Execute(strSQL, , dbConn)
                     Else
@@ -160,24 +160,24 @@ Partial Public Class CLDVEBOLL
                         ' stays behind for a deleted serial.
                         strSQL = "DELETE FROM nnmatrics " & _
                                 " WHERE codditt = " & CStrSQL(strDitta) & _
-                                " AND rl_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND rl_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND rl_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND rl_matric = " & CStrSQL(dtrMatricola("rl_matric"))
 
                         Execute(strSQL, , dbConn)
 
                         'delete da anaext
                         strSQL = "DELETE FROM anaext WHERE codditt = " & CStrSQL(strDitta) & _
                                 " AND ax_conto = 0 AND ax_coddest = 0 AND ax_codlead = 0 AND ax_tipork = 'M'" & _
-                                " AND ax_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND ax_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND ax_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND ax_matric = " & CStrSQL(dtrMatricola("rl_matric"))
                         Execute(strSQL, , dbConn)
                     End If
                 End If
 
-                If NTSCInt(rigTesta("tb_scacli")) = 1 Then
+                If NTSCInt(dtrMatricola("tb_scacli")) = 1 Then
                     ' The purchase date is checked as the query read it, so an update made in the
                     ' block above does not change this test.
-                    If Not rigTesta("rl_dtacqf").Equals(DBNull.Value) Then
+                    If Not dtrMatricola("rl_dtacqf").Equals(DBNull.Value) Then
                         'se valorizzata data acquisto allora qualsiasi sia il movimento devo fare solo update dei campi impostati
                         bUpdateEsegui = True
                     Else
@@ -191,8 +191,8 @@ Partial Public Class CLDVEBOLL
                             For i = 0 To Dd.Length - 1
                                 Dc = ds.Tables("CORPO").Select("ec_riga = " & Dd(i)("mma_riga").ToString)
                                 If Dc.Length > 0 Then
-                                    If NTSCStr(Dd(i)("mma_matric")) = NTSCStr(rigTesta("rl_matric")) And _
-                                    NTSCStr(rigTesta("rl_codart")) = NTSCStr(Dc(0)("ec_codart")) Then
+                                    If NTSCStr(Dd(i)("mma_matric")) = NTSCStr(dtrMatricola("rl_matric")) And _
+                                    NTSCStr(dtrMatricola("rl_codart")) = NTSCStr(Dc(0)("ec_codart")) Then
                                         bMatricolaTrovata = True
                                         Exit For
                                     End If
@@ -210,23 +210,23 @@ Partial Public Class CLDVEBOLL
                                 "rl_coddest = 0,  " & _
                                 "rl_ultagg = " & CDataOraSQL(Now) & ", rl_opnome = " & CStrSQL(Me.oApp.User.Nome) & _
                                 " WHERE codditt = " & CStrSQL(strDitta) & _
-                                " AND rl_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND rl_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND rl_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND rl_matric = " & CStrSQL(dtrMatricola("rl_matric"))
 
                         Execute(strSQL, , dbConn)
                     Else
                         strSQL = "DELETE FROM nnmatrics " & _
                                 " WHERE codditt = " & CStrSQL(strDitta) & _
-                                " AND rl_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND rl_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND rl_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND rl_matric = " & CStrSQL(dtrMatricola("rl_matric"))
 
                         Execute(strSQL, , dbConn)
 
                         'delete da anaext
                         strSQL = "DELETE FROM anaext WHERE codditt = " & CStrSQL(strDitta) & _
                                 " AND ax_conto = 0 AND ax_coddest = 0 AND ax_codlead = 0 AND ax_tipork = 'M'" & _
-                                " AND ax_codart = " & CStrSQL(rigTesta("rl_codart")) & _
-                                " AND ax_matric = " & CStrSQL(rigTesta("rl_matric"))
+                                " AND ax_codart = " & CStrSQL(dtrMatricola("rl_codart")) & _
+                                " AND ax_matric = " & CStrSQL(dtrMatricola("rl_matric"))
                         Execute(strSQL, , dbConn)
                     End If
                 End If
