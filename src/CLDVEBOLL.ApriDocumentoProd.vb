@@ -112,8 +112,8 @@ Partial Public Class CLDVEBOLL
 
         Dim strSQL As String = ""
 
-        Dim StrWhereTestmag As String = "testmag"
-        Dim StrWhereMovmag As String = "movmag"
+        Dim strTestmag As String = "testmag"
+        Dim strMovmag As String = "movmag"
         Dim dttLavcent As New DataTable
         Dim rwLavcent As DataRow
 
@@ -128,8 +128,8 @@ Partial Public Class CLDVEBOLL
             ' For "W" the header and line tables become the production ones.
             If strTipoDoc = "W" Then
                 'Estrazione TESTPRB
-                StrWhereTestmag = "testprb"
-                StrWhereMovmag = "movprb"
+                strTestmag = "testprb"
+                strMovmag = "movprb"
             End If
 
             '-+-+-+-+-+- Ricarica MOVMAG  -+-+-+-+-+-+-+-+-+
@@ -148,7 +148,7 @@ Partial Public Class CLDVEBOLL
             '--- Carica il timestamp aggiornato 
             If Not Me.ApriDocumentoCaricaTimestamp(strDitta, "U", _
                                                     nAnno, strSerie, lNumdoc, _
-                                                    ds, StrWhereMovmag) Then Return False
+                                                    ds, strMovmag) Then Return False
 
             ' The xx_ time columns start at 0.0 and are filled in the loop below. The LEFT JOINs
             ' keep work-centre lines whose lookup code has no match; the description is then null.
